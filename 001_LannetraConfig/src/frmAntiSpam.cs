@@ -128,20 +128,20 @@ namespace Lannetra.Config
             // Index slots follow the SPAMASS_Use enum values, so M_DisplayConfig and UpdateProps
             // can map between the stored setting and a radio button by casting. Reordering the
             // enum without updating this table checks the wrong button.
-            this.marrUseSpamA[(int)TalneFen.oclRules.CSpamAssassin.SPAMASS_Use.SPAMASS_Never] = this.radioCheckNever;
-            this.marrUseSpamA[(int)TalneFen.oclRules.CSpamAssassin.SPAMASS_Use.SPAMASS_Suspect] = this.radioCheckSome;
-            this.marrUseSpamA[(int)TalneFen.oclRules.CSpamAssassin.SPAMASS_Use.SPAMASS_Always] = this.radioCheckAlways;
+            this.marrUseSpamA[(int)TalneFen.oclRules.CSpamAssassin.SPAMASS_Use.Never] = this.radioCheckNever;
+            this.marrUseSpamA[(int)TalneFen.oclRules.CSpamAssassin.SPAMASS_Use.WhenTagged] = this.radioCheckSome;
+            this.marrUseSpamA[(int)TalneFen.oclRules.CSpamAssassin.SPAMASS_Use.Always] = this.radioCheckAlways;
             
-            this.marrFwd[(int)TalneFen.oclRules.CSpamAssassin.SPAMASS_Fwd.SPAM_FwdNowhere] = this.radioFwdNever;
-            this.marrFwd[(int)TalneFen.oclRules.CSpamAssassin.SPAMASS_Fwd.SPAM_FwdAsDefault] = this.radioFwdNormal;
-            this.marrFwd[(int)TalneFen.oclRules.CSpamAssassin.SPAMASS_Fwd.SPAM_FwdTo] = this.radioFwdTo;
+            this.marrFwd[(int)TalneFen.oclRules.CSpamAssassin.SPAMASS_Fwd.Never] = this.radioFwdNever;
+            this.marrFwd[(int)TalneFen.oclRules.CSpamAssassin.SPAMASS_Fwd.Normal] = this.radioFwdNormal;
+            this.marrFwd[(int)TalneFen.oclRules.CSpamAssassin.SPAMASS_Fwd.To] = this.radioFwdTo;
 
             // Only two of the three slots are filled: high-level spam has no "as default" option,
             // so the SPAM_FwdAsDefault slot stays null. The save loop skips null slots, and a
             // stored PHiSpamFwd of SPAM_FwdAsDefault would index that null slot in
             // M_DisplayConfig.
-            this.marrFwdHiLevel[(int)TalneFen.oclRules.CSpamAssassin.SPAMASS_Fwd.SPAM_FwdNowhere] = this.radioFwdHiLevelNone;
-            this.marrFwdHiLevel[(int)TalneFen.oclRules.CSpamAssassin.SPAMASS_Fwd.SPAM_FwdTo] = this.radioFwdHiLevelTo;
+            this.marrFwdHiLevel[(int)TalneFen.oclRules.CSpamAssassin.SPAMASS_Fwd.Never] = this.radioFwdHiLevelNone;
+            this.marrFwdHiLevel[(int)TalneFen.oclRules.CSpamAssassin.SPAMASS_Fwd.To] = this.radioFwdHiLevelTo;
 
             // Must run before M_DisplayConfig assigns a stored level, otherwise a value above the
             // designer maximum would be rejected.

@@ -36,7 +36,7 @@ namespace Lannetra.Config
             About
         }
 
-        oclLannetraConfig moLannetraConfig = null;
+        oclPmgConfig moLannetraConfig = null;
         bool mfDirtyRecipients = false;
         bool mfDirtyPop3Accounts = false;
         bool mfDirtyRules    = false;
@@ -57,7 +57,7 @@ namespace Lannetra.Config
 
         private SizeF mScale = new SizeF(1,1);
 
-        public frmConfigMain(oclLannetraConfig oLannetraConfig, bool fCanMakeShortCut)
+        public frmConfigMain(oclPmgConfig oLannetraConfig, bool fCanMakeShortCut)
         {
             //
             // Required for Windows Form Designer support
@@ -67,7 +67,7 @@ namespace Lannetra.Config
 
             this.moLannetraConfig = oLannetraConfig;
             // The outgoing licence flag is copied before any pane reads it.
-            oLannetraConfig.POutgoing.P_fLic = oLannetraConfig.PLicenseLannetra.P_AllowOutgoing;
+            oLannetraConfig.POutgoing.P_fLic = oLannetraConfig.PLicensePmg.P_AllowOutgoing;
 
             this.helpProvider.HelpNamespace = moLannetraConfig.PConfig.HelpFile();
             this.SetHelptopicID(this, (int)HELPTOPIC.CONFIG_Start);
@@ -322,7 +322,7 @@ namespace Lannetra.Config
             if (! cmdSave.Enabled) { return; }
 
             DialogResult drSaveChanges = MessageBox.Show(this,
-                LannetraResources.Properties.Resources.CONFIG_SettingsChanged,
+                PmgResources.Properties.Resources.CONFIG_SettingsChanged,
                 this.Text, MessageBoxButtons.YesNoCancel,
                 MessageBoxIcon.Question, MessageBoxDefaultButton.Button1);
 
@@ -370,7 +370,7 @@ namespace Lannetra.Config
             // one of them is.
             get
             {
-                return this.moLannetraConfig.PLicenseLannetra.P_AllowRules
+                return this.moLannetraConfig.PLicensePmg.P_AllowRules
                     || !string.IsNullOrEmpty(this.moLannetraConfig.POptions.PLogging.PSendLogMsgXtern);
             }
         }
@@ -388,7 +388,7 @@ namespace Lannetra.Config
             }
             else
             {
-                MessageBox.Show(this, String.Format(LannetraResources.Properties.Resources.CONFIG_ErrOnSave, strErr),
+                MessageBox.Show(this, String.Format(PmgResources.Properties.Resources.CONFIG_ErrOnSave, strErr),
                     this.Text, MessageBoxButtons.OK, MessageBoxIcon.Error);
             }
         }
@@ -425,9 +425,9 @@ namespace Lannetra.Config
             // No licence error is shown when the config folder came from the command line.
             if (!moLannetraConfig.PConfig.PConfigFolderFromCommandLine)
             {
-                if (!moLannetraConfig.PLicenseLannetra.PInitResult)
+                if (!moLannetraConfig.PLicensePmg.PInitResult)
                 {
-                    MessageBox.Show(this, moLannetraConfig.PLicenseLannetra.P_strErrMsg, this.Text,
+                    MessageBox.Show(this, moLannetraConfig.PLicensePmg.P_strErrMsg, this.Text,
                         MessageBoxButtons.OK, MessageBoxIcon.Error);
                 }
             }
@@ -465,7 +465,7 @@ namespace Lannetra.Config
             if (mfMakeShortCut)
             {
                 // The dialog defaults to No, so pressing Enter does not create a shortcut.
-                if (MessageBox.Show(this, LannetraResources.Properties.Resources.CONFIG_CreateShortcut,
+                if (MessageBox.Show(this, PmgResources.Properties.Resources.CONFIG_CreateShortcut,
                     this.Text, MessageBoxButtons.YesNo, MessageBoxIcon.Question, MessageBoxDefaultButton.Button2)
                     == DialogResult.Yes)
                 {
@@ -514,7 +514,7 @@ namespace Lannetra.Config
             }
             catch (Exception ex)
             {
-                MessageBox.Show(string.Format("Cannot open help file: {0}", ex.Message), LannetraResources.Properties.Resources.PROGRAM_Title,
+                MessageBox.Show(string.Format("Cannot open help file: {0}", ex.Message), PmgResources.Properties.Resources.PROGRAM_Title,
                     MessageBoxButtons.OK, MessageBoxIcon.Error);
             }
         }

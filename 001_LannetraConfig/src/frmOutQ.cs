@@ -5,7 +5,7 @@ using System.Collections.Generic;
 using TalneFen;
 using GenUtilB;
 using GenUtilC;
-using LannetraResources.Properties;
+using PmgResources.Properties;
 using System.Threading;
 using System.ComponentModel;
 
@@ -47,7 +47,7 @@ namespace Lannetra.Config
 
 			cmdClose.Text = Resources.GEN_Close;
 
-			oConfig.SetHelpProvider(helpProvider, this, oclConfig.HELP_IDs.OutboundQ);
+			oConfig.SetHelpProvider(helpProvider, this, Lannetra.Config.Utility.oclHelpIDs.Hlp_Outbound_Queue_Management);
 
 			moOutgoing = oOutgoing;
 			moConfig = oConfig;

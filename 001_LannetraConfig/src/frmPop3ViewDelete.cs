@@ -9,7 +9,7 @@ using GenUtilC;
 using TalneFen;
 using RenroLin;
 using Lannetra.Config.Utility;
-using LannetraResources.Properties;
+using PmgResources.Properties;
 
 namespace Lannetra.Config {
     public partial class frmPop3ViewDelete : Form {
@@ -101,7 +101,7 @@ namespace Lannetra.Config {
             moPop3Client.EPop3Disconnected += moPop3Client_EPop3Disconnected;
             moPop3Client.EPop3ResetDone += moPop3Client_EPop3ResetDone;
 
-            ShowStatus(string.Format(LannetraResources.Properties.Resources.POP3VD_Connecting, oPop3Account.PPop3Server));
+            ShowStatus(string.Format(PmgResources.Properties.Resources.POP3VD_Connecting, oPop3Account.PPop3Server));
 
             string strErrMsg = string.Empty;
             if (moPop3Client.M_Pop3Connect(
@@ -190,7 +190,7 @@ namespace Lannetra.Config {
             // fetching again.
             currMsg.PMsgHeaders = moPop3Client.get_PIncMsgHeaderText(fFromHeaders);
             if (moPop3Client.get_PIncFromCount(fFromHeaders) > 0) {
-                currMsg.PFrom = moPop3Client.get_PIncFrom(fFromHeaders, 0, oclVBPop3AccountRebex.MailAddressField.Both);
+                currMsg.PFrom = moPop3Client.get_PIncFrom(fFromHeaders, 0, oclVBPop3AccountRebex.MailAddressField.Complete);
             }
             if (moPop3Client.get_PIncToCount(fFromHeaders) > 0) {
                 // Sanity check
@@ -206,7 +206,7 @@ namespace Lannetra.Config {
                 // Joins recipients with ", " and adds no trailing separator. Three addresses give
                 // "a, b, c". At most MAX_ADDRESS (1000) are joined.
                 for (int ii = 0; ii < IntToCount; ii++) {
-                    strTo += moPop3Client.get_PIncTo(fFromHeaders, ii, oclVBPop3AccountRebex.MailAddressField.Both)
+                    strTo += moPop3Client.get_PIncTo(fFromHeaders, ii, oclVBPop3AccountRebex.MailAddressField.Complete)
                         + ((ii < IntToCount - 1) ? ", " : string.Empty);
                 }
                 currMsg.PTo = strTo;
@@ -531,7 +531,7 @@ namespace Lannetra.Config {
         /// </summary>
         private void frmPop3ViewDelete_FormClosing(object sender, FormClosingEventArgs e) {
             if (e.CloseReason == CloseReason.UserClosing && !cmdClose.Enabled) {
-                ShowStatus(LannetraResources.Properties.Resources.POP3VD_Busy);
+                ShowStatus(PmgResources.Properties.Resources.POP3VD_Busy);
                 e.Cancel = true;
             }
             if (mfExitNow == false && e.CloseReason != CloseReason.FormOwnerClosing && mfCloseClicked == false) {
@@ -563,7 +563,7 @@ namespace Lannetra.Config {
             string strErrMsg = string.Empty;
 
             if (mfKeepAlive == true) {
-                ShowStatus(LannetraResources.Properties.Resources.POP3VD_KeepingAlive);
+                ShowStatus(PmgResources.Properties.Resources.POP3VD_KeepingAlive);
                 moPop3Client.PPop3TimeoutSecs = timerKeepAlive.Interval / 1000;
                 if (!moPop3Client.M_GetMsgHeaders(1, ref strErrMsg)) {
                     moPop3Client_EGetMsgHeadersDone(false, strErrMsg, false);

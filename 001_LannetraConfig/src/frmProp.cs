@@ -5,7 +5,7 @@ using System.Windows.Forms;
 using System.IO;
 using GenUtilC;
 using TalneFen;
-using RS = LannetraResources.Properties.Resources;
+using RS = PmgResources.Properties.Resources;
 using RenroLin;
 
 namespace Lannetra.Config
@@ -130,13 +130,13 @@ namespace Lannetra.Config
             //'Populate WhatToSend combo and set to default value
             if (useDataSource == null) { // no data source provided, so we fill in the standard values
                 List<CListWhatToSend> listWhatToSend = new List<CListWhatToSend>();
-                listWhatToSend.Add(new CListWhatToSend(oclRule.WhatToSendToString(oclRule.WhatToSend.Full),
-                                                          oclRule.WhatToSend.Full));
-                listWhatToSend.Add(new CListWhatToSend(oclRule.WhatToSendToString(oclRule.WhatToSend.Minimal),
-                                                          oclRule.WhatToSend.Minimal));
+                listWhatToSend.Add(new CListWhatToSend(oclRule.WhatToSendToString(oclRule.WhatToSend.NotifyAndMsg),
+                                                          oclRule.WhatToSend.NotifyAndMsg));
+                listWhatToSend.Add(new CListWhatToSend(oclRule.WhatToSendToString(oclRule.WhatToSend.NotifyAndHdrs),
+                                                          oclRule.WhatToSend.NotifyAndHdrs));
                 if (fIncludePlainMsg) {
-                    listWhatToSend.Add(new CListWhatToSend(oclRule.WhatToSendToString(oclRule.WhatToSend.Plain),
-                                                              oclRule.WhatToSend.Plain));
+                    listWhatToSend.Add(new CListWhatToSend(oclRule.WhatToSendToString(oclRule.WhatToSend.PlainMsg),
+                                                              oclRule.WhatToSend.PlainMsg));
                 }
                 cmbWhatToSend.DataSource = listWhatToSend;
             } else {

@@ -29,7 +29,7 @@ namespace Lannetra.Config
         ** incoming end
         \* ****************************************************************************** */
 
-        private oclLannetraConfig moLannetraConfig; // not owned
+        private oclPmgConfig moLannetraConfig; // not owned
         /// <summary>
         /// The account being edited. Null means a new account, which UpdatePop3Account creates on
         /// first save.
@@ -125,7 +125,7 @@ namespace Lannetra.Config
 
         public event EventHandler RecipientsChanged;
 
-        public frmPropsPop3Account(oclLannetraConfig oLannetraConfig, oclPop3Account oPop3Account)
+        public frmPropsPop3Account(oclPmgConfig oLannetraConfig, oclPop3Account oPop3Account)
         {
             // Designer setup must come first, because the label text saved next comes from the
             // resource file.
@@ -139,11 +139,11 @@ namespace Lannetra.Config
 
             // Notifications need a license that allows rules. Without it the group is disabled and
             // a warning label is shown over it.
-            bool fLicenseOk = oLannetraConfig.PLicenseLannetra.P_AllowRules;
+            bool fLicenseOk = oLannetraConfig.PLicensePmg.P_AllowRules;
             groupNotifications.Enabled = fLicenseOk;
             if (!fLicenseOk)
             {
-                lbSizeLimitNotify.Text += " " + LannetraResources.Properties.Resources.GEN_NotActivatedByLicenseKey;
+                lbSizeLimitNotify.Text += " " + PmgResources.Properties.Resources.GEN_NotActivatedByLicenseKey;
                 lbNotAllowed.BringToFront();
                 lbNotAllowed.Visible = true;
                 lbNotAllowed.BackColor = frmConfigMain.COLOR_Alert;
@@ -161,15 +161,15 @@ namespace Lannetra.Config
 
             // static texts
             GetAltAcceleratorKey(tabControlProps);
-            lbSwitchTab.Text = LannetraResources.Properties.Resources.GEN_SwitchTab;
-            cmdCancel.Text = LannetraResources.Properties.Resources.GEN_Close;
-            cmdSave.Text = LannetraResources.Properties.Resources.GEN_Save;
-            cmdTryConnection.Text = LannetraResources.Properties.Resources.GEN_TryConnection;
-            lbPop3Account.Text = LannetraResources.Properties.Resources.GEN_Username;
-            lbPassword.Text = LannetraResources.Properties.Resources.GEN_Password;
+            lbSwitchTab.Text = PmgResources.Properties.Resources.GEN_SwitchTab;
+            cmdCancel.Text = PmgResources.Properties.Resources.GEN_Close;
+            cmdSave.Text = PmgResources.Properties.Resources.GEN_Save;
+            cmdTryConnection.Text = PmgResources.Properties.Resources.GEN_TryConnection;
+            lbPop3Account.Text = PmgResources.Properties.Resources.GEN_Username;
+            lbPassword.Text = PmgResources.Properties.Resources.GEN_Password;
 
-            uctlEditList.PstrButtonText = LannetraResources.Properties.Resources.GEN_ListEdit;
-            uctlEditList.PstrToolTip = LannetraResources.Properties.Resources.GEN_ListEditTooltip;
+            uctlEditList.PstrButtonText = PmgResources.Properties.Resources.GEN_ListEdit;
+            uctlEditList.PstrToolTip = PmgResources.Properties.Resources.GEN_ListEditTooltip;
 
             // The checkbox text is a format string, and {0} is replaced by the configured label
             // for the left-organization list.
@@ -196,10 +196,10 @@ namespace Lannetra.Config
             if (moPop3Account == null)
             {
                 moPop3Account = new oclPop3Account();
-                moPop3Account.PPop3Server = LannetraResources.Properties.Resources.LABEL_NewAccount;
+                moPop3Account.PPop3Server = PmgResources.Properties.Resources.LABEL_NewAccount;
                 // Port 110 pairs with SSL_None, the plain default port for this protocol.
                 txtPort.Text = 110.ToString();
-                uctlSslOption.PSelectedOption = RenroLin.oclVBSmtpClient.SSLOption.SSL_None;
+                uctlSslOption.PSelectedOption = RenroLin.oclVBSmtpClient.SSLOption.NoSSL;
                 oclRecipients oRecipients = new oclRecipients(moLannetraConfig.PRecipients.PlistRecipients4Pop3Account(moPop3Account));
                 oclPop3Accounts oPop3Accounts = new oclPop3Accounts(moPop3Account);
                 muctlRecipients = new uctlRecipients(moLannetraConfig, oRecipients, oPop3Accounts, true, false);
@@ -224,7 +224,7 @@ namespace Lannetra.Config
                 numericDeleteAfterDays.Value = DEFAULT_DeleteAfter;
                 lbLeftOrgFileName.Tag = string.Empty; // mfotoufpath
                 uctlEditList.PstrPathToFileToEdit = string.Empty; // mfotoufpath
-                FillEnvelopeToList(LannetraResources.Properties.Resources.LABEL_NONE);
+                FillEnvelopeToList(PmgResources.Properties.Resources.LABEL_NONE);
                 p_EnvelopeHeaderExclusive = true;
                 mfCheckWarnDomainAddrVal = true;
 
@@ -246,12 +246,12 @@ namespace Lannetra.Config
                 // SSL is forced off when the license does not allow it. Because the stored account
                 // no longer matches the form, the form starts dirty, so the downgrade is saved or
                 // the user is asked about it.
-                if (!moLannetraConfig.PLicenseLannetra.P_AllowSSL && (moPop3Account.PSslOption != RenroLin.oclVBSmtpClient.SSLOption.SSL_None))
+                if (!moLannetraConfig.PLicensePmg.P_AllowSSL && (moPop3Account.PSslOption != RenroLin.oclVBSmtpClient.SSLOption.NoSSL))
                 {
                     MessageBox.Show(this,
-                        LannetraResources.Properties.Resources.POP3ACCNT_SslNotAllowed, Text,
+                        PmgResources.Properties.Resources.POP3ACCNT_SslNotAllowed, Text,
                         MessageBoxButtons.OK, MessageBoxIcon.Warning);
-                    uctlSslOption.PSelectedOption = RenroLin.oclVBSmtpClient.SSLOption.SSL_None;
+                    uctlSslOption.PSelectedOption = RenroLin.oclVBSmtpClient.SSLOption.NoSSL;
                     txtPort.Text = 110.ToString();
                     fRedisplayDirtyState = true;
                 }
@@ -355,13 +355,13 @@ namespace Lannetra.Config
             // %%%()%% let name selected
             txtPop3Server.SelectionLength = 0;
             txtPop3Server.SelectionStart = 0;
-            uctlSslOption.Enabled = moLannetraConfig.PLicenseLannetra.P_AllowSSL;
+            uctlSslOption.Enabled = moLannetraConfig.PLicensePmg.P_AllowSSL;
 
             // codereview_routing
-            chkLeftCompanySendBounce.Enabled = moLannetraConfig.PLicenseLannetra.P_AllowRules;
+            chkLeftCompanySendBounce.Enabled = moLannetraConfig.PLicensePmg.P_AllowRules;
             // "&=" keeps the checkbox disabled when the parent bounce box is off, and disables it
             // when rules are not licensed.
-            chkLeftCompanySendBounceAndDeliver.Enabled &= moLannetraConfig.PLicenseLannetra.P_AllowRules;
+            chkLeftCompanySendBounceAndDeliver.Enabled &= moLannetraConfig.PLicensePmg.P_AllowRules;
             // This runs last because the value assignments above fire the change handlers, which
             // mark the form dirty. This call resets that, except after a forced SSL downgrade.
             SetDirtyState(fRedisplayDirtyState);
@@ -373,7 +373,7 @@ namespace Lannetra.Config
         private void FillEnvelopeToList(string strAddThis)
         {
             cmbSpecialHeader.Items.Clear();
-            cmbSpecialHeader.Items.Add(LannetraResources.Properties.Resources.LABEL_NONE);
+            cmbSpecialHeader.Items.Add(PmgResources.Properties.Resources.LABEL_NONE);
             cmbSpecialHeader.Items.Add("Delivered-To");
             cmbSpecialHeader.Items.Add("Envelope-TO");
             cmbSpecialHeader.Items.Add("Original-Recipient");
@@ -414,7 +414,7 @@ namespace Lannetra.Config
             txtPop3Server.Text = txtPop3Server.Text.Trim();
             if (string.IsNullOrEmpty(txtPop3Server.Text))
             {
-                MessageBox.Show(this, LannetraResources.Properties.Resources.POP3ACCNT_NeedHostName, this.Text, MessageBoxButtons.OK, MessageBoxIcon.Error);
+                MessageBox.Show(this, PmgResources.Properties.Resources.POP3ACCNT_NeedHostName, this.Text, MessageBoxButtons.OK, MessageBoxIcon.Error);
                 txtPop3Server.Focus();
                 return false;
             }
@@ -431,7 +431,7 @@ namespace Lannetra.Config
             // still lets through, such as 0 or 99999.
             if (!int.TryParse(txtPort.Text, out nPop3Port) || (nPop3Port > 65535) || (nPop3Port < 1))
             {
-                MessageBox.Show(this, LannetraResources.Properties.Resources.POP3ACCNT_InvalidPort, this.Text, MessageBoxButtons.OK, MessageBoxIcon.Error);
+                MessageBox.Show(this, PmgResources.Properties.Resources.POP3ACCNT_InvalidPort, this.Text, MessageBoxButtons.OK, MessageBoxIcon.Error);
                 txtPort.Focus();
                 return false;
             }
@@ -440,7 +440,7 @@ namespace Lannetra.Config
             // Both user name and password are required. The password is not trimmed.
             if (string.IsNullOrEmpty(txtUsername.Text) || string.IsNullOrEmpty(uctlPop3Password.txtPassword.Text))
             {
-                MessageBox.Show(this, LannetraResources.Properties.Resources.POP3ACCNT_MissingCredentials, this.Text, MessageBoxButtons.OK, MessageBoxIcon.Error);
+                MessageBox.Show(this, PmgResources.Properties.Resources.POP3ACCNT_MissingCredentials, this.Text, MessageBoxButtons.OK, MessageBoxIcon.Error);
                 txtUsername.Focus();
                 return false;
             }
@@ -452,7 +452,7 @@ namespace Lannetra.Config
             {
                 if ((oAccnt != moPop3Account) && string.Equals(oclPop3Account.MMakeKey(txtPop3Server.Text, txtUsername.Text), oAccnt.PstrKey, StringComparison.InvariantCultureIgnoreCase))
                 {
-                    MessageBox.Show(this, LannetraResources.Properties.Resources.POP3ACCNT_Duplicate, this.Text, MessageBoxButtons.OK, MessageBoxIcon.Error);
+                    MessageBox.Show(this, PmgResources.Properties.Resources.POP3ACCNT_Duplicate, this.Text, MessageBoxButtons.OK, MessageBoxIcon.Error);
                     return false;
                 }
             }
@@ -460,7 +460,7 @@ namespace Lannetra.Config
             // Having no recipients is allowed. Answering Yes means "go and add some": it switches
             // to the Recipients tab and aborts the save. Answering No continues.
             if ((muctlRecipients.PRecipientCount == 0)
-                && (DialogResult.Yes == MessageBox.Show(this, LannetraResources.Properties.Resources.POP3ACCNT_NoRecipients, this.Text, MessageBoxButtons.YesNo, MessageBoxIcon.Question, MessageBoxDefaultButton.Button1)))
+                && (DialogResult.Yes == MessageBox.Show(this, PmgResources.Properties.Resources.POP3ACCNT_NoRecipients, this.Text, MessageBoxButtons.YesNo, MessageBoxIcon.Question, MessageBoxDefaultButton.Button1)))
             {
                 tabControlProps.SelectedTab = tabPageRecipients;
                 return false;
@@ -481,7 +481,7 @@ namespace Lannetra.Config
                 }
                 else
                 {
-                    MessageBox.Show(this, LannetraResources.Properties.Resources.UCTLSIZELIMIT_InvalidOrMissing, this.Text, MessageBoxButtons.OK, MessageBoxIcon.Error);
+                    MessageBox.Show(this, PmgResources.Properties.Resources.UCTLSIZELIMIT_InvalidOrMissing, this.Text, MessageBoxButtons.OK, MessageBoxIcon.Error);
                     return false;
                 }
             }
@@ -510,7 +510,7 @@ namespace Lannetra.Config
         {
             mfDirty = fDirty;
             cmdSave.Enabled = fDirty;
-            cmdCancel.Text = fDirty ? LannetraResources.Properties.Resources.GEN_Cancel : LannetraResources.Properties.Resources.GEN_Close;
+            cmdCancel.Text = fDirty ? PmgResources.Properties.Resources.GEN_Cancel : PmgResources.Properties.Resources.GEN_Close;
         }
 
         private void RecipientSettingsChanged(object sender, EventArgs e)
@@ -560,7 +560,7 @@ namespace Lannetra.Config
                 moLannetraConfig.PConfig.PintLastIncomingSizeLimit_kB = moPop3Account.PintIncomingSizeLimit_kB;
                 // The sender notice is stored only when the license allows rules. Otherwise it
                 // stays off even if the box was checked.
-                moPop3Account.PfTooBigSendBounceMsg = chkNotifySender4SizeLimit.Checked && moLannetraConfig.PLicenseLannetra.P_AllowRules;
+                moPop3Account.PfTooBigSendBounceMsg = chkNotifySender4SizeLimit.Checked && moLannetraConfig.PLicensePmg.P_AllowRules;
             }
             else
             {
@@ -586,7 +586,7 @@ namespace Lannetra.Config
             moPop3Account.PfUseMsgSubjectForRouting = false;
             // The localized "none" label maps to an empty header name. It is compared without
             // regard to case because the user can type into the combo box.
-            moPop3Account.MGetRoutingInfoHeaderWithOccur(string.Equals(cmbSpecialHeader.Text, LannetraResources.Properties.Resources.LABEL_NONE, StringComparison.InvariantCultureIgnoreCase) ? string.Empty : cmbSpecialHeader.Text);
+            moPop3Account.MGetRoutingInfoHeaderWithOccur(string.Equals(cmbSpecialHeader.Text, PmgResources.Properties.Resources.LABEL_NONE, StringComparison.InvariantCultureIgnoreCase) ? string.Empty : cmbSpecialHeader.Text);
 
             moPop3Account.PfEnvelopeHeaderExclusive = p_EnvelopeHeaderExclusive;
 
@@ -709,8 +709,8 @@ namespace Lannetra.Config
                 if (fCheckRule && (nCountUnroutableDest == 0))
                 {
                     MessageBox.Show(fOwn,
-                        string.Format(LannetraResources.Properties.Resources.POP3ACCNT_UnroutWarn, oPop3Account.PstrLabel, nCountAll),
-                        LannetraResources.Properties.Resources.PROGRAM_Title,
+                        string.Format(PmgResources.Properties.Resources.POP3ACCNT_UnroutWarn, oPop3Account.PstrLabel, nCountAll),
+                        PmgResources.Properties.Resources.PROGRAM_Title,
                         MessageBoxButtons.OK, MessageBoxIcon.Warning);
                     oPop3Account.PfUnroutableWarningGiven = true;
                 }
@@ -804,9 +804,9 @@ namespace Lannetra.Config
                 }
 
                 string strMsg = string.Format(
-                    LannetraResources.Properties.Resources.POP3ACCNT_AddrValidProposal,
+                    PmgResources.Properties.Resources.POP3ACCNT_AddrValidProposal,
                     strDomain,
-                    oMbi == MessageBoxIcon.Question ? LannetraResources.Properties.Resources.POP3ACCNT_AddrValidProposalQu : string.Empty
+                    oMbi == MessageBoxIcon.Question ? PmgResources.Properties.Resources.POP3ACCNT_AddrValidProposalQu : string.Empty
                     );
 
                 if (DialogResult.Yes == MessageBox.Show(strMsg, this.Text, oMbb, oMbi, oMbTdb))
@@ -831,7 +831,7 @@ namespace Lannetra.Config
             string strFileName;
             if (SelectFile(
                 moLannetraConfig.PConfig
-                , LannetraResources.Properties.Resources.POP3ACCNT_LeftCompanySelect_Title
+                , PmgResources.Properties.Resources.POP3ACCNT_LeftCompanySelect_Title
                 , out strFileName
                 ))
             {
@@ -908,16 +908,16 @@ namespace Lannetra.Config
                 if (string.IsNullOrEmpty(lbLeftOrgFileName.Tag as string)) // mfotoufpath
                 {
                     MessageBox.Show(
-                        string.Format(LannetraResources.Properties.Resources.POP3ACCNT_MissingFileRef, LannetraResources.Properties.Resources.LEFT_ORG_LIST, string.Empty),
-                        LannetraResources.Properties.Resources.POP3ACCNT_LeftCompanySelect_Title,
+                        string.Format(PmgResources.Properties.Resources.POP3ACCNT_MissingFileRef, PmgResources.Properties.Resources.LEFT_ORG_LIST, string.Empty),
+                        PmgResources.Properties.Resources.POP3ACCNT_LeftCompanySelect_Title,
                         MessageBoxButtons.OK, MessageBoxIcon.Warning);
                     return false;
                 }
                 if (!File.Exists(lbLeftOrgFileName.Tag as string)) // mfotoufpath
                 {
                     MessageBox.Show(
-                        string.Format(LannetraResources.Properties.Resources.POP3ACCNT_MissingFileRef, LannetraResources.Properties.Resources.LEFT_ORG_LIST, LannetraResources.Properties.Resources.POP3ACCNT_MissingFile),
-                        LannetraResources.Properties.Resources.POP3ACCNT_LeftCompanySelect_Title,
+                        string.Format(PmgResources.Properties.Resources.POP3ACCNT_MissingFileRef, PmgResources.Properties.Resources.LEFT_ORG_LIST, PmgResources.Properties.Resources.POP3ACCNT_MissingFile),
+                        PmgResources.Properties.Resources.POP3ACCNT_LeftCompanySelect_Title,
                         MessageBoxButtons.OK, MessageBoxIcon.Warning);
                     return false;
                 }
@@ -987,7 +987,7 @@ namespace Lannetra.Config
         {
             if (mfDirty)
             {
-                if (MessageBox.Show(this, LannetraResources.Properties.Resources.POP3ACCNT_WillBeUpdated, strCaption, MessageBoxButtons.OKCancel, MessageBoxIcon.Information, MessageBoxDefaultButton.Button2) == DialogResult.OK)
+                if (MessageBox.Show(this, PmgResources.Properties.Resources.POP3ACCNT_WillBeUpdated, strCaption, MessageBoxButtons.OKCancel, MessageBoxIcon.Information, MessageBoxDefaultButton.Button2) == DialogResult.OK)
                 {
                     if (UpdatePop3Account(false))
                     {
@@ -1015,7 +1015,7 @@ namespace Lannetra.Config
             // form open.
             if (PfrmMessageRouting != null)
             {
-                if (MessageBox.Show(this, string.Format(LannetraResources.Properties.Resources.POP3ACCNT_OpenTryMessageRouting, PfrmMessageRouting.Text), Text, MessageBoxButtons.OKCancel, MessageBoxIcon.Warning, MessageBoxDefaultButton.Button2) == DialogResult.Cancel)
+                if (MessageBox.Show(this, string.Format(PmgResources.Properties.Resources.POP3ACCNT_OpenTryMessageRouting, PfrmMessageRouting.Text), Text, MessageBoxButtons.OKCancel, MessageBoxIcon.Warning, MessageBoxDefaultButton.Button2) == DialogResult.Cancel)
                 {
                     e.Cancel = true;
                     return;
@@ -1028,7 +1028,7 @@ namespace Lannetra.Config
             if (mfDirty
                 && !mfSaveClicked
                 && (e.CloseReason == CloseReason.UserClosing)
-                && MTrySaveBeforeClose(Text, LannetraResources.Properties.Resources.POP3ACCNT_Update, e)
+                && MTrySaveBeforeClose(Text, PmgResources.Properties.Resources.POP3ACCNT_Update, e)
                 && !UpdatePop3Account(true))
             {
                 // cancel close operation 
@@ -1121,7 +1121,7 @@ namespace Lannetra.Config
         {
             uctlSizelimit.Enabled = chkSizeLimit.Checked;
             lbSizeLimitNotify.Enabled = chkSizeLimit.Checked;
-            chkNotifySender4SizeLimit.Enabled = chkSizeLimit.Checked && moLannetraConfig.PLicenseLannetra.P_AllowRules;
+            chkNotifySender4SizeLimit.Enabled = chkSizeLimit.Checked && moLannetraConfig.PLicensePmg.P_AllowRules;
             SetDirtyState(true);
         }
 
@@ -1138,11 +1138,11 @@ namespace Lannetra.Config
             // The account may already be queued for clearing. A second request is then not posted.
             if (oToDelete.IsInList(moPop3Account))
             {
-                MessageBox.Show(this, LannetraResources.Properties.Resources.POP3ACCNT_ClearMsgIDsNone, Text, MessageBoxButtons.OK, MessageBoxIcon.Information);
+                MessageBox.Show(this, PmgResources.Properties.Resources.POP3ACCNT_ClearMsgIDsNone, Text, MessageBoxButtons.OK, MessageBoxIcon.Information);
                 return;
             }
 
-            if (MessageBox.Show(this, LannetraResources.Properties.Resources.POP3ACCNT_ClearMsgIDsConfirm, Text, MessageBoxButtons.YesNo, MessageBoxIcon.Question, MessageBoxDefaultButton.Button2)
+            if (MessageBox.Show(this, PmgResources.Properties.Resources.POP3ACCNT_ClearMsgIDsConfirm, Text, MessageBoxButtons.YesNo, MessageBoxIcon.Question, MessageBoxDefaultButton.Button2)
                 == DialogResult.Yes)
             {
                 // A second instance is created with the last argument true before the account is
@@ -1703,8 +1703,8 @@ namespace Lannetra.Config
             this.uctlSslOption.Name = "uctlSslOption";
             this.uctlSslOption.PCurrentPort = 0;
             this.uctlSslOption.PfNotSelected = false;
-            this.uctlSslOption.PProtocol = TalneFen.oclConfig.oeMailProtocol.SMTP_SEND;
-            this.uctlSslOption.PSelectedOption = RenroLin.oclVBSmtpClient.SSLOption.SSL_None;
+            this.uctlSslOption.PProtocol = TalneFen.oclConfig.oeMailProtocol.POP3;
+            this.uctlSslOption.PSelectedOption = RenroLin.oclVBSmtpClient.SSLOption.NoSSL;
             this.uctlSslOption.SettingsChanged += new System.EventHandler(this.SetDirtySate_call);
             this.uctlSslOption.Change_Port += new System.EventHandler(this.uctlSslOption_Change_Port);
             // 

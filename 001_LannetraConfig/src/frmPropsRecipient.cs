@@ -8,7 +8,6 @@ using GenUtilC;
 using PmgResources.Properties;
 using System.Linq;
 using Lannetra.Config.Utility;
-using PmgIncoming;
 
 namespace Lannetra.Config
 {
@@ -43,10 +42,10 @@ namespace Lannetra.Config
             // the mode straight back to the UI config and sets up the address suggestions.
             switch (oPmgConfig.PUiConfig.PAutoCompleteModes.MGetFor(oclUIConfig.UIElement.SecondAddressField, oclAutoCompleteModes.AutocompleteMode.None))
             {
-                case oclAutoCompleteModes.AutocompleteMode.Directory:
+                case oclAutoCompleteModes.AutocompleteMode.DirectorySmtpAddresses:
                     radioSuggestExisting.Checked = true;
                     break;
-                case oclAutoCompleteModes.AutocompleteMode.Recipients:
+                case oclAutoCompleteModes.AutocompleteMode.ExistingSmtpAddresses:
                     this.radioSuggestOtherRecip.Checked = true;
                     break;
                 default:
@@ -371,7 +370,7 @@ namespace Lannetra.Config
 
             if (fSendUnroutableWas && !moRecipient.PSendUnroutable)
             {
-                frmPropsPop3Account.M_Check4UnroutableDest(this, SelectedPop3Account(), this.moPmgConfig.PRecipients, fMayDisable: false, fEnableEnvelopeKeyword: true);
+                frmPropsPop3Account.M_Check4UnroutableDest(this, SelectedPop3Account(), this.moPmgConfig.PRecipients, fInitital: false, fAlwaysDoIt: true);
             }
 
             DialogResult = DialogResult.OK ;
@@ -589,10 +588,10 @@ namespace Lannetra.Config
         {
             if (this.radioSuggestExisting.Checked)
             {
-                moPmgConfig.PUiConfig.PAutoCompleteModes.MSetFor(oclUIConfig.UIElement.SecondAddressField, oclAutoCompleteModes.AutocompleteMode.Directory);
+                moPmgConfig.PUiConfig.PAutoCompleteModes.MSetFor(oclUIConfig.UIElement.SecondAddressField, oclAutoCompleteModes.AutocompleteMode.DirectorySmtpAddresses);
                 // Falls back to "no suggestions" when the directory cannot provide addresses.
                 // Checking that button also stores None in the UI config.
-                if (!TextboxSetDirectoryAutoComplete(this.moPmgConfig.PInternalMailServer, this.txtSmtpAddress, fPromptIfNotAvail: false))
+                if (!TextboxSetDirectoryAutoComplete(this.moPmgConfig.PInternalMailServer, this.txtSmtpAddress, fAlwaysRefresh: false))
                 {
                     radioSuggestNothing.Checked = true;
                 }
@@ -603,7 +602,7 @@ namespace Lannetra.Config
         {
             if (radioSuggestOtherRecip.Checked)
             {
-                moPmgConfig.PUiConfig.PAutoCompleteModes.MSetFor(oclUIConfig.UIElement.SecondAddressField, oclAutoCompleteModes.AutocompleteMode.Recipients);
+                moPmgConfig.PUiConfig.PAutoCompleteModes.MSetFor(oclUIConfig.UIElement.SecondAddressField, oclAutoCompleteModes.AutocompleteMode.ExistingSmtpAddresses);
                 // Suggestions are the addresses of all configured recipients, including the one
                 // being edited.
                 var oSrc = new AutoCompleteStringCollection();

@@ -203,7 +203,7 @@ namespace Lannetra.Config
                     case oclRule.HeaderSearch.Exact:
                         this.radioHeaderMachExact.Checked = true;
                         break;
-                    case oclRule.HeaderSearch.MatchWithWildcards:
+                    case oclRule.HeaderSearch.Wildcard:
                         this.radioHeaderMatchWCard.Checked = true;
                         break;
                     // default: none checked
@@ -696,11 +696,11 @@ namespace Lannetra.Config
             moRule.PstrHeaderName = this.txtHeaderName.Text;
             moRule.PstrHeaderValue1 = this.txtHeaderValue.Text;
             // The header type is always written as BodyPart; the dialog offers no choice for it.
-            moRule.PHeaderType = oclRule.HeaderType.BodyPart; //imss provides fixed setting
+            moRule.PHeaderType = oclRule.HeaderType.vbstring; //imss provides fixed setting
             // Any state other than "exact", including no header at all, is stored as wildcard
             // matching. CheckSmtpHeaderOptions requires a match type only when a header name is
             // given.
-            moRule.PHeaderSearch = this.radioHeaderMachExact.Checked ? oclRule.HeaderSearch.Exact : oclRule.HeaderSearch.MatchWithWildcards;
+            moRule.PHeaderSearch = this.radioHeaderMachExact.Checked ? oclRule.HeaderSearch.Exact : oclRule.HeaderSearch.Wildcard;
 
             //Properties, What to do
             moRule.PfSendBounceMsg = this.chkNotifySender.Checked;
@@ -896,7 +896,7 @@ namespace Lannetra.Config
             // Open text body interface
             if (String.IsNullOrEmpty(mstrBounceMsgSubjectPrefix) && String.IsNullOrEmpty(mstrBounceMsgText))
             {
-                oclTemplate tpl = new oclTemplate(moConfig, oclTemplate.TemplateType.BounceMessage);
+                oclTemplate tpl = new oclTemplate(moConfig, oclTemplate.TemplateType.Intercepted);
                 mstrBounceMsgSubjectPrefix = tpl.PSubjectPrefix;
                 mstrBounceMsgText = tpl.PText;
             }

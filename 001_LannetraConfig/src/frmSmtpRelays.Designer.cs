@@ -272,8 +272,8 @@ namespace Lannetra.Config {
             this.uctlSSL.Name = "uctlSSL";
             this.uctlSSL.PCurrentPort = 0;
             this.uctlSSL.PfNotSelected = false;
-            this.uctlSSL.PProtocol = TalneFen.oclConfig.oeMailProtocol.IMAP;
-            this.uctlSSL.PSelectedOption = RenroLin.oclVBSmtpClient.SSLOption.None;
+            this.uctlSSL.PProtocol = TalneFen.oclConfig.oeMailProtocol.SMTP;
+            this.uctlSSL.PSelectedOption = RenroLin.oclVBSmtpClient.SSLOption.NoSSL;
             this.helpProvider.SetShowHelp(this.uctlSSL, ((bool)(resources.GetObject("uctlSSL.ShowHelp"))));
             this.uctlSSL.SettingsChanged += new System.EventHandler(this.SetDirtySate_call);
             this.uctlSSL.Change_Port += new System.EventHandler(this.uctlSSL_Change_Port);

@@ -31,20 +31,20 @@ namespace Lannetra.Config
             moOptions = oOptions;
             moRecipients = oRecipients;
             mstrEHLO = strEHLO;
-            chkLogin.Text = LannetraResources.Properties.Resources.GEN_RequiresLogin;
-            cmdAdd.Text = LannetraResources.Properties.Resources.GEN_New_M;
-            cmdClose.Text = LannetraResources.Properties.Resources.GEN_Close;
-            cmdDelete.Text = LannetraResources.Properties.Resources.GEN_Delete;
-            cmdTryConnection.Text = LannetraResources.Properties.Resources.GEN_TryConnection;
-            cmdUpdate.Text = LannetraResources.Properties.Resources.GEN_Save;
-            COL_DoLogin.HeaderText = LannetraResources.Properties.Resources.GEN_RequiresLogin;
-            COL_UserName.HeaderText = LannetraResources.Properties.Resources.GEN_Username;
-            lbUsername.Text = LannetraResources.Properties.Resources.GEN_Username;
-            lbPassword.Text = LannetraResources.Properties.Resources.GEN_Password;
-            oclUtilB.SetCueText(txtUsername, LannetraResources.Properties.Resources.GEN_Username);
-            oclUtilB.SetCueText(uctlPassword.txtPassword, LannetraResources.Properties.Resources.GEN_Password);
-            chkUseSendersCreds.Text = LannetraResources.Properties.Resources.GEN_UseSendersCreds;
-            cmdCheckCredsAvail.Text = LannetraResources.Properties.Resources.GEN_CheckLoginCredsAvail;
+            chkLogin.Text = PmgResources.Properties.Resources.GEN_RequiresLogin;
+            cmdAdd.Text = PmgResources.Properties.Resources.GEN_New_M;
+            cmdClose.Text = PmgResources.Properties.Resources.GEN_Close;
+            cmdDelete.Text = PmgResources.Properties.Resources.GEN_Delete;
+            cmdTryConnection.Text = PmgResources.Properties.Resources.GEN_TryConnection;
+            cmdUpdate.Text = PmgResources.Properties.Resources.GEN_Save;
+            COL_DoLogin.HeaderText = PmgResources.Properties.Resources.GEN_RequiresLogin;
+            COL_UserName.HeaderText = PmgResources.Properties.Resources.GEN_Username;
+            lbUsername.Text = PmgResources.Properties.Resources.GEN_Username;
+            lbPassword.Text = PmgResources.Properties.Resources.GEN_Password;
+            oclUtilB.SetCueText(txtUsername, PmgResources.Properties.Resources.GEN_Username);
+            oclUtilB.SetCueText(uctlPassword.txtPassword, PmgResources.Properties.Resources.GEN_Password);
+            chkUseSendersCreds.Text = PmgResources.Properties.Resources.GEN_UseSendersCreds;
+            cmdCheckCredsAvail.Text = PmgResources.Properties.Resources.GEN_CheckLoginCredsAvail;
             // The port box accepts digits only.
             oclUtilC.TextboxRestrictToNumbers(txtPort.Handle);
             dgridSmtpRelays.AutoGenerateColumns = false;
@@ -124,7 +124,7 @@ namespace Lannetra.Config
                 chkUseSendersCreds.Checked = false;
                 txtUsername.Text = string.Empty;
                 uctlPassword.txtPassword.Text = string.Empty;
-                uctlSSL.PSelectedOption = RenroLin.oclVBSmtpClient.SSLOption.None;
+                uctlSSL.PSelectedOption = RenroLin.oclVBSmtpClient.SSLOption.NoSSL;
                 uctlSSL.PCurrentPort = 25;
             }
             else
@@ -134,8 +134,8 @@ namespace Lannetra.Config
                 txtPort.Text = oSmtpRelay.P_Port.ToString();
                 // dlNone means no login, dlUserAndPassword means the sender's own credentials, and
                 // any other value means the fixed account.
-                chkLogin.Checked = oSmtpRelay.P_DoLogin != oclSmtpRelay.DoLogin.dlNone;
-                chkUseSendersCreds.Checked = oSmtpRelay.P_DoLogin == oclSmtpRelay.DoLogin.dlUserAndPassword;
+                chkLogin.Checked = oSmtpRelay.P_DoLogin != oclSmtpRelay.DoLogin.No;
+                chkUseSendersCreds.Checked = oSmtpRelay.P_DoLogin == oclSmtpRelay.DoLogin.WithSendersCreds;
                 txtUsername.Text = oSmtpRelay.P_Login;
                 uctlPassword.txtPassword.Text = oSmtpRelay.P_Pwd;
                 uctlSSL.PSelectedOption = oSmtpRelay.P_enumSslOption;
@@ -151,12 +151,12 @@ namespace Lannetra.Config
             {
                 if (string.IsNullOrEmpty(txtUsername.Text))
                 {
-                    MessageBox.Show(LannetraResources.Properties.Resources.SMTPRELAY_NeedUsername, Text, MessageBoxButtons.OK, MessageBoxIcon.Exclamation);
+                    MessageBox.Show(PmgResources.Properties.Resources.SMTPRELAY_NeedUsername, Text, MessageBoxButtons.OK, MessageBoxIcon.Exclamation);
                     return false;
                 }
                 else if (string.IsNullOrEmpty(uctlPassword.txtPassword.Text))
                 {
-                    MessageBox.Show(LannetraResources.Properties.Resources.SMTPRELAY_NeedPassword, Text, MessageBoxButtons.OK, MessageBoxIcon.Exclamation);
+                    MessageBox.Show(PmgResources.Properties.Resources.SMTPRELAY_NeedPassword, Text, MessageBoxButtons.OK, MessageBoxIcon.Exclamation);
                     return false;
                 }
             }
@@ -173,17 +173,17 @@ namespace Lannetra.Config
             uctlPassword.txtPassword.Text = uctlPassword.txtPassword.Text.Trim();
             if (string.IsNullOrEmpty(txtDomain.Text))
             {
-                MessageBox.Show(LannetraResources.Properties.Resources.SMTPRELAY_NeedDomain, Text, MessageBoxButtons.OK, MessageBoxIcon.Exclamation);
+                MessageBox.Show(PmgResources.Properties.Resources.SMTPRELAY_NeedDomain, Text, MessageBoxButtons.OK, MessageBoxIcon.Exclamation);
                 return false;
             }
             else if (string.IsNullOrEmpty(txtServer.Text))
             {
-                MessageBox.Show(LannetraResources.Properties.Resources.SMTPRELAY_NeedServer, Text, MessageBoxButtons.OK, MessageBoxIcon.Exclamation);
+                MessageBox.Show(PmgResources.Properties.Resources.SMTPRELAY_NeedServer, Text, MessageBoxButtons.OK, MessageBoxIcon.Exclamation);
                 return false;
             }
             else if (oclUtilC.ZeroForInvalid(txtPort.Text) == 0)
             {
-                MessageBox.Show(LannetraResources.Properties.Resources.SMTPRELAY_NeedSmtpPort, Text, MessageBoxButtons.OK, MessageBoxIcon.Exclamation);
+                MessageBox.Show(PmgResources.Properties.Resources.SMTPRELAY_NeedSmtpPort, Text, MessageBoxButtons.OK, MessageBoxIcon.Exclamation);
                 return false;
             }
             else if (!ValidateAuthOptions())
@@ -198,7 +198,7 @@ namespace Lannetra.Config
                 if (oSmtpRelay != moCurrSmtpRelay && 
                     string.Equals(oSmtpRelay.P_Domain, txtDomain.Text, System.StringComparison.InvariantCultureIgnoreCase))
                 {
-                    MessageBox.Show(string.Format(LannetraResources.Properties.Resources.SMTPRELAY_Domain2x, oSmtpRelay.P_Domain), 
+                    MessageBox.Show(string.Format(PmgResources.Properties.Resources.SMTPRELAY_Domain2x, oSmtpRelay.P_Domain), 
                         Text, MessageBoxButtons.OK, MessageBoxIcon.Exclamation);
                     return false;
                 }
@@ -293,11 +293,11 @@ namespace Lannetra.Config
                 {
                     if (chkUseSendersCreds.Checked)
                     {
-                        moCurrSmtpRelay.P_DoLogin = oclSmtpRelay.DoLogin.dlUserAndPassword; // update flag for sender's user and password credentials
+                        moCurrSmtpRelay.P_DoLogin = oclSmtpRelay.DoLogin.WithSendersCreds; // update flag for sender's user and password credentials
                     }
-                    else moCurrSmtpRelay.P_DoLogin = oclSmtpRelay.DoLogin.dlUseSpecificUserAndPassword;
+                    else moCurrSmtpRelay.P_DoLogin = oclSmtpRelay.DoLogin.Single;
                 }
-                else moCurrSmtpRelay.P_DoLogin = oclSmtpRelay.DoLogin.dlNone;
+                else moCurrSmtpRelay.P_DoLogin = oclSmtpRelay.DoLogin.No;
                 // Username and password are stored whatever the login mode.
                 moCurrSmtpRelay.P_Login = txtUsername.Text;
                 moCurrSmtpRelay.P_Pwd = uctlPassword.txtPassword.Text;
@@ -363,7 +363,7 @@ namespace Lannetra.Config
             {
                 if (mfDirty)
                 {
-                    switch (MessageBox.Show(LannetraResources.Properties.Resources.SMTPRELAY_UpdateBeforeClose, Text, MessageBoxButtons.YesNoCancel, 
+                    switch (MessageBox.Show(PmgResources.Properties.Resources.SMTPRELAY_UpdateBeforeClose, Text, MessageBoxButtons.YesNoCancel, 
                            MessageBoxIcon.Question, MessageBoxDefaultButton.Button3))
                     {
                         case DialogResult.Cancel:
@@ -399,7 +399,7 @@ namespace Lannetra.Config
 
         private void cmdDelete_Click(object sender, EventArgs e)
         {
-            if (MessageBox.Show(string.Format(LannetraResources.Properties.Resources.SMTPRELAY_DeleteConfirm, moCurrSmtpRelay.P_Domain), Text, MessageBoxButtons.YesNo,
+            if (MessageBox.Show(string.Format(PmgResources.Properties.Resources.SMTPRELAY_DeleteConfirm, moCurrSmtpRelay.P_Domain), Text, MessageBoxButtons.YesNo,
                 MessageBoxIcon.Question, MessageBoxDefaultButton.Button2) == DialogResult.Yes)
             {
                 // Removes the bound object of the selected row, which is the relay shown in the

@@ -28,7 +28,7 @@ namespace Lannetra.Config
             Lannetra.Templates.oclTemplateSwitchLanguage.AddItemsToCombobox(this.cmbDisplayLanguage);
             // Inserted at index 0 after the real languages, so "(Automatic)" is always the first
             // entry in the list.
-            this.cmbDisplayLanguage.Items.Insert(0, new Lannetra.Templates.oclTemplateSwitchLanguage(oclConfig.oeLangID.Automatic, "(Automatic)"));
+            this.cmbDisplayLanguage.Items.Insert(0, new Lannetra.Templates.oclTemplateSwitchLanguage(oclConfig.oeLangID.Default, "(Automatic)"));
 
             // When the config folder came from the command line, the title also names the remote
             // machine the licence belongs to.

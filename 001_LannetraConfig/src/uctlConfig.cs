@@ -135,8 +135,8 @@ namespace Lannetra.Config
             // A port of 0 means none is set, so the check compares against the default ESMTP port
             // instead; otherwise an unset port could never clash.
             if (intInternalMailServerPort == 0) {
-                intInternalMailServerPort = oclConfig.DefaultPort(oclVBSmtpClient.SSLOption.Implicit, 
-                    oclConfig.oeMailProtocol.EsmtpNoSSL);
+                intInternalMailServerPort = oclConfig.DefaultPort(oclVBSmtpClient.SSLOption.SSLImplicit, 
+                    oclConfig.oeMailProtocol.SMTP);
             }
 
             // A clash matters only when the mail server is on this machine, the gateway handles
@@ -154,15 +154,15 @@ namespace Lannetra.Config
                 switch (oInternalMailServer.P_ServerType)
                 {
                     case oclInternalMailServer.SmtpServerType.DeliverMail:
-                    case oclInternalMailServer.SmtpServerType.Domino:
-                    case oclInternalMailServer.SmtpServerType.Exchange:
+                    case oclInternalMailServer.SmtpServerType.DominoR5:
+                    case oclInternalMailServer.SmtpServerType.Exch2k13:
                     case oclInternalMailServer.SmtpServerType.SbsServer:
                     case oclInternalMailServer.SmtpServerType.PmgServer:
                         oMailServerDescription = new oclInternalMailServer.CMailServerType(oInternalMailServer.P_ServerType);
                         strServerTypeHint = string.Format(Resources.UCTLCONFIG_PortProblemExchDom, oMailServerDescription.PName);
                         break;
                     default:
-                        oMailServerDescription = new oclInternalMailServer.CMailServerType(oclInternalMailServer.SmtpServerType.Unknown);
+                        oMailServerDescription = new oclInternalMailServer.CMailServerType(oclInternalMailServer.SmtpServerType.OTHER);
                         strServerTypeHint = string.Format(Resources.UCTLCONFIG_PortProblemOther, oMailServerDescription.PName);
                         break;
                 }

@@ -18,7 +18,7 @@ namespace Lannetra.Config
    {
       private oclInternalMailServer moInternalMailServer;
       private oclOutgoing moOutgoing;
-      private oclLicenseLannetra moLicenseLannetra;
+      private oclLicensePmg moLicenseLannetra;
       private bool mfConfigFolderFromCommandLine;
 
       private bool mfDirty;
@@ -51,7 +51,7 @@ namespace Lannetra.Config
       private System.Windows.Forms.TextBox txtDirectoryIp;
       #endregion
 
-      public uctlIntMailSrv(oclInternalMailServer oInternalMailServer, oclLannetraConfig oLannetraConfig)
+      public uctlIntMailSrv(oclInternalMailServer oInternalMailServer, oclPmgConfig oLannetraConfig)
       {
          // This call is required by the Windows.Forms Designer.
          InitializeComponent();
@@ -59,7 +59,7 @@ namespace Lannetra.Config
          this.moInternalMailServer = oInternalMailServer;
          this.moOutgoing = oLannetraConfig.POutgoing;
 
-         moLicenseLannetra = oLannetraConfig.PLicenseLannetra;
+         moLicenseLannetra = oLannetraConfig.PLicensePmg;
          mfConfigFolderFromCommandLine = oLannetraConfig.PConfig.PConfigFolderFromCommandLine;
 
          oclUtilC.TextboxRestrictToNumbers(this.txtSendIncomingToPortSpec.Handle);
@@ -74,9 +74,9 @@ namespace Lannetra.Config
 
          lbDirectoryIp.Tag = lbDirectoryIp.Text;
 
-         lbUsername.Text = LannetraResources.Properties.Resources.GEN_Username;
-         lbPassword.Text = LannetraResources.Properties.Resources.GEN_Password;
-         cmdTryConnection.Text = LannetraResources.Properties.Resources.GEN_TryConnection;
+         lbUsername.Text = PmgResources.Properties.Resources.GEN_Username;
+         lbPassword.Text = PmgResources.Properties.Resources.GEN_Password;
+         cmdTryConnection.Text = PmgResources.Properties.Resources.GEN_TryConnection;
       }
 
       // -----------------------------------------------------------------
@@ -126,7 +126,7 @@ namespace Lannetra.Config
          }
          else
          {
-            uctlSSL.PSelectedOption = oclVBSmtpClient.SSLOption.LannetraSSL_Never;
+            uctlSSL.PSelectedOption = oclVBSmtpClient.SSLOption.NoSSL;
             uctlSSL.Enabled = false;
          }
          // The SSL control gets the effective port, so its option and port stay in step.
@@ -197,19 +197,19 @@ namespace Lannetra.Config
 
          if (pSelectedMailserverType == null)
          {
-            fStayInForm = DiagResultCancel(LannetraResources.Properties.Resources.YMS_SelectServerType, cmbServerType);
+            fStayInForm = DiagResultCancel(PmgResources.Properties.Resources.YMS_SelectServerType, cmbServerType);
             return false;
          }
 
          if (string.IsNullOrEmpty(CurrentSendto()))
          {
-            fStayInForm = DiagResultCancel(LannetraResources.Properties.Resources.YMS_NeedServerName, txtSendIncomingTo);
+            fStayInForm = DiagResultCancel(PmgResources.Properties.Resources.YMS_NeedServerName, txtSendIncomingTo);
             return false;
          }
 
          if (CurrentSendToPort() <= 0)
          {
-            fStayInForm = DiagResultCancel(LannetraResources.Properties.Resources.YMS_NeedServerPort, txtSendIncomingToPortSpec);
+            fStayInForm = DiagResultCancel(PmgResources.Properties.Resources.YMS_NeedServerPort, txtSendIncomingToPortSpec);
             return false;
          }
 
@@ -227,14 +227,14 @@ namespace Lannetra.Config
          {
             if (string.IsNullOrEmpty(txtDirectoryIp.Text))
             {
-               fStayInForm = DiagResultCancel(LannetraResources.Properties.Resources.YMS_InvalidLdapName, txtDirectoryIp);
+               fStayInForm = DiagResultCancel(PmgResources.Properties.Resources.YMS_InvalidLdapName, txtDirectoryIp);
                return false;
             }
 
 
             if (CurrentLdapPort() <= 0)
             {
-               fStayInForm = DiagResultCancel(LannetraResources.Properties.Resources.YMS_InvalidLdapPort, txtDirectoryPort);
+               fStayInForm = DiagResultCancel(PmgResources.Properties.Resources.YMS_InvalidLdapPort, txtDirectoryPort);
                return false;
             }
          }
@@ -247,7 +247,7 @@ namespace Lannetra.Config
       // -----------------------------------------------------------------
       private bool DiagResultCancel(string strDialogText, Control ctrl)
       {
-         var eAnswer = MessageBox.Show(this.FindForm(), strDialogText, LannetraResources.Properties.Resources.YMS_DialogTitle, MessageBoxButtons.OKCancel, MessageBoxIcon.Exclamation, MessageBoxDefaultButton.Button1);
+         var eAnswer = MessageBox.Show(this.FindForm(), strDialogText, PmgResources.Properties.Resources.YMS_DialogTitle, MessageBoxButtons.OKCancel, MessageBoxIcon.Exclamation, MessageBoxDefaultButton.Button1);
 
          if (eAnswer == DialogResult.OK)
          {
@@ -300,16 +300,16 @@ namespace Lannetra.Config
          // fall back to the general topic.
          switch (servType)
          {
-            case oclInternalMailServer.SmtpServerType.XfMailserverType_MsExchange5x:
-            case oclInternalMailServer.SmtpServerType.XfMailserverType_MsExchange2000:
+            case oclInternalMailServer.SmtpServerType.Exch55:
+            case oclInternalMailServer.SmtpServerType.Exch2k:
                return 725;
 
-            case oclInternalMailServer.SmtpServerType.XfMailserverType_Domino:
+            case oclInternalMailServer.SmtpServerType.DominoR5:
                return 733;
 
-            case oclInternalMailServer.SmtpServerType.XfMailserverType_MsExchange2010:
-            case oclInternalMailServer.SmtpServerType.XfMailserverType_MsExchange2013:
-            case oclInternalMailServer.SmtpServerType.XfMailserverType_MsExchange2016:
+            case oclInternalMailServer.SmtpServerType.Exch2k10:
+            case oclInternalMailServer.SmtpServerType.Exch2k13:
+            case oclInternalMailServer.SmtpServerType.Exch2k13:
                return 800;
 
             default:
@@ -328,7 +328,7 @@ namespace Lannetra.Config
          {
             if (string.IsNullOrEmpty(txtSmtpUser.Text) || string.IsNullOrEmpty(uctlSmtpPwd.txtPassword.Text))
             {
-               MessageBox.Show(this, LannetraResources.Properties.Resources.YMS_InvalidLoginPwd, LannetraResources.Properties.Resources.YMS_DialogTitle, MessageBoxButtons.OK, MessageBoxIcon.Exclamation);
+               MessageBox.Show(this, PmgResources.Properties.Resources.YMS_InvalidLoginPwd, PmgResources.Properties.Resources.YMS_DialogTitle, MessageBoxButtons.OK, MessageBoxIcon.Exclamation);
                return false;
             }
             return true;
@@ -372,7 +372,7 @@ namespace Lannetra.Config
                   cmdDirecoryCheck.Enabled = true;
                }
 
-               lbDirectoryIp.Text = string.Format(LannetraResources.Properties.Resources.YMS_ADDomainName, lADDomain);
+               lbDirectoryIp.Text = string.Format(PmgResources.Properties.Resources.YMS_ADDomainName, lADDomain);
                // AD lookup uses the current domain, so the host and port fields are hidden.
                txtDirectoryIp.Visible = false;
                lbDirectoryPort.Visible = false;
@@ -402,10 +402,10 @@ namespace Lannetra.Config
       private void chkIsLocal_CheckedChanged(object sender, EventArgs e)
       {
          // With no type selected, the non-Domino behaviour applies.
-         var eServerType = (pSelectedMailserverType == null) ? oclInternalMailServer.SmtpServerType.XfMailserverType_MsExchange2016 :
+         var eServerType = (pSelectedMailserverType == null) ? oclInternalMailServer.SmtpServerType.Exch2k13 :
                                                pSelectedMailserverType.PType;
 
-         if (eServerType == oclInternalMailServer.SmtpServerType.XfMailserverType_Domino)
+         if (eServerType == oclInternalMailServer.SmtpServerType.DominoR5)
          {
             // Domino: user can't set a local IP (may reassess once we can store multiple send-to addresses)
             txtSendIncomingTo.Enabled = true;
@@ -492,13 +492,13 @@ namespace Lannetra.Config
       {
          if (string.IsNullOrEmpty(CurrentSendto()))
          {
-            DiagResultCancel(LannetraResources.Properties.Resources.YMS_NeedServerName, txtSendIncomingTo);
+            DiagResultCancel(PmgResources.Properties.Resources.YMS_NeedServerName, txtSendIncomingTo);
             return;
          }
 
          if (CurrentSendToPort() <= 0)
          {
-            DiagResultCancel(LannetraResources.Properties.Resources.YMS_NeedServerPort, txtSendIncomingToPortSpec);
+            DiagResultCancel(PmgResources.Properties.Resources.YMS_NeedServerPort, txtSendIncomingToPortSpec);
             return;
          }
 
@@ -570,7 +570,7 @@ namespace Lannetra.Config
                (string.IsNullOrEmpty(sMessage) ? MessageBoxIcon.Information : MessageBoxIcon.Warning) :
                (string.IsNullOrEmpty(sMessage) ? MessageBoxIcon.Warning : MessageBoxIcon.Stop);
 
-            MessageBox.Show(this.FindForm(), string.Format(LannetraResources.Properties.Resources.YMS_SmtpAddressesRetrieved, lNumAddresses) + sMessage, LannetraResources.Properties.Resources.YMS_DialogTitle, MessageBoxButtons.OK, icon);
+            MessageBox.Show(this.FindForm(), string.Format(PmgResources.Properties.Resources.YMS_SmtpAddressesRetrieved, lNumAddresses) + sMessage, PmgResources.Properties.Resources.YMS_DialogTitle, MessageBoxButtons.OK, icon);
          }
       }
 
@@ -764,8 +764,8 @@ namespace Lannetra.Config
          this.uctlSSL.Name = "uctlSSL";
          this.uctlSSL.PCurrentPort = 0;
          this.uctlSSL.PfNotSelected = false;
-         this.uctlSSL.PProtocol = TalneFen.oclConfig.oeMailProtocol.emget_SMTP;
-         this.uctlSSL.PSelectedOption = RenroLin.oclVBSmtpClient.SSLOption.LannetraSSL_Never;
+         this.uctlSSL.PProtocol = TalneFen.oclConfig.oeMailProtocol.SMTP;
+         this.uctlSSL.PSelectedOption = RenroLin.oclVBSmtpClient.SSLOption.NoSSL;
          this.uctlSSL.SettingsChanged += new System.EventHandler(this.uctlSSL_SettingsChanged);
          this.uctlSSL.Change_Port += new System.EventHandler(this.uctlSSL_Change_Port);
          // 

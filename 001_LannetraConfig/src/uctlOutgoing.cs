@@ -7,13 +7,12 @@ using System.Windows.Forms;
 using GenUtilB;
 using GenUtilC;
 using TalneFen;
-using LannetraIncoming;
 using RenroLin;
 using Lannetra.Config.Controls;
 using Lannetra.Config.Utility;
-using LannetraResources.Properties;
+using PmgResources.Properties;
 using Lannetra.Templates;
-using Resources = LannetraResources.Properties.Resources;
+using Resources = PmgResources.Properties.Resources;
 
 #endregion
 
@@ -26,7 +25,7 @@ namespace Lannetra.Config
         private oclOptions moOptions;
         private oclConfig moConfig;
 
-        private oclLicenseLannetra moLicenseLannetra;
+        private oclLicensePmg moLicenseLannetra;
         private oclRecipients moRecipients;
 
         private bool mfDirty;
@@ -123,7 +122,7 @@ namespace Lannetra.Config
         private Label lbSmtpSendTasks;
         private NumericUpDown numericSmtpSendTasks;
 
-        public uctlOutgoing(oclLannetraConfig oLannetraConfig)
+        public uctlOutgoing(oclPmgConfig oLannetraConfig)
         {
             InitializeComponent();
 
@@ -132,19 +131,19 @@ namespace Lannetra.Config
             moOptions = oLannetraConfig.POptions;
             moConfig = oLannetraConfig.PConfig;
             moInternalMailServer = oLannetraConfig.PInternalMailServer;
-            moLicenseLannetra = oLannetraConfig.PLicenseLannetra;
+            moLicenseLannetra = oLannetraConfig.PLicensePmg;
             moRecipients = oLannetraConfig.PRecipients;
 
             // Port boxes accept digits only.
             oclUtilC.TextboxRestrictToNumbers(txtListenOnPort.Handle);
             oclUtilC.TextboxRestrictToNumbers(txtIspSmtpPort.Handle);
 
-            uctlUseSslTls.PProtocol = oclConfig.oeMailProtocol.Smtp;
+            uctlUseSslTls.PProtocol = oclConfig.oeMailProtocol.SMTP;
             numericSmtpSendTasks.Maximum = 12;
 
             // The not-allowed notice is moved onto the connection tab and brought to the front so
             // that it covers that page.
-            if (!oLannetraConfig.PLicenseLannetra.P_AllowOutgoing) 
+            if (!oLannetraConfig.PLicensePmg.P_AllowOutgoing) 
             {
                 lbNotAllowed.Parent = tabPageConnection;
                 lbNotAllowed.BringToFront ();
@@ -202,11 +201,11 @@ namespace Lannetra.Config
                 }
                 if (radioOutQBySize.Checked)
                 {
-                    return oclOutgoing.SortOutgoingOption.ShortestMessageFirst;
+                    return oclOutgoing.SortOutgoingOption.BySize;
                 }
                 if (radioOutQByPriority.Checked)
                 {
-                    return oclOutgoing.SortOutgoingOption.ByPriority;
+                    return oclOutgoing.SortOutgoingOption.ByPriorityKeepOrder;
                 }
                 if (radioOutQByPriorityThenSize.Checked)
                 {
@@ -223,10 +222,10 @@ namespace Lannetra.Config
                     case oclOutgoing.SortOutgoingOption.KeepOrder:
                         radioOutQKeepOrder.Checked = true;
                         break;
-                    case oclOutgoing.SortOutgoingOption.ShortestMessageFirst:
+                    case oclOutgoing.SortOutgoingOption.BySize:
                         radioOutQBySize.Checked = true;
                         break;
-                    case oclOutgoing.SortOutgoingOption.ByPriority:
+                    case oclOutgoing.SortOutgoingOption.ByPriorityKeepOrder:
                         radioOutQByPriority.Checked = true;
                         break;
                     case oclOutgoing.SortOutgoingOption.ByPriorityThenSize:
@@ -286,11 +285,11 @@ namespace Lannetra.Config
                 uctlUseSslTls.PSelectedOption = moOutgoing.P_enuUseSSL;
                 // The checkbox reflects the stored option with the certificate-validation part
                 // stripped off.
-                chkUseTlsWhenSupported.Checked = (oclConfig.SslOptionWithoutCertifValidation(moOutgoing.P_enuUseSSL) == oclVBSmtpClient.SSLOption.ExplicitWithCertValidationOnSelfcertIfSupported);
+                chkUseTlsWhenSupported.Checked = (oclConfig.SslOptionWithoutCertifValidation(moOutgoing.P_enuUseSSL) == oclVBSmtpClient.SSLOption.SSLExplicit);
             }
             else
             {
-                uctlUseSslTls.PSelectedOption = oclVBSmtpClient.SSLOption.NoEncryption;
+                uctlUseSslTls.PSelectedOption = oclVBSmtpClient.SSLOption.NoSSL;
                 chkUseTlsWhenSupported.Checked = false;
             }
 
@@ -367,11 +366,11 @@ namespace Lannetra.Config
             }
 
             chkDisclaimer.Checked = moOutgoing.P_fAddDisclaimer;
-            var ocltemp = new oclTemplate(moConfig, oclTemplate.TemplateType.DisclaimerTxt);
-            uctldragEditDisclaimerPlain.PstrPathToFileToEdit = ocltemp.PFileName(oclConfig.oeLangID.allMails);
+            var ocltemp = new oclTemplate(moConfig, oclTemplate.TemplateType.DisclaimerText);
+            uctldragEditDisclaimerPlain.PstrPathToFileToEdit = ocltemp.PFileName(oclConfig.oeLangID.UseTemplate);
 
             ocltemp = new oclTemplate(moConfig, oclTemplate.TemplateType.DisclaimerHtml);
-            uctldragEditDisclaimerHtml.PstrPathToFileToEdit = ocltemp.PFileName(oclConfig.oeLangID.allMails);
+            uctldragEditDisclaimerHtml.PstrPathToFileToEdit = ocltemp.PFileName(oclConfig.oeLangID.UseTemplate);
 
             FillTemplatesList();
 
@@ -451,14 +450,14 @@ namespace Lannetra.Config
         {
             cmbTemplateToEdit.Items.Clear();
             cmbTemplateToEdit.DisplayMember = "PDisplayName";
-            FillTemplatesListAdd(oclTemplate.TemplateType.OutGoingFwdSuccessful, Resources.TEMPLATE_OG_SentSuccessful);
-            FillTemplatesListAdd (oclTemplate.TemplateType.OutGoingFwdSomeSuccessful, Resources.TEMPLATE_OG_SentSuccUnsucc);
-            FillTemplatesListAdd(oclTemplate.TemplateType.OutGoingFwdAllUnsuccessful, Resources.TEMPLATE_OG_SentUnsuccessful);
-            FillTemplatesListAdd(oclTemplate.TemplateType.OutGoingBlockedSmtpError, Resources.TEMPLATE_OG_NotSentSmtpError);
-            FillTemplatesListAdd(oclTemplate.TemplateType.OutGoingBlockedGeneric, Resources.TEMPLATE_OG_NotSentGeneric);
-            FillTemplatesListAdd(oclTemplate.TemplateType.OutgoingBlockedTooBig, Resources.TEMPLATE_OG_NotSentTooBig);
-            FillTemplatesListAdd (oclTemplate.TemplateType.OutgoingBlockedDeleted, Resources.TEMPLATE_OG_DeletedByAdmin);
-            FillTemplatesListAdd (oclTemplate.TemplateType.OutGoingNotSentYetSubmissionConfirmation, Resources.TEMPLATE_OG_StillQueued);
+            FillTemplatesListAdd(oclTemplate.TemplateType.SentSuccessful, Resources.TEMPLATE_OG_SentSuccessful);
+            FillTemplatesListAdd (oclTemplate.TemplateType.SentSuccUnsucc, Resources.TEMPLATE_OG_SentSuccUnsucc);
+            FillTemplatesListAdd(oclTemplate.TemplateType.SentUnsuccessful, Resources.TEMPLATE_OG_SentUnsuccessful);
+            FillTemplatesListAdd(oclTemplate.TemplateType.NotSentSmtpError, Resources.TEMPLATE_OG_NotSentSmtpError);
+            FillTemplatesListAdd(oclTemplate.TemplateType.NotSentGeneric, Resources.TEMPLATE_OG_NotSentGeneric);
+            FillTemplatesListAdd(oclTemplate.TemplateType.NotSentTooBig, Resources.TEMPLATE_OG_NotSentTooBig);
+            FillTemplatesListAdd (oclTemplate.TemplateType.DeletedByAdmin, Resources.TEMPLATE_OG_DeletedByAdmin);
+            FillTemplatesListAdd (oclTemplate.TemplateType.StillQueued, Resources.TEMPLATE_OG_StillQueued);
         }
         #endregion
 
@@ -643,8 +642,8 @@ namespace Lannetra.Config
                 // Direct sending stores only "TLS if supported, with validation on self-signed
                 // certificates" or no encryption.
                 moOutgoing.P_enuUseSSL = chkUseTlsWhenSupported.Checked
-                                            ? oclVBSmtpClient.SSLOption.ExplicitWithCertValidationOnSelfcertIfSupported
-                                            : oclVBSmtpClient.SSLOption.NoEncryption;
+                                            ? oclVBSmtpClient.SSLOption.SSLExplicit
+                                            : oclVBSmtpClient.SSLOption.NoSSL;
 
             }
             moOutgoing.P_fAuthLogin = chkRequiresLogin.Checked;
@@ -682,7 +681,7 @@ namespace Lannetra.Config
             if (radioOutQByPriority.Checked)
             {
 
-                moOutgoing.P_enumSendOrder = oclOutgoing.SortOutgoingOption.ByPriority;
+                moOutgoing.P_enumSendOrder = oclOutgoing.SortOutgoingOption.ByPriorityKeepOrder;
             }
             else if (radioOutQByPriorityThenSize.Checked)
             {
@@ -690,7 +689,7 @@ namespace Lannetra.Config
             }
             else if (radioOutQBySize.Checked)
             {
-                moOutgoing.P_enumSendOrder = oclOutgoing.SortOutgoingOption.ShortestMessageFirst;
+                moOutgoing.P_enumSendOrder = oclOutgoing.SortOutgoingOption.BySize;
             }
             else
             {
@@ -871,11 +870,11 @@ namespace Lannetra.Config
         private bool DisclaimerCheckFolder()
         {
             bool fOk = true;
-            oclTemplate oTemp = new oclTemplate(moConfig, oclTemplate.TemplateType.DisclaimerTxt);
+            oclTemplate oTemp = new oclTemplate(moConfig, oclTemplate.TemplateType.DisclaimerText);
             // Both templates are always attempted, and the result is true only if both succeed.
-            fOk &= oTemp.MCreateDefault(oclConfig.oeLangID.en, false, this.FindForm ());
+            fOk &= oTemp.MCreateDefault(oclConfig.oeLangID.English, false, this.FindForm ());
             oTemp = new oclTemplate(moConfig, oclTemplate.TemplateType.DisclaimerHtml);
-            fOk &= oTemp.MCreateDefault(oclConfig.oeLangID.en, false, this.FindForm());
+            fOk &= oTemp.MCreateDefault(oclConfig.oeLangID.English, false, this.FindForm());
             return fOk;
         }
         #endregion
@@ -951,7 +950,7 @@ namespace Lannetra.Config
                         ofrmTryConnection.MCheckStmpConnection (txtEhloFQDN.Text, 
                             astrServices[0], 
                             25, 
-                            chkUseTlsWhenSupported.Checked? oclVBSmtpClient.SSLOption.ExplicitWithCertValidationOnSelfcertIfSupported : oclVBSmtpClient.SSLOption.NoEncryption,
+                            chkUseTlsWhenSupported.Checked? oclVBSmtpClient.SSLOption.SSLExplicit : oclVBSmtpClient.SSLOption.NoSSL,
                             false, string.Empty, string.Empty,
                             moOptions, false, string.Empty);
                     }
@@ -1177,7 +1176,7 @@ namespace Lannetra.Config
         private void cmbTemplateToEdit_SelectedIndexChanged(object sender, EventArgs e)
         {
             // Every item in this combo is an oclTemplateListItem added by FillTemplatesListAdd.
-            uctlEditTemplate.PstrPathToFileToEdit = ((oclTemplateListItem)cmbTemplateToEdit.SelectedItem).PTemplate.PFileName(oclConfig.oeLangID.allMails);
+            uctlEditTemplate.PstrPathToFileToEdit = ((oclTemplateListItem)cmbTemplateToEdit.SelectedItem).PTemplate.PFileName(oclConfig.oeLangID.UseTemplate);
         }
         #endregion
 
@@ -1269,7 +1268,7 @@ namespace Lannetra.Config
                 frmTryConnection.MCheckStmpConnection(String.Empty, 
                                                       strIP, 
                                                       intPort, 
-                                                      oclVBSmtpClient.SSLOption.NoEncryption, false, string.Empty, string.Empty, moOptions, false, Resources.OUTGOING_CheckListenInstructions);
+                                                      oclVBSmtpClient.SSLOption.NoSSL, false, string.Empty, string.Empty, moOptions, false, Resources.OUTGOING_CheckListenInstructions);
             }
         }
 
@@ -1931,8 +1930,8 @@ namespace Lannetra.Config
             uctlUseSslTls.Name = "uctlUseSslTls";
             uctlUseSslTls.PCurrentPort = 0;
             uctlUseSslTls.PfNotSelected = false;
-            uctlUseSslTls.PProtocol = oclConfig.oeMailProtocol.Smtp;
-            uctlUseSslTls.PSelectedOption = oclVBSmtpClient.SSLOption.NoEncryption;
+            uctlUseSslTls.PProtocol = oclConfig.oeMailProtocol.SMTP;
+            uctlUseSslTls.PSelectedOption = oclVBSmtpClient.SSLOption.NoSSL;
             uctlUseSslTls.SettingsChanged += SetDirtySate_call;
             uctlUseSslTls.Change_Port += uctlUseSslTls_Change_Port;
             // 

@@ -10,7 +10,7 @@ using Lannetra.Config;
 using TalneFen;
 using GenUtilB;
 using UtilForms;
-using LannetraResources.Properties;
+using PmgResources.Properties;
 
 
 namespace Lannetra.Config
@@ -44,7 +44,7 @@ namespace Lannetra.Config
 
         private oclDataGridViewColumnSelector mcs;
 
-        private oclLannetraConfig moLannetraConfig;
+        private oclPmgConfig moLannetraConfig;
         private bool mfPop3AccountListDirty;
         private bool mfDirtyRecipients;
         private Color dgridForeColorDefault;
@@ -54,7 +54,7 @@ namespace Lannetra.Config
         /// <summary>
         /// Constructor.
         /// </summary>
-        public uctlPop3Accounts(oclLannetraConfig oLannetraConfig)
+        public uctlPop3Accounts(oclPmgConfig oLannetraConfig)
         {
             
             moLannetraConfig = oLannetraConfig;
@@ -125,11 +125,11 @@ namespace Lannetra.Config
             oclPop3AccountSorter cs = null;
             if (strColumnName == COLUMN_Server)
             {
-                cs = new oclPop3AccountSorter(oclPop3AccountSorter.SortField.POP3Server, sortOrder);
+                cs = new oclPop3AccountSorter(oclPop3AccountSorter.SortField.Pop3Server, sortOrder);
             }
             else if (strColumnName == COLUMN_Username)
             {
-                cs = new oclPop3AccountSorter(oclPop3AccountSorter.SortField.Username, sortOrder);
+                cs = new oclPop3AccountSorter(oclPop3AccountSorter.SortField.Pop3UserName, sortOrder);
             }
             else if (strColumnName == COLUMN_Comment)
             {
@@ -244,8 +244,8 @@ namespace Lannetra.Config
             // fewer accounts than licences. For example, 3 licences with 3 accounts disables New,
             // while 3 licences with 2 accounts enables it.
             this.cmdNew.Enabled =
-                ((oclLicense)this.moLannetraConfig.PLicenseLannetra).P_NombreLicences == 0 ||
-                this.moLannetraConfig.PPop3Accounts.PList.Count < ((oclLicense)this.moLannetraConfig.PLicenseLannetra).P_NombreLicences;
+                ((oclLicense)this.moLannetraConfig.PLicensePmg).P_NombreLicences == 0 ||
+                this.moLannetraConfig.PPop3Accounts.PList.Count < ((oclLicense)this.moLannetraConfig.PLicensePmg).P_NombreLicences;
 		}
 
 

@@ -126,7 +126,7 @@ namespace Lannetra.Config {
             else if( column == COLUMN_Pop3Server )
                 comparer = new oclRecipSorter( oclRecipSorter.SortField.Pop3Server, sortOrder );
             else if( column == COLUMN_Pop3UserName )
-                comparer = new oclRecipSorter( oclRecipSorter.SortField.Pop3Username, sortOrder );
+                comparer = new oclRecipSorter( oclRecipSorter.SortField.Pop3UserName, sortOrder );
             else if( column == COLUMN_RoutingCrit )
                 comparer = new oclRecipSorter( oclRecipSorter.SortField.RoutingCrit, sortOrder );
 

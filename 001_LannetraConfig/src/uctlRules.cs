@@ -3,9 +3,8 @@ using System.Collections.Generic;
 using System.ComponentModel;
 using System.Windows.Forms;
 using TalneFen;
-using LannetraIncoming;
 using Lannetra.Config.Utility;
-using LannetraResources;
+using PmgResources;
 
 namespace Lannetra.Config
 {
@@ -17,11 +16,11 @@ namespace Lannetra.Config
         private const string COLUMN_Name = "COLName";
         private const string COLUMN_Type = "COLType";
         private oclDataGridViewColumnSelector mcs;
-        private oclLannetraConfig moLannetraConfig;
+        private oclPmgConfig moLannetraConfig;
         private bool mfListDirty = false;
         private bool mfDirty = false;
 
-        public uctlRules(oclLannetraConfig oLannetraConfig)
+        public uctlRules(oclPmgConfig oLannetraConfig)
         {
             InitializeComponent();
 
@@ -30,10 +29,10 @@ namespace Lannetra.Config
             mcs = new oclDataGridViewColumnSelector(dgridRules);
             mcs.MaxHeight = 200;
             mcs.Width = 110;
-            this.lbListHelp.Text = LannetraResources.Properties.Resources.GEN_ListHelp;
-            this.cmdDelete.Text = LannetraResources.Properties.Resources.GEN_Delete;
-            this.cmdEdit.Text = LannetraResources.Properties.Resources.GEN_ViewEdit;
-            this.cmdNew.Text = LannetraResources.Properties.Resources.GEN_New_F;
+            this.lbListHelp.Text = PmgResources.Properties.Resources.GEN_ListHelp;
+            this.cmdDelete.Text = PmgResources.Properties.Resources.GEN_Delete;
+            this.cmdEdit.Text = PmgResources.Properties.Resources.GEN_ViewEdit;
+            this.cmdNew.Text = PmgResources.Properties.Resources.GEN_New_F;
         }
 
         public override void M_DisplayConfig()
@@ -49,7 +48,7 @@ namespace Lannetra.Config
 
             EnableMoveUpDown();
 
-            bool fAllow = moLannetraConfig.PLicenseLannetra.P_AllowRules;
+            bool fAllow = moLannetraConfig.PLicensePmg.P_AllowRules;
             dgridRules.Enabled = fAllow;
 
             // The notice is only shown here and never hidden, so it stays up for as long as the
@@ -128,7 +127,7 @@ namespace Lannetra.Config
             frmPropsRule frm = new frmPropsRule(null, moLannetraConfig);
             if (frm.ShowDialog(this) == DialogResult.OK)
             {
-                if (frm.PRule.PFunction == oclRule.RuleFunction.AdvancedRuleEngine)
+                if (frm.PRule.PFunction == oclRule.RuleFunction.Intercept)
                 {
                     moLannetraConfig.PRules.PList.Add(frm.PRule);
                     // The BindingList wraps the config's own list, and adding to that list
@@ -205,7 +204,7 @@ namespace Lannetra.Config
         {
             // Both move buttons stay off when the licence forbids rules, when there are fewer than
             // two rows, or when nothing is selected.
-            if (!moLannetraConfig.PLicenseLannetra.P_AllowRules || dgridRules.RowCount <= 1 || dgridRules.SelectedRows.Count == 0)
+            if (!moLannetraConfig.PLicensePmg.P_AllowRules || dgridRules.RowCount <= 1 || dgridRules.SelectedRows.Count == 0)
             {
                 cmdMoveUp.Enabled = false;
                 cmdMoveDown.Enabled = false;
@@ -227,7 +226,7 @@ namespace Lannetra.Config
                     oclRule oDeleteRule = (oclRule)dgridRules.SelectedRows[0].DataBoundItem;
 
                     // Cancel is the default button, so pressing Enter does not delete.
-                    if (MessageBox.Show(this, LannetraResources.Properties.Resources.RULE_Delete, this.Parent.Text,
+                    if (MessageBox.Show(this, PmgResources.Properties.Resources.RULE_Delete, this.Parent.Text,
                                 MessageBoxButtons.OKCancel, MessageBoxIcon.Question, MessageBoxDefaultButton.Button2) == DialogResult.OK)
                     {
                         moLannetraConfig.PRules.PList.Remove(pSelectedRule);

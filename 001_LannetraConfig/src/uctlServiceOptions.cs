@@ -33,8 +33,8 @@ namespace Lannetra.Config {
     public uctlServiceOptions(oclPmgConfig oPmgConfig) {
       this.moPmgConfig = oPmgConfig;
       this.InitializeComponent();
-      marrSequence[(int)oclOptions.CSchedule.SessionSequence.INOUTQ] = this.radioInOutQBoth;
-      marrSequence[(int)oclOptions.CSchedule.SessionSequence.OUTINQ] = this.radioOutQIndependent;
+      marrSequence[(int)oclOptions.CSchedule.SessionSequence.Both] = this.radioInOutQBoth;
+      marrSequence[(int)oclOptions.CSchedule.SessionSequence.OutQIndependent] = this.radioOutQIndependent;
 
       if (!moPmgConfig.POutgoing.P_TakeCareOf) {
         this.lbOgNotEnabled.Visible = true;
@@ -85,9 +85,9 @@ namespace Lannetra.Config {
       // The stored sequence value is used directly as an index into marrSequence. Only the INOUTQ
       // and OUTINQ slots hold a button.
       this.marrSequence[(int)moOptions.PSchedule.P_enumSequence].Checked = true;
-      this.SchedOutgoingFillCombo(cmbOgPriHigh, timepickOgPriHigh, oclOptions.CSchedule.SendOutQ.WHENCONNECTED, moOptions.PSchedule.P_enumSendHighPriOption, radioOutQIndependent.Checked);
-      this.SchedOutgoingFillCombo(cmbOgPriNormal, timepickOgPriNormal, oclOptions.CSchedule.SendOutQ.WHENCONNECTED, moOptions.PSchedule.P_enumSendNormalPriOption, radioOutQIndependent.Checked);
-      this.SchedOutgoingFillCombo(cmbOgPriLow, timepickOgPriLow, oclOptions.CSchedule.SendOutQ.WHENCONNECTED, moOptions.PSchedule.P_enumSendLowPriOption, radioOutQIndependent.Checked);
+      this.SchedOutgoingFillCombo(cmbOgPriHigh, timepickOgPriHigh, oclOptions.CSchedule.SendOutQ.WhenConnected, moOptions.PSchedule.P_enumSendHighPriOption, radioOutQIndependent.Checked);
+      this.SchedOutgoingFillCombo(cmbOgPriNormal, timepickOgPriNormal, oclOptions.CSchedule.SendOutQ.WhenConnected, moOptions.PSchedule.P_enumSendNormalPriOption, radioOutQIndependent.Checked);
+      this.SchedOutgoingFillCombo(cmbOgPriLow, timepickOgPriLow, oclOptions.CSchedule.SendOutQ.WhenConnected, moOptions.PSchedule.P_enumSendLowPriOption, radioOutQIndependent.Checked);
       this.timepickOgPriLow.Value = this.timepickOgPriLow.MinDate.Add(moOptions.PSchedule.P_timDelayLowPri);
       this.timepickOgPriNormal.Value = this.timepickOgPriNormal.MinDate.Add(moOptions.PSchedule.P_timDelayNormalPri);
       this.timepickOgPriHigh.Value = this.timepickOgPriHigh.MinDate.Add(moOptions.PSchedule.P_timDelayHighPri);
@@ -165,25 +165,25 @@ namespace Lannetra.Config {
     private void SchedOutgoingFillCombo(ComboBox combo, DateTimePicker timescroll, oclOptions.CSchedule.SendOutQ firstItemData, oclOptions.CSchedule.SendOutQ selectItemData, bool fOutQIndependent) {
       combo.Items.Clear();
       if (fOutQIndependent) {
-        if (firstItemData <= oclOptions.CSchedule.SendOutQ.FREEZEINQ) {
-          combo.Items.Add(new oclSchedOutgoingItem(Resources.SRVOPT_OutQ_FreezeInQ, oclOptions.CSchedule.SendOutQ.FREEZEINQ));
+        if (firstItemData <= oclOptions.CSchedule.SendOutQ.Never) {
+          combo.Items.Add(new oclSchedOutgoingItem(Resources.SRVOPT_OutQ_FreezeInQ, oclOptions.CSchedule.SendOutQ.Never));
         }
-        combo.Items.Add(new oclSchedOutgoingItem(Resources.SRVOPT_OutQ_Immediately, oclOptions.CSchedule.SendOutQ.IMMEDIATELY));
+        combo.Items.Add(new oclSchedOutgoingItem(Resources.SRVOPT_OutQ_Immediately, oclOptions.CSchedule.SendOutQ.Immediately));
         // The Enabled values set inside the branches are always overridden by the line below. The
         // picker becomes editable only through cmbOg_SeletectedIndexChanged when AFTERCOLLECTING
         // is selected.
         timescroll.Enabled = false;
       } else {
-        if (firstItemData <= oclOptions.CSchedule.SendOutQ.WHENCONNECTED) {
-          combo.Items.Add(new oclSchedOutgoingItem(Resources.SRVOPT_OutQ_WhenConnected, oclOptions.CSchedule.SendOutQ.WHENCONNECTED));
+        if (firstItemData <= oclOptions.CSchedule.SendOutQ.WhenConnected) {
+          combo.Items.Add(new oclSchedOutgoingItem(Resources.SRVOPT_OutQ_WhenConnected, oclOptions.CSchedule.SendOutQ.WhenConnected));
           timescroll.Enabled = false;
         }
-        if (firstItemData <= oclOptions.CSchedule.SendOutQ.AFTERCOLLECTING) {
-          combo.Items.Add(new oclSchedOutgoingItem(Resources.SRVOPT_OutQ_AfterCollecting, oclOptions.CSchedule.SendOutQ.AFTERCOLLECTING));
+        if (firstItemData <= oclOptions.CSchedule.SendOutQ.CollectFor) {
+          combo.Items.Add(new oclSchedOutgoingItem(Resources.SRVOPT_OutQ_AfterCollecting, oclOptions.CSchedule.SendOutQ.CollectFor));
           timescroll.Enabled = true;
         }
 
-        combo.Items.Add(new oclSchedOutgoingItem(Resources.SRVOPT_OutQ_Immediately, oclOptions.CSchedule.SendOutQ.IMMEDIATELY));
+        combo.Items.Add(new oclSchedOutgoingItem(Resources.SRVOPT_OutQ_Immediately, oclOptions.CSchedule.SendOutQ.Immediately));
       }
       // timebox is only editable once a selection enables it
       timescroll.Enabled = false;
@@ -202,12 +202,12 @@ namespace Lannetra.Config {
     private void FillTemplatesList() {
       this.cmbTemplateToEdit.Items.Clear();
       this.cmbTemplateToEdit.DisplayMember = "PDisplayName";
-      this.cmbTemplateToEdit.Items.Add(new oclTemplateListItem(moPmgConfig.PConfig, oclTemplate.TemplateType.INCOMING_MsgToBig, Resources.TEMPLATE_INC_NotReceivedTooBig));
-      this.cmbTemplateToEdit.Items.Add(new oclTemplateListItem(moPmgConfig.PConfig, oclTemplate.TemplateType.INCOMING_MsgBounceToBig, Resources.TEMPLATE_INC_BounceTooBig));
-      this.cmbTemplateToEdit.Items.Add(new oclTemplateListItem(moPmgConfig.PConfig, oclTemplate.TemplateType.INCOMING_MsgBounceUnknownInDomain, Resources.TEMPLATE_INC_BounceUnknownInDomain));
-      this.cmbTemplateToEdit.Items.Add(new oclTemplateListItem(moPmgConfig.PConfig, oclTemplate.TemplateType.INCOMING_MsgBounceLeftCompany, string.Format(Resources.TEMPLATE_INC_BounceLeftCompany, moPmgConfig.PRules.P_LabelLeftOrgList)));
-      this.cmbTemplateToEdit.Items.Add(new oclTemplateListItem(moPmgConfig.PConfig, oclTemplate.TemplateType.INCOMING_VCheckAddNotFound, Resources.TEMPLATE_INC_VCheck));
-      this.cmbTemplateToEdit.Items.Add(new oclTemplateListItem(moPmgConfig.PConfig, oclTemplate.TemplateType.INCOMING_MsgInterceptedBounce, Resources.TEMPLATE_INC_BounceIntercepted));
+      this.cmbTemplateToEdit.Items.Add(new oclTemplateListItem(moPmgConfig.PConfig, oclTemplate.TemplateType.NotReceivedTooBig, Resources.TEMPLATE_INC_NotReceivedTooBig));
+      this.cmbTemplateToEdit.Items.Add(new oclTemplateListItem(moPmgConfig.PConfig, oclTemplate.TemplateType.BounceTooBig, Resources.TEMPLATE_INC_BounceTooBig));
+      this.cmbTemplateToEdit.Items.Add(new oclTemplateListItem(moPmgConfig.PConfig, oclTemplate.TemplateType.UnknownInDomain, Resources.TEMPLATE_INC_BounceUnknownInDomain));
+      this.cmbTemplateToEdit.Items.Add(new oclTemplateListItem(moPmgConfig.PConfig, oclTemplate.TemplateType.LeftCompany, string.Format(Resources.TEMPLATE_INC_BounceLeftCompany, moPmgConfig.PRules.P_LabelLeftOrgList)));
+      this.cmbTemplateToEdit.Items.Add(new oclTemplateListItem(moPmgConfig.PConfig, oclTemplate.TemplateType.VCheck, Resources.TEMPLATE_INC_VCheck));
+      this.cmbTemplateToEdit.Items.Add(new oclTemplateListItem(moPmgConfig.PConfig, oclTemplate.TemplateType.InterceptedBounce, Resources.TEMPLATE_INC_BounceIntercepted));
     }
     #endregion
 
@@ -449,7 +449,7 @@ namespace Lannetra.Config {
     private void cmbTemplateToEdit_SelectedIndexChanged(object sender, EventArgs e) {
         object selItem = this.cmbTemplateToEdit.SelectedItem;
         if (selItem != null) {
-          this.uctlEditTemplate.PstrPathToFileToEdit = ((oclTemplateListItem)selItem).PTemplate.PFileName(oclConfig.oeLangID.USER);
+          this.uctlEditTemplate.PstrPathToFileToEdit = ((oclTemplateListItem)selItem).PTemplate.PFileName(oclConfig.oeLangID.UseTemplate);
           this.uctlEditTemplate.Enabled = true;
         } else {
           this.uctlEditTemplate.Enabled = false;
@@ -484,26 +484,26 @@ namespace Lannetra.Config {
       oclOptions.CSchedule.SendOutQ minValue;
 
       if (radioOutQIndependent.Checked) {
-        minValue = oclOptions.CSchedule.SendOutQ.IMMEDIATELY;
+        minValue = oclOptions.CSchedule.SendOutQ.Immediately;
         foreach (DateTimePicker tm in new DateTimePicker[] { timepickOgPriHigh, timepickOgPriLow, timepickOgPriNormal }) {
           tm.Value = tm.MinDate.Add(new TimeSpan(0, 5, 0));
         }
       } else {
-        minValue = oclOptions.CSchedule.SendOutQ.AFTERCOLLECTING;
+        minValue = oclOptions.CSchedule.SendOutQ.CollectFor;
         foreach (DateTimePicker tm in new DateTimePicker[] { timepickOgPriHigh, timepickOgPriLow, timepickOgPriNormal }) {
           tm.Value = tm.MinDate.Add(new TimeSpan(0, 30, 0));
         }
       }
 
-      this.SchedOutgoingFillCombo(cmbOgPriHigh, timepickOgPriHigh, oclOptions.CSchedule.SendOutQ.WHENCONNECTED, minValue, radioOutQIndependent.Checked);
-      this.SchedOutgoingFillCombo(cmbOgPriNormal, timepickOgPriNormal, oclOptions.CSchedule.SendOutQ.WHENCONNECTED, minValue, radioOutQIndependent.Checked);
-      this.SchedOutgoingFillCombo(cmbOgPriLow, timepickOgPriLow, oclOptions.CSchedule.SendOutQ.WHENCONNECTED, minValue, radioOutQIndependent.Checked);
+      this.SchedOutgoingFillCombo(cmbOgPriHigh, timepickOgPriHigh, oclOptions.CSchedule.SendOutQ.WhenConnected, minValue, radioOutQIndependent.Checked);
+      this.SchedOutgoingFillCombo(cmbOgPriNormal, timepickOgPriNormal, oclOptions.CSchedule.SendOutQ.WhenConnected, minValue, radioOutQIndependent.Checked);
+      this.SchedOutgoingFillCombo(cmbOgPriLow, timepickOgPriLow, oclOptions.CSchedule.SendOutQ.WhenConnected, minValue, radioOutQIndependent.Checked);
       this.Setdirty_call(sender, e);
     }
 
     private void cmbOg_SeletectedIndexChanged(ComboBox combo, DateTimePicker timePick, object sender, EventArgs e) {
       oclOptions.CSchedule.SendOutQ nvmode = ((oclSchedOutgoingItem)combo.SelectedItem).PSendOutQ;
-      timePick.Enabled = nvmode == oclOptions.CSchedule.SendOutQ.AFTERCOLLECTING;
+      timePick.Enabled = nvmode == oclOptions.CSchedule.SendOutQ.CollectFor;
       this.Setdirty_call(sender, e);
       }
 
@@ -515,8 +515,8 @@ namespace Lannetra.Config {
     /// </summary>
     private void cmbOgPriLow_SelectedIndexChanged(object sender, EventArgs e) {
       // check that the combos points to classes of at least the same reqmt
-      oclOptions.CSchedule.SendOutQ lowMode = this.CmbOgSelectedItem(cmbOgPriLow, oclOptions.CSchedule.SendOutQ.WHENCONNECTED);
-      oclOptions.CSchedule.SendOutQ normMode = this.CmbOgSelectedItem(cmbOgPriNormal, oclOptions.CSchedule.SendOutQ.IMMEDIATELY);
+      oclOptions.CSchedule.SendOutQ lowMode = this.CmbOgSelectedItem(cmbOgPriLow, oclOptions.CSchedule.SendOutQ.WhenConnected);
+      oclOptions.CSchedule.SendOutQ normMode = this.CmbOgSelectedItem(cmbOgPriNormal, oclOptions.CSchedule.SendOutQ.Immediately);
       if (normMode < lowMode) {
         normMode = lowMode;
       }
@@ -533,8 +533,8 @@ namespace Lannetra.Config {
     /// choice is raised when it falls below that mode.
     /// </summary>
     private void cmbOgPriNormal_SelectedIndexChanged(object sender, EventArgs e) {
-      oclOptions.CSchedule.SendOutQ normMode = this.CmbOgSelectedItem(cmbOgPriNormal, oclOptions.CSchedule.SendOutQ.WHENCONNECTED);
-      oclOptions.CSchedule.SendOutQ highMode = this.CmbOgSelectedItem(cmbOgPriHigh, oclOptions.CSchedule.SendOutQ.IMMEDIATELY);
+      oclOptions.CSchedule.SendOutQ normMode = this.CmbOgSelectedItem(cmbOgPriNormal, oclOptions.CSchedule.SendOutQ.WhenConnected);
+      oclOptions.CSchedule.SendOutQ highMode = this.CmbOgSelectedItem(cmbOgPriHigh, oclOptions.CSchedule.SendOutQ.Immediately);
       if (highMode < normMode) {
         highMode = normMode;
       }

@@ -71,7 +71,7 @@ namespace Lannetra.Config
                     // Runs only after ReadConfig succeeded and the service data was built from
                     // POutgoing. strLogMsgIdSource stays empty unless this call sets it. Its
                     // errors are collected and do not change fSuccess.
-                    PServiceData.MMsgIDsFromFile(PConfig, PPop3Accounts, ref strLogMsgIdSource, out strErrs);
+                    PServiceData.MMsgIDsFromFile(PConfig, PPop3Accounts, out strLogMsgIdSource, out strErrs);
                     if (!String.IsNullOrEmpty(strErrs))
                         listErrMsgs.Add(String.Format("Message IDs from file: {0}\r\n", strErrs));
 
@@ -189,7 +189,7 @@ namespace Lannetra.Config
             // Any result other than NoError is fatal. Recipients, rules and outgoing servers are
             // not read, and those fields keep their earlier objects, which may be null on a first
             // read.
-            if (PPop3Accounts.MFromFile(ovUseXmlForLicense, out strReturn) != TalneFen.oclConfig.FILEACCESSRESULT.NoError)
+            if (PPop3Accounts.MFromFile(ovUseXmlForLicense, out strReturn) != TalneFen.oclConfig.FILEACCESSRESULT.OK)
             {
                 listErrMsgs.Add(string.Format(PmgResources.Properties.Resources.MAIN_Pop3AccountsProblem, strReturn));
                 fSuccess = false;
@@ -214,7 +214,7 @@ namespace Lannetra.Config
             {
                 PRecipients.MRefresh();
             }
-            if (PRecipients.MFromFile(ovUseXmlForLicense, out strReturn) != TalneFen.oclConfig.FILEACCESSRESULT.NoError)
+            if (PRecipients.MFromFile(ovUseXmlForLicense, out strReturn) != TalneFen.oclConfig.FILEACCESSRESULT.OK)
             {
                 listErrMsgs.Add(string.Format(PmgResources.Properties.Resources.MAIN_RecipientsProblem,
                        strReturn));
@@ -378,13 +378,13 @@ namespace Lannetra.Config
         {
             switch (oOptions.P_UI_Language)
             {
-                case TalneFen.oclConfig.oeLangID.enUs:
+                case TalneFen.oclConfig.oeLangID.English:
                     System.Threading.Thread.CurrentThread.CurrentUICulture = new System.Globalization.CultureInfo("en");
                     break;
-                case TalneFen.oclConfig.oeLangID.frFr:
+                case TalneFen.oclConfig.oeLangID.French:
                     System.Threading.Thread.CurrentThread.CurrentUICulture = new System.Globalization.CultureInfo("fr");
                     break;
-                case TalneFen.oclConfig.oeLangID.deDe:
+                case TalneFen.oclConfig.oeLangID.German:
                     System.Threading.Thread.CurrentThread.CurrentUICulture = new System.Globalization.CultureInfo("de");
                     break;
             }

@@ -51,13 +51,13 @@ namespace Lannetra.Service  {
 		private static void SetUiLanguage() {
 			TalneFen.oclConfig oblConfig = new TalneFen.oclConfig(string.Empty, string.Empty, "SOFTWARE\\Belbedor\\BELBEDOR MailGate", true);
 			switch (TalneFen.oclOptions.MGet_UI_Language(oblConfig)) {
-				case TalneFen.oclConfig.oeLangID.En_en:
+				case TalneFen.oclConfig.oeLangID.English:
 					System.Threading.Thread.CurrentThread.CurrentUICulture = new CultureInfo("en");
 					break;
-				case TalneFen.oclConfig.oeLangID.Fr_fr:
+				case TalneFen.oclConfig.oeLangID.French:
 					System.Threading.Thread.CurrentThread.CurrentUICulture = new CultureInfo("fr");
 					break;
-				case TalneFen.oclConfig.oeLangID.De_de:
+				case TalneFen.oclConfig.oeLangID.German:
 					System.Threading.Thread.CurrentThread.CurrentUICulture = new CultureInfo("de");
 					break;
 			}

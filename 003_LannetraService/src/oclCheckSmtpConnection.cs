@@ -1,6 +1,5 @@
 using Lannetra.Config;
 using TalneFen;
-using PmgIncoming;
 
 namespace Lannetra.Service
 {

@@ -39,7 +39,7 @@ namespace Lannetra.Service
 
         public void MLogConnect(DateTime datBegin, double dblMinutes, int intNbMsgRecv, long lngSzMsgRecv, int intNbMsgSent, long lngSzMsgSent)
         {
-            if (PType != oclOptions.CLogging.LogType.Connection)
+            if (PType != oclOptions.CLogging.LogType.Connect)
             {
                 throw new Exception("Invalid use !");
             }
@@ -164,7 +164,7 @@ namespace Lannetra.Service
                 case oclOptions.CLogging.LogType.Outgoing:
                     strRetv = "Outgoing";
                     break;
-                case oclOptions.CLogging.LogType.Connection:
+                case oclOptions.CLogging.LogType.Connect:
                     strRetv = "Connect";
                     break;
                 default:
@@ -198,7 +198,7 @@ namespace Lannetra.Service
                 case oclOptions.CLogging.LogType.Outgoing:
                     strLine = "date - time" + SEP + "From" + SEP + "To" + SEP + "Subject" + SEP + "Size (bytes)";
                     break;
-                case oclOptions.CLogging.LogType.Connection:
+                case oclOptions.CLogging.LogType.Connect:
                     strLine = "date - time" + SEP + "duration (min.)" + SEP + "Incoming (count)" + SEP + "Incoming (kB)" + SEP + "Outgoing (count)" + SEP + "Outgoing (kB)";
                     break;
             }

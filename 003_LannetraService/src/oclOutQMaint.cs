@@ -696,8 +696,8 @@ namespace Lannetra.Service
             iMsgNotify = -1;
             strMsgToLog = String.Empty;
 
-            bool fSendIt = (oQedMsg.P_SendNotification == oclQedSmtpMsg.Notification.SMTPError)
-                || (oQedMsg.P_SendNotification == oclQedSmtpMsg.Notification.SMTPErrorRetry);
+            bool fSendIt = (oQedMsg.P_SendNotification == oclQedSmtpMsg.Notification.Error)
+                || (oQedMsg.P_SendNotification == oclQedSmtpMsg.Notification.Error_NoOrigMsg);
 
             if (fSendIt)
             {
@@ -716,7 +716,7 @@ namespace Lannetra.Service
                     String strFile;
 
                     var strText = oQedMsg.MGetMsgTextSmtpError(out strFile);
-                    var fSendWholeMsg = (oQedMsg.P_SendNotification == oclQedSmtpMsg.Notification.SMTPError);
+                    var fSendWholeMsg = (oQedMsg.P_SendNotification == oclQedSmtpMsg.Notification.Error);
                     bool fSendersAddressUnknown;
                     PrepareNotificationMessage(oPop3Rebex, strMailFrom,
                         strText, strFile, oQedMsg.P_CompleteSubject,
@@ -886,7 +886,7 @@ namespace Lannetra.Service
             iMsgNotif = -1;
             try
             {
-                fFileIsMissing = (errQedSmtpMsg == oclQedSmtpMsg.ErrQedSmtpMsg.FileMissing);
+                fFileIsMissing = (errQedSmtpMsg == oclQedSmtpMsg.ErrQedSmtpMsg.FileNotFound);
 
                 AddToLog(PmgResources.Properties.Resources.GEN_Error
                     + string.Format("[{0}] {1} (Mail From: {2}, Subject: {3})",
@@ -990,10 +990,10 @@ namespace Lannetra.Service
 
                 // A failed SMTPError notice is demoted to SMTPErrorRetry, so the next pass
                 // attaches only the headers.
-                if (oQedMsg.P_SendNotification == oclQedSmtpMsg.Notification.SMTPError)
+                if (oQedMsg.P_SendNotification == oclQedSmtpMsg.Notification.Error)
                 {
                     // Only one retry, changed in any case next time around
-                    oQedMsg.P_SendNotification = oclQedSmtpMsg.Notification.SMTPErrorRetry;
+                    oQedMsg.P_SendNotification = oclQedSmtpMsg.Notification.Error_NoOrigMsg;
                 }
                 else if (fDeleteWhenSent)
                 {
@@ -1415,7 +1415,7 @@ namespace Lannetra.Service
             string strFile3 = Lannetra.Service.Tasks.oclServiceData.XMLCompleteFileName(
                 moOutgoing.P_OutQFolder,
                 "Pmg_OutQ",
-                Lannetra.Service.Tasks.oclServiceData.XMLExt.Plain);
+                Lannetra.Service.Tasks.oclServiceData.XMLExt.Reg);
 
             lstErrMsg = new List<string>();
 

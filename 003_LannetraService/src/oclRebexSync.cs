@@ -102,7 +102,7 @@ namespace Lannetra.Service {
         #region oclVBSmtpClient.M_Connect
         public bool M_Connect(
                 string strHelo, string strServer, int intPort, oclVBSmtpClient.SSLOption enuUseSSL, 
-                string strLogin, string strPwd, oclVBSmtpClient.PmgSmtpAuthentication enuSmtpAuth,
+                string strLogin, string strPwd, oclVBSmtpClient.LannetraSmtpAuthentication enuSmtpAuth,
                 int intTimeout,
                 out string strLoginMethod, out string strErrMsg) {
 

@@ -41,16 +41,16 @@ namespace Lannetra.Service {
             messClient.MSetMsgProperties();
 
             switch (messClient.PMsgType) {
-                case oclServiceMessage.MsgType.PMG_CONSOLE_DISCONNECTED:
+                case oclServiceMessage.MsgType.RequestStart:
                     if (CommandReceived != null) {
                         CommandReceived(this, EndpointToString(handler.PRemoteEndPoint),
-                                        oclServiceMessage.MsgType.PMG_CONSOLE_DISCONNECTED);
+                                        oclServiceMessage.MsgType.RequestStart);
                     }
                     break;
-                case oclServiceMessage.MsgType.PMG_CONSOLE_EXITED_CORRECTLY:
+                case oclServiceMessage.MsgType.RequestStop:
                     if (CommandReceived != null) {
                         CommandReceived(this, EndpointToString(handler.PRemoteEndPoint),
-                                        oclServiceMessage.MsgType.PMG_CONSOLE_EXITED_CORRECTLY);
+                                        oclServiceMessage.MsgType.RequestStop);
                     }
                     break;
             }

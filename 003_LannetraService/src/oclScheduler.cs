@@ -366,7 +366,7 @@ namespace Lannetra.Service {
 			timConnectAt = null;
 			TimeSpan? timSpan = null;
 			switch (enuSendOption) {
-				case TalneFen.oclOptions.CSchedule.SendOutQ.AfterDelay:
+				case TalneFen.oclOptions.CSchedule.SendOutQ.CollectFor:
 					timSpan = timDelay;
 					break;
 				case TalneFen.oclOptions.CSchedule.SendOutQ.Immediately:

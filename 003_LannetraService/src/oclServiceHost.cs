@@ -445,7 +445,7 @@ namespace Lannetra.Service
 		public bool PSessionInProgress
 		{ get; private set; }
 		public bool POutDeQIndependant
-		{ get { return moPmgConfig.POptions.PSchedule.P_enumSequence == TalneFen.oclOptions.CSchedule.SessionSequence.NoOrdering; } }
+		{ get { return moPmgConfig.POptions.PSchedule.P_enumSequence == TalneFen.oclOptions.CSchedule.SessionSequence.OutQIndependent; } }
 
 		#region Scheduler and timer
 
@@ -763,7 +763,7 @@ namespace Lannetra.Service
 			{
 				try
 				{
-					oclLogFile ofichierlog = new oclLogFile(moPmgConfig.PConfig, null, TalneFen.oclOptions.CLogging.LogType.Session, moPmgConfig.POptions.PLogging.PLogPeriod);
+					oclLogFile ofichierlog = new oclLogFile(moPmgConfig.PConfig, null, TalneFen.oclOptions.CLogging.LogType.Connect, moPmgConfig.POptions.PLogging.PLogPeriod);
 					ofichierlog.MLogConnect(mdatSessionStart,
 							(DateTime.Now - mdatSessionStart).TotalMinutes,
 							PMsgCount,
@@ -969,8 +969,8 @@ namespace Lannetra.Service
 			}
 		}
 
-		public void MAddToLog(object sender, AsyncClientServerLib.Message.oclServiceMessage.MsgType messType, Int32 intTaskNumber, string strMsg, bool fAppendToPrev,
-			AsyncClientServerLib.Message.oclServiceMessage.MessageStyle messStyle)
+		public void MAddToLog(object sender, AsyncClientServerLib.Message.oclServiceMessage.MsgType messType, Int32 intTaskNumber, string strMsg, bool fAppendToPrev = false,
+			AsyncClientServerLib.Message.oclServiceMessage.MessageStyle messStyle = AsyncClientServerLib.Message.oclServiceMessage.MessageStyle.Normal)
 		{
 			MAddToLog(sender, messType, intTaskNumber, strMsg, fAppendToPrev, messStyle, true);
 		}

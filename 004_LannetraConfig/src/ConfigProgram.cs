@@ -197,7 +197,7 @@ namespace Lannetra.Config
 			return GenUtilC.oclUtilC.StringLike(strIn, strSearch);
 		}
 
-		private static bool ShowWizard(bool fIsInitialConfig, TalneFen.oclPmgConfig oPmgConfig)
+		private static bool ShowWizard(bool fIsInitialConfig, Lannetra.Config.oclPmgConfig oPmgConfig)
 		{
 			Lannetra.Config.Wizard.WizardHost.CWizConfig oWizConfig = null;
 
@@ -235,21 +235,21 @@ namespace Lannetra.Config
 				iPage++; //Domino
 				wiz.WizardPages.Add(
 					(int)Lannetra.Config.Wizard.WizardHost.EPage.Internal_Domino, new Lannetra.Config.Wizard.uctl04MailServerDomino(),
-					iPage, new System.Collections.Generic.List<oclInternalMailServer.SmtpServerType>() { oclInternalMailServer.SmtpServerType.Domino });
+					iPage, new System.Collections.Generic.List<oclInternalMailServer.SmtpServerType>() { oclInternalMailServer.SmtpServerType.DominoR5 });
 				wiz.WizardPages.Add( //ExchangeXX
 					(int)Lannetra.Config.Wizard.WizardHost.EPage.Internal_Exchange, new Lannetra.Config.Wizard.uctl04MailSrvExchange20XX(),
 					iPage, new System.Collections.Generic.List<oclInternalMailServer.SmtpServerType>() { 
-						oclInternalMailServer.SmtpServerType.Exchange2010, 
-						oclInternalMailServer.SmtpServerType.Exchange2013,
-						oclInternalMailServer.SmtpServerType.Exchange2016
+						oclInternalMailServer.SmtpServerType.Exch2k10, 
+						oclInternalMailServer.SmtpServerType.Exch2k13,
+						oclInternalMailServer.SmtpServerType.Exch2k13
 					});
 				wiz.WizardPages.Add(
 					(int)Lannetra.Config.Wizard.WizardHost.EPage.Internal_Bonn, new Lannetra.Config.Wizard.uctl04MailServerGeneric(),
 					iPage, new System.Collections.Generic.List<oclInternalMailServer.SmtpServerType>() { 
-						oclInternalMailServer.SmtpServerType.Generic, 
-						oclInternalMailServer.SmtpServerType.EmdsBonn530,
-                        oclInternalMailServer.SmtpServerType.Microsoft365,
-						oclInternalMailServer.SmtpServerType.EmdsBonn541,
+						oclInternalMailServer.SmtpServerType.OTHER, 
+						oclInternalMailServer.SmtpServerType.OTHER,
+                        oclInternalMailServer.SmtpServerType.OTHER,
+						oclInternalMailServer.SmtpServerType.OTHER,
 					});
 
 				if (fTreatTeilnemer)

@@ -706,19 +706,19 @@ namespace TalneFen
             return ipDefault;
         }
 
-        public static bool SmtpAuthToBool(oclVBSmtpClient.PmgSmtpAuthentication smtpAuth)
+        public static bool SmtpAuthToBool(oclVBSmtpClient.LannetraSmtpAuthentication smtpAuth)
         {
-            return (smtpAuth != oclVBSmtpClient.PmgSmtpAuthentication.NONE);
+            return (smtpAuth != oclVBSmtpClient.LannetraSmtpAuthentication.None);
         }
 
-        public static oclVBSmtpClient.PmgSmtpAuthentication BoolToSmtpAuth(bool fAuth, bool? fUseCramMd5IfAvail)
+        public static oclVBSmtpClient.LannetraSmtpAuthentication BoolToSmtpAuth(bool fAuth, bool? fUseCramMd5IfAvail = null)
         {
             if (!fAuth)
-                return oclVBSmtpClient.PmgSmtpAuthentication.NONE;
+                return oclVBSmtpClient.LannetraSmtpAuthentication.None;
             // An unset preference (null) selects CRAM-MD5. Only an explicit false selects LOGIN.
             if ((fUseCramMd5IfAvail.HasValue) && (!fUseCramMd5IfAvail.Value))
-                return oclVBSmtpClient.PmgSmtpAuthentication.LOGIN;
-            return oclVBSmtpClient.PmgSmtpAuthentication.CRAM_MD5;
+                return oclVBSmtpClient.LannetraSmtpAuthentication.Login;
+            return oclVBSmtpClient.LannetraSmtpAuthentication.CramMD5;
         }
         #endregion "ssl options"
 

@@ -68,53 +68,53 @@ namespace TalneFen
                     // the PList selection list never offers them.
                     case SmtpServerType.Exch55:
                     case SmtpServerType.DOMINOSMTPMTA:
-                        PName = LannetraResources.Properties.Resources.SRVTYPE_Other;
-                        PReceiveConnName = LannetraResources.Properties.Resources.SRVTYPE_InternalSmtpServer;
+                        PName = PmgResources.Properties.Resources.SRVTYPE_Other;
+                        PReceiveConnName = PmgResources.Properties.Resources.SRVTYPE_InternalSmtpServer;
                         PVersion = string.Empty;
                         break;
 
                     case SmtpServerType.DominoR5:
                         // Domino
-                        PName = LannetraResources.Properties.Resources.SRVTYPE_DominoR5;
-                        PReceiveConnName = LannetraResources.Properties.Resources.SRVTYPE_Domino;
+                        PName = PmgResources.Properties.Resources.SRVTYPE_DominoR5;
+                        PReceiveConnName = PmgResources.Properties.Resources.SRVTYPE_Domino;
                         PVersion = "R5/R6/R7/R8/R8.5";
                         break;
 
                     case SmtpServerType.Exch2k:
                         // Exch2k
-                        PReceiveConnName = LannetraResources.Properties.Resources.SRVTYPE_VirtualSmtpServer;
+                        PReceiveConnName = PmgResources.Properties.Resources.SRVTYPE_VirtualSmtpServer;
                         PVersion = "2003/2000";
                         // SRVTYPE_Exchange20xx is a format string with PVersion as argument {0},
                         // e.g. "2007" for Exch2k7.
                         PName = string.Format(
-                            LannetraResources.Properties.Resources.SRVTYPE_Exchange20xx,
+                            PmgResources.Properties.Resources.SRVTYPE_Exchange20xx,
                             PVersion);
                         break;
 
                     case SmtpServerType.Exch2k7:
                         // Exch2k7
-                        PReceiveConnName = LannetraResources.Properties.Resources.SRVTYPE_ReceiveConnector;
+                        PReceiveConnName = PmgResources.Properties.Resources.SRVTYPE_ReceiveConnector;
                         PVersion = "2007";
                         PName = string.Format(
-                            LannetraResources.Properties.Resources.SRVTYPE_Exchange20xx,
+                            PmgResources.Properties.Resources.SRVTYPE_Exchange20xx,
                             PVersion);
                         break;
 
                     case SmtpServerType.Exch2k10:
                         // Exch2k10
-                        PReceiveConnName = LannetraResources.Properties.Resources.SRVTYPE_ReceiveConnector;
+                        PReceiveConnName = PmgResources.Properties.Resources.SRVTYPE_ReceiveConnector;
                         PVersion = "2010";
                         PName = string.Format(
-                            LannetraResources.Properties.Resources.SRVTYPE_Exchange20xx,
+                            PmgResources.Properties.Resources.SRVTYPE_Exchange20xx,
                             PVersion);
                         break;
 
                     case SmtpServerType.Exch2k13:
                         // Exch2k13
-                        PReceiveConnName = LannetraResources.Properties.Resources.SRVTYPE_ReceiveConnector;
+                        PReceiveConnName = PmgResources.Properties.Resources.SRVTYPE_ReceiveConnector;
                         PVersion = "2013 / 2016";
                         PName = string.Format(
-                            LannetraResources.Properties.Resources.SRVTYPE_Exchange20xx,
+                            PmgResources.Properties.Resources.SRVTYPE_Exchange20xx,
                             PVersion);
                         break;
                 }
@@ -364,7 +364,7 @@ namespace TalneFen
                 "Options", INIPARM_EXCHANGE_SERVER_NBNAME, string.Empty);
 
             P_enumUseSSL = oclConfig.StringToSslOption(ini.ReadString(
-                "Options", INIPARM_YMS_SSL, oclConfig.SslOptionToString(oclVBSmtpClient.SSLOption.NONE, false)), false);                // default
+                "Options", INIPARM_YMS_SSL, oclConfig.SslOptionToString(oclVBSmtpClient.SSLOption.NoSSL, false)), false);                // default
 
             P_strSmtpLogin = ini.ReadString(
                 "Options", INIPARM_EXCHANGE_SmtpLogin, string.Empty);

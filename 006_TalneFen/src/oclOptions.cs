@@ -597,6 +597,7 @@ namespace TalneFen
 						case SendOutQ.WhenConnected: break;
 						case SendOutQ.CollectFor: break;
 						case SendOutQ.Immediately: break;
+						case SendOutQ.Never: break;
 						default:
 							enumSendPri = SendOutQ.CollectFor;
 							break;
@@ -616,7 +617,8 @@ namespace TalneFen
 			{
 				WhenConnected,
 				CollectFor,
-				Immediately
+				Immediately,
+				Never
 			};
 
 			/// <summary>

@@ -563,7 +563,7 @@ namespace TalneFen
 
 
       //SMTP relays of outgoing mail
-      if (P_SmtpRelays.MToFile() != oclSmtpRelays.SAVERESULT.OK)
+      if (P_SmtpRelays.MToFile() != oclConfig.FILEACCESSRESULT.OK)
       {
         this.mstrSaveErrMsg= P_SmtpRelays.PSaveCSVErrMsg;
         fRet= false;

@@ -4,7 +4,6 @@ using System.IO;
 
 using GenUtilB;
 using GenUtilC;
-using PmgIncoming;
 using PmgResources;
 
 namespace TalneFen

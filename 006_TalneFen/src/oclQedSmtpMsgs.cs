@@ -292,7 +292,7 @@ namespace TalneFen
                   P_List.CopyTo(lstArray);
             }
 
-            if (enuSortOrder != oclOutgoing.SortOutgoingOption.NoSorting)
+            if (enuSortOrder != oclOutgoing.SortOutgoingOption.KeepOrder)
             {
                 CQedMsgSorter sorter = new CQedMsgSorter(enuSortOrder);
                 // Array.Sort is not stable. Under BySize, two messages of equal size may come out

@@ -4,7 +4,6 @@ using System.IO;
 using System.Text;
 using System.Xml;
 using GenUtilC;
-using PmgIncoming;
 using System.Windows.Forms;
 using System.Xml.Schema;
 using PmgResources.Properties;
@@ -346,6 +345,113 @@ namespace TalneFen
                 return false;
             }
         } // end MToXml
+
+        /// <summary>
+        /// Reads the list back from the xml file written by MToXml. A missing file gives an empty
+        /// list. With fCheckProperInstall the list files of the enabled rules are checked too.
+        /// </summary>
+        public bool M_FromXML(out string strErrMsg, bool fCheckProperInstall)
+        {
+            strErrMsg = string.Empty;
+            mlistRules = new List<oclRule>();
+            mfWeHaveAttCheck = false;
+            if (!File.Exists(mstrXmlFile))
+                return true;
+            try
+            {
+                XmlDocument oXmlDoc = new XmlDocument();
+                oXmlDoc.Load(mstrXmlFile);
+                foreach (XmlNode oRuleNode in oXmlDoc.DocumentElement.SelectNodes(XML_Rule))
+                {
+                    oclRule oRule = new oclRule(moConfig);
+                    oRule.PstrDisplayname = GetAttr(oRuleNode, XML_Attr_Name);
+                    oRule.PfEnabled = oclConfig.StringToBool(GetAttr(oRuleNode, XML_Attr_Enabled));
+                    oRule.PFunction = (oclRule.RuleFunction)oclConfig.StringToInt(GetAttr(oRuleNode, XML_Attr_Function), 0);
+                    oRule.PfSetErrorFlag = oclConfig.StringToBool(GetAttr(oRuleNode, XML_Attr_ErrFlag));
+                    oRule.PfForwardToRecips = false;
+                    foreach (XmlNode oSubNode in oRuleNode.ChildNodes)
+                    {
+                        string strVal = oSubNode.InnerText;
+                        string strFileName;
+                        oclRule.WhatToSend what;
+                        switch (oSubNode.Name)
+                        {
+                            case XML_KW_MsgSubject:
+                                oRule.ParrKWforSubject = GetFileOrArrayFromVal(strVal, out strFileName);
+                                if (strFileName.Length > 0) oRule.PstrKWforSubjectFromFile = strFileName;
+                                break;
+                            case XML_KW_HTML:
+                                oRule.ParrKWforHtml = GetFileOrArrayFromVal(strVal, out strFileName);
+                                if (strFileName.Length > 0) oRule.PstrKWforHtmlFromFile = strFileName;
+                                break;
+                            case XML_MaskAtt:
+                                oRule.ParrMaskAttach = GetFileOrArrayFromVal(strVal, out strFileName);
+                                if (strFileName.Length > 0) oRule.PstrMaskAttFromFile = strFileName;
+                                mfWeHaveAttCheck = true;
+                                break;
+                            case XML_ThisPop3Account:
+                                oRule.PThisPop3Account = moPop3Accounts.FindByKey(strVal);
+                                break;
+                            case XML_FilterMailFrom:
+                                oRule.ParrMailFrom = GetFileOrArrayFromVal(strVal, out strFileName);
+                                if (strFileName.Length > 0) oRule.PstrMailFromFromFile = strFileName;
+                                break;
+                            case XML_HeaderCheck:
+                                oRule.PstrHeaderName = GetAttr(oSubNode, XML_Attr_Header_Name);
+                                oRule.PHeaderType = (oclRule.HeaderType)oclConfig.StringToInt(GetAttr(oSubNode, XML_Attr_Header_Type), 0);
+                                oRule.PstrHeaderValue1 = GetAttr(oSubNode, XML_Attr_Header_Value1);
+                                oRule.PstrHeaderValue2 = GetAttr(oSubNode, XML_Attr_Header_Value2);
+                                oRule.PHeaderSearch = (oclRule.HeaderSearch)oclConfig.StringToInt(GetAttr(oSubNode, XML_Attr_Header_Search), 0);
+                                break;
+                            case XML_Forward1:
+                                oRule.PDest1 = GetRecipFromSmtp(strVal, out what, moRecipients);
+                                oRule.PWhatToSendDest1 = what;
+                                break;
+                            case XML_Forward2:
+                                oRule.PDest2 = GetRecipFromSmtp(strVal, out what, moRecipients);
+                                oRule.PWhatToSendDest2 = what;
+                                break;
+                            case XML_ForwardRecips:
+                                ParseForRecipient(oRule, strVal);
+                                break;
+                            case XML_DontDownload:
+                                oRule.PfDontDownload = oclConfig.StringToBool(strVal);
+                                break;
+                            case XML_BounceMsgSend:
+                                oRule.PfSendBounceMsg = oclConfig.StringToBool(strVal);
+                                break;
+                            case XML_BounceMsgSubjectPrefix:
+                                oRule.PstrBounceMsgSubjectPrefix = strVal;
+                                break;
+                            case XML_BounceMsgText:
+                                // The xml reader keeps line ends as LF; the leading newline written
+                                // by MToXml is dropped.
+                                strVal = strVal.Replace("\r\n", "\n").Replace("\n", Environment.NewLine);
+                                if (strVal.StartsWith(Environment.NewLine))
+                                    strVal = strVal.Substring(Environment.NewLine.Length);
+                                oRule.PstrBounceMsg = oclConfig.XML_Encode(strVal, false, false);
+                                break;
+                        }
+                    }
+                    mlistRules.Add(oRule);
+                }
+            }
+            catch (Exception ex)
+            {
+                strErrMsg = string.Format("Error reading Rules from XML file ({0}): {1}", Path.GetFileName(mstrXmlFile), ex.Message);
+                return false;
+            }
+            List<string> arrErrs;
+            if (fCheckProperInstall && !M_UpdFileDataAndCheck(out arrErrs))
+                strErrMsg = string.Join("; ", arrErrs.ToArray());
+            return string.IsNullOrEmpty(strErrMsg);
+        } // end M_FromXML
+
+        private static string GetAttr(XmlNode oNode, string strName)
+        {
+            XmlAttribute attr = oNode.Attributes[strName];
+            return attr == null ? string.Empty : attr.Value;
+        }
 
         #endregion
 

@@ -4,7 +4,7 @@ Imports Rebex.Mail
 Imports Rebex.Mime
 Imports Rebex.Mime.Headers
 Imports System.Runtime.InteropServices
-Imports RenroLin.mivitixVBTalneFen
+Imports RenroLin.oclVBTalneFen
 
 ''' -----------------------------------------------------------------------------------
 ''' Summary : Smtpclient object. For spam filter.
@@ -13,8 +13,8 @@ Imports RenroLin.mivitixVBTalneFen
 '''             MAIL FROM:&lt;sender@example.com&gt; RET=HDRS ENVID=envid123456
 '''           - send mail message
 ''' ------------------------------------------------------------------------------------
-<ComClass(mivitixVBSmtpClient.ClassId, mivitixVBSmtpClient.InterfaceId, mivitixVBSmtpClient.EventsId)> _
-Public Class mivitixVBSmtpClient
+<ComClass(oclVBSmtpClient.ClassId, oclVBSmtpClient.InterfaceId, oclVBSmtpClient.EventsId)> _
+Public Class oclVBSmtpClient
     Public Const ClassId As String = "0134b256-cba7-4493-b451-f32f8f695115"
     Public Const InterfaceId As String = "734e1e3c-de09-4157-b510-9603299e1af8"
     Public Const EventsId As String = "40b070dc-475a-4270-b5a2-7ae21087692f"
@@ -48,7 +48,7 @@ Public Class mivitixVBSmtpClient
     Private moMsgSendParms As CMsgSendParms
 
     'To get an event with server responses during "send direct"
-    Private WithEvents moLogWriterEvent As mivitixVBLannetraLogwriterEvent
+    Private WithEvents moLogWriterEvent As oclVBLannetraLogwriterEvent
 
     Private mstrServerResponse As String = String.Empty
 
@@ -249,8 +249,8 @@ Public Class mivitixVBSmtpClient
             If moSendToDomains IsNot Nothing Then
                 Return moSendToDomains.PTraceFileWriteErr
             End If
-            If moSmtpCli IsNot Nothing AndAlso TypeOf moSmtpCli.LogWriter Is mivitixVBLannetraLogwriterClear Then
-                Return CType(moSmtpCli.LogWriter, mivitixVBLannetraLogwriterClear).P_strErrMsg
+            If moSmtpCli IsNot Nothing AndAlso TypeOf moSmtpCli.LogWriter Is oclVBLannetraLogwriterClear Then
+                Return CType(moSmtpCli.LogWriter, oclVBLannetraLogwriterClear).P_strErrMsg
             Else
                 Return String.Empty
             End If
@@ -620,7 +620,7 @@ Public Class mivitixVBSmtpClient
     Public Function M_Connect(ByVal strHeloDomain As String, ByVal strServer As String, ByVal intPort As Integer, ByVal enuSSLOption As SSLOption, ByVal strLogin As String, ByVal strPwd As String, ByVal enumAuth As LannetraSmtpAuthentication, ByVal intTimeout_secs As Integer, ByRef strErrMsg As String) As Boolean
         mfInSendDirectMode = False
         'objParms : interchange object. stores (and returns) local info on send operation  
-        Dim objParms As New mivitixVBSmtpParms(String.Empty, String.Empty, False)
+        Dim objParms As New oclVBSmtpParms(String.Empty, String.Empty, False)
         If moSmtpCli Is Nothing OrElse moSmtpCli.State = CType(6, Rebex.Net.SmtpState) Then
             'O: Object initialization in disconnect function has been skipped. 
             'Or was in connection - disconnection process
@@ -675,9 +675,9 @@ Public Class mivitixVBSmtpClient
     Private mstrSmtpSSLConnectionInfo As String = String.Empty
     Friend Class CCertVerifier
         Implements ICertificateVerifier
-        Private moSmtpParms As mivitixVBSmtpParms
+        Private moSmtpParms As oclVBSmtpParms
 
-        Public Sub New(ByVal oSmtpParms As mivitixVBSmtpParms)
+        Public Sub New(ByVal oSmtpParms As oclVBSmtpParms)
             moSmtpParms = oSmtpParms
         End Sub
 
@@ -693,13 +693,13 @@ Public Class mivitixVBSmtpClient
             ' certificate not trusted, error is logged
             ' connection is established, but the error is reported
             ' to SSLClientConnect function caller through moSmtpParms.PstrSslCertCheckResult
-            moSmtpParms.PstrSslCertCheckResult = mivitixVBLannetraCertVerifAnalyzeResult.Analyze(validation_result, enumAcceptance, socket)
+            moSmtpParms.PstrSslCertCheckResult = oclVBLannetraCertVerifAnalyzeResult.Analyze(validation_result, enumAcceptance, socket)
             Return TlsCertificateAcceptance.Accept
         End Function
     End Class
 
     Private Sub AsyncConnectDone(ByVal asyncResult As IAsyncResult)
-        Dim objParms As mivitixVBSmtpParms = CType(asyncResult.AsyncState, mivitixVBSmtpParms)
+        Dim objParms As oclVBSmtpParms = CType(asyncResult.AsyncState, oclVBSmtpParms)
         mfConnectInProgress = False
         'get Ssl connection info, must be executed after connection, even after connection failure.
         Try
@@ -747,7 +747,7 @@ Public Class mivitixVBSmtpClient
         End Select
     End Function
 
-    Private Sub LoginDone(ByVal oSmtpParms As mivitixVBSmtpParms, ByVal ex As System.Exception)
+    Private Sub LoginDone(ByVal oSmtpParms As oclVBSmtpParms, ByVal ex As System.Exception)
         'oSmtpParms is not used in this func but who knows, i keep the param in case of future use.
         If Not mfAbortInProgress Then
             If ex Is Nothing Then
@@ -760,7 +760,7 @@ Public Class mivitixVBSmtpClient
 
     Private Sub AsyncLogindone(ByVal asyncResult As IAsyncResult)
         mfAuthenticationInProgress = False
-        Dim objParms As mivitixVBSmtpParms = CType(asyncResult.AsyncState, mivitixVBSmtpParms)
+        Dim objParms As oclVBSmtpParms = CType(asyncResult.AsyncState, oclVBSmtpParms)
 
         Try
             Rebex.Legacy.SmtpExtensions.EndLogin(moSmtpCli, asyncResult)
@@ -771,7 +771,7 @@ Public Class mivitixVBSmtpClient
     End Sub
 
     Public Function M_Disconnect(ByRef strErrMsg As String) As Boolean
-        Dim objParms As New mivitixVBSmtpParms
+        Dim objParms As New oclVBSmtpParms
         mfSmtpDisconnectInProgress = True
         mfAbortInProgress = False
 
@@ -788,7 +788,7 @@ Public Class mivitixVBSmtpClient
     End Function
 
     Private Sub AsyncDisconnectDone(ByVal asyncResult As IAsyncResult)
-        Dim objParms As mivitixVBSmtpParms = CType(asyncResult.AsyncState, mivitixVBSmtpParms)
+        Dim objParms As oclVBSmtpParms = CType(asyncResult.AsyncState, oclVBSmtpParms)
         Try
             Dim strServerResponse As String = Rebex.Legacy.SmtpExtensions.EndDisconnect(moSmtpCli, asyncResult)
             RaiseEvent EDisconnectDone(True, strServerResponse)
@@ -886,6 +886,19 @@ Public Class mivitixVBSmtpClient
         SSLImplicit = 1
         SSLExplicit = 2
         SSLCheckCertificate = 256
+        SSLNone = NoSSL
+        SSLAllowUnsecuredMode = SSLCheckCertificate
+        None = NoSSL
+        NO_SSL = NoSSL
+        Off = NoSSL
+        Auto = NoSSL
+        USE_SSL = SSLImplicit
+        Implicit = SSLImplicit
+        Explicit = SSLImplicit
+        USE_STARTTLS = SSLExplicit
+        Ssl = SSLExplicit
+        ExplicitTLS12 = SSLExplicit
+        AUTH_NO_CERTIF_VALIDATION = SSLCheckCertificate
     End Enum
 
     Private Class CMsgSendParms
@@ -912,7 +925,7 @@ Public Class mivitixVBSmtpClient
             PSmtpCliDSN = CType(0, Rebex.Net.DeliveryStatusNotificationConditions)
         End Sub
 
-        Friend Sub M_InitSmtpCli(ByVal oSmtpCli As Smtp, ByRef oLogWriterEvent As mivitixVBLannetraLogwriterEvent)
+        Friend Sub M_InitSmtpCli(ByVal oSmtpCli As Smtp, ByRef oLogWriterEvent As oclVBLannetraLogwriterEvent)
             oSmtpCli.Timeout = Me.PintTimeoutNormal_secs * 1000
             If Not String.IsNullOrEmpty(PstrHeloDomain) Then oSmtpCli.ClientDomain = PstrHeloDomain
             oSmtpCli.EnabledExtensions = CType(2031631, Rebex.Net.SmtpExtensions)
@@ -924,9 +937,9 @@ Public Class mivitixVBSmtpClient
                     oSmtpCli.LogWriter = New FileLogWriter(PstrTraceFile, CType(10, LogLevel))
                 Case TraceOption.ToFileCleartext
                     If String.IsNullOrEmpty(PstrTraceFile) Then Exit Sub
-                    oSmtpCli.LogWriter = New mivitixVBLannetraLogwriterClear(PstrTraceFile, False)
+                    oSmtpCli.LogWriter = New oclVBLannetraLogwriterClear(PstrTraceFile, False)
                 Case TraceOption.ToEvent
-                    oLogWriterEvent = New mivitixVBLannetraLogwriterEvent()
+                    oLogWriterEvent = New oclVBLannetraLogwriterEvent()
                     oSmtpCli.LogWriter = oLogWriterEvent
                 Case TraceOption.None
             End Select
@@ -1016,8 +1029,8 @@ Public Class mivitixVBSmtpClient
         End Property
 
         Public Function GetTraceFileWriteErr(ByVal oSmtpCli As Smtp) As String
-            If TypeOf oSmtpCli.LogWriter Is mivitixVBLannetraLogwriterClear Then
-                Return CType(oSmtpCli.LogWriter, mivitixVBLannetraLogwriterClear).P_strErrMsg
+            If TypeOf oSmtpCli.LogWriter Is oclVBLannetraLogwriterClear Then
+                Return CType(oSmtpCli.LogWriter, oclVBLannetraLogwriterClear).P_strErrMsg
             Else
                 Return String.Empty
             End If
@@ -1211,8 +1224,8 @@ Public Class mivitixVBSmtpClient
         Public ReadOnly Property PTraceFileWriteErr() As String
             Get
                 If moSmtpCliSendDirect IsNot Nothing AndAlso _
-                    TypeOf moSmtpCliSendDirect.LogWriter Is mivitixVBLannetraLogwriterClear Then
-                    Return CType(moSmtpCliSendDirect.LogWriter, mivitixVBLannetraLogwriterClear).P_strErrMsg
+                    TypeOf moSmtpCliSendDirect.LogWriter Is oclVBLannetraLogwriterClear Then
+                    Return CType(moSmtpCliSendDirect.LogWriter, oclVBLannetraLogwriterClear).P_strErrMsg
                 Else
                     Return String.Empty
                 End If
@@ -1382,7 +1395,7 @@ Public Class mivitixVBSmtpClient
                     If ((moSmtpCliSendDirect.SupportedExtensions And Rebex.Net.SmtpExtensions.StartTls) = Rebex.Net.SmtpExtensions.StartTls) And _
                         ((oMsgSendparms.PenuSSLOption And Not SSLOption.SSLCheckCertificate) = SSLOption.SSLExplicit) Then
 
-                        Dim oLoginParms As New mivitixVBSmtpParms()
+                        Dim oLoginParms As New oclVBSmtpParms()
                         Dim enumTmp As SslMode = SslMode.None
                         SmtpSettingsFromSslOption(SSLOption.SSLExplicit, oLoginParms, enumTmp, strErrMsg, moSmtpCliSendDirect.Settings, False, False)
                         moSmtpCliSendDirect.Secure()
@@ -1899,6 +1912,10 @@ Public Class mivitixVBSmtpClient
         ToEvent = 1
         ToFileHexencode = 2
         ToFileCleartext = 3
+        TraceAppend = ToFileCleartext
+        TraceFile = ToFileCleartext
+        TraceNo = None
+        Off = None
     End Enum
 
     Public Enum enumSmtpState

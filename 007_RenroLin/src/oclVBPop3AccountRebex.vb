@@ -189,7 +189,7 @@ Public Class oclVBPop3AccountRebex
 
     Private mfAllowOtherEvents As Boolean = True
 
-    Private WithEvents moLogWriterEvent As oclVBPmgLogwriterEvent
+    Private WithEvents moLogWriterEvent As oclVBLannetraLogwriterEvent
 
     ''' <summary>List of messages that are awaiting to be sent.</summary>
     Private mcollMsgs As List(Of CMsg2Send)
@@ -209,6 +209,12 @@ Public Class oclVBPop3AccountRebex
         Host = 2
         User = 3
         Complete = 4
+        Email = Address
+        mafAddress = Address
+        ofFullMailAddress = Address
+        mafComment = Displayname
+        ofNameOnly = Displayname
+        ofMailboxName = User
     End Enum
     Public Enum MailAttachmenField
         Displayname = 0
@@ -216,6 +222,9 @@ Public Class oclVBPop3AccountRebex
         MediaType = 2
         ContentType = 3
         ContentSubType = 4
+        maletFilename = ContentType
+        maletSMIMEType = ContentType
+        malOriginalName = Filename
     End Enum
 
     Public Enum Pop3State
@@ -226,12 +235,17 @@ Public Class oclVBPop3AccountRebex
         Reading = 4
         Downloading = 5
         No_ErrorRetry = 6
+        Idle = Disconnected
+        RetrievingMessageQuick = Downloading
     End Enum
     Public Enum TraceOption
         None
         ToEvent
         ToFileHexencode
         ToFileCleartext
+        fOff = None
+        fFileAndEvents = ToFileCleartext
+        SmtpCommands_TotalMsgSize = ToFileCleartext
     End Enum
 
 #End Region    ' Enumerations
@@ -1248,10 +1262,10 @@ Public Class oclVBPop3AccountRebex
                 End If
             Case TraceOption.ToFileCleartext
                 If Not String.IsNullOrEmpty(mstrPop3TraceFile) Then
-                    moPop3.LogWriter = New oclVBPmgLogwriterClear(mstrPop3TraceFile, True)
+                    moPop3.LogWriter = New oclVBLannetraLogwriterClear(mstrPop3TraceFile, True)
                 End If
             Case TraceOption.ToEvent
-                moLogWriterEvent = New oclVBPmgLogwriterEvent
+                moLogWriterEvent = New oclVBLannetraLogwriterEvent
                 moPop3.LogWriter = Me.moLogWriterEvent
         End Select
 
@@ -1897,7 +1911,7 @@ Public Class oclVBPop3AccountRebex
     Public Function M_SendMsg(ByVal strServer As String, ByVal intPort As Integer, _
                                  ByVal enuSSLOption As oclVBSmtpClient.SSLOption, _
                                  ByVal strLogin As String, ByVal strPassword As String, _
-                                 ByVal enumAuth As oclVBSmtpClient.PmgSmtpAuthentication, _
+                                 ByVal enumAuth As oclVBSmtpClient.LannetraSmtpAuthentication, _
                                  ByVal strSender As String, ByVal strRcptTo As String, _
                                  ByVal intTimeoutSecs As Integer, _
                                  ByRef strErrMsg As String) As Boolean
@@ -1922,7 +1936,7 @@ Public Class oclVBPop3AccountRebex
     Public Function M_SendMsgColl(ByVal strServer As String, ByVal intPort As Integer, _
                              ByVal enuSSLOption As oclVBSmtpClient.SSLOption, _
                              ByVal strLogin As String, ByVal strPassword As String, _
-                             ByVal enumAuth As oclVBSmtpClient.PmgSmtpAuthentication, _
+                             ByVal enumAuth As oclVBSmtpClient.LannetraSmtpAuthentication, _
                              ByVal intTimeoutSecs As Integer, _
                              ByRef strErrMsg As String) As Boolean
         Dim oSmtpParms As New oclVBSmtpParms(String.Empty, String.Empty, False)
@@ -1967,11 +1981,11 @@ Public Class oclVBPop3AccountRebex
                     End If
                 Case TraceOption.ToFileCleartext
                     If Not String.IsNullOrEmpty(mstrSmtpTraceFile) Then
-                        moSmtp.LogWriter = New oclVBPmgLogwriterClear(mstrSmtpTraceFile, False)
+                        moSmtp.LogWriter = New oclVBLannetraLogwriterClear(mstrSmtpTraceFile, False)
                     End If
                 Case TraceOption.ToEvent
                     If moLogWriterEvent Is Nothing Then
-                        moLogWriterEvent = New oclVBPmgLogwriterEvent
+                        moLogWriterEvent = New oclVBLannetraLogwriterEvent
                     End If
                     moSmtp.LogWriter = Me.moLogWriterEvent
                 Case TraceOption.None
@@ -2249,7 +2263,7 @@ Public Class oclVBPop3AccountRebex
     ''' <param name="strHdrVal">Value of the header.</param>
     ''' <param name="fAtBeginning">If True, the header is inserted at the beginning.</param>
     Public Sub M_MsgAddHeader(ByVal idx As Integer, ByVal strHdrName As String, _
-                              ByVal strHdrVal As String, ByVal fAtBeginning As Boolean)
+                              ByVal strHdrVal As String, Optional ByVal fAtBeginning As Boolean = False)
         Dim ofakeMsg As CMsg2Send = Me.mcollMsgs.Item(idx)
         If fAtBeginning Then
             ofakeMsg.PMailMsg.Headers.Insert(0, strHdrName, strHdrVal)
@@ -2432,8 +2446,8 @@ Public Class oclVBPop3AccountRebex
     End Property
     Public ReadOnly Property PPop3TraceFileWriteErr() As String
         Get
-            If Not moPop3 Is Nothing AndAlso TypeOf (moPop3.LogWriter) Is oclVBPmgLogwriterClear Then
-                Return (CType(moPop3.LogWriter, oclVBPmgLogwriterClear)).P_strErrMsg
+            If Not moPop3 Is Nothing AndAlso TypeOf (moPop3.LogWriter) Is oclVBLannetraLogwriterClear Then
+                Return (CType(moPop3.LogWriter, oclVBLannetraLogwriterClear)).P_strErrMsg
             Else
                 Return String.Empty
             End If
@@ -2441,8 +2455,8 @@ Public Class oclVBPop3AccountRebex
     End Property
     Public ReadOnly Property PSmtpTraceFileWriteErr() As String
         Get
-            If Not Me.moSmtp Is Nothing AndAlso TypeOf (moSmtp.LogWriter) Is oclVBPmgLogwriterClear Then
-                Return (CType(moSmtp.LogWriter, oclVBPmgLogwriterClear)).P_strErrMsg
+            If Not Me.moSmtp Is Nothing AndAlso TypeOf (moSmtp.LogWriter) Is oclVBLannetraLogwriterClear Then
+                Return (CType(moSmtp.LogWriter, oclVBLannetraLogwriterClear)).P_strErrMsg
             Else
                 Return String.Empty
             End If
@@ -2471,7 +2485,7 @@ Public Class oclVBPop3AccountRebex
             If res.Valid Then
                 Return TlsCertificateAcceptance.Accept
             Else
-                moPop3ServerParms.PstrSslCertCheckResult = oclVBPmgCertVerifAnalyzeResult.Analyze(res, enumAcceptance, socket)
+                moPop3ServerParms.PstrSslCertCheckResult = oclVBLannetraCertVerifAnalyzeResult.Analyze(res, enumAcceptance, socket)
                 Return TlsCertificateAcceptance.Accept
             End If
         End Function

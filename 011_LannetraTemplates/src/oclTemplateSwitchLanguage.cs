@@ -60,9 +60,9 @@ namespace Lannetra.Templates
 
             // Items are added in a fixed order of English, French and German, so a selected index
             // always maps to the same language in this list.
-            cmb.Items.Add(new oclTemplateSwitchLanguage(oclConfig.oeLangID.ENGLISH, LannetraResources.Properties.Resources.GEN_English));
-            cmb.Items.Add(new oclTemplateSwitchLanguage(oclConfig.oeLangID.FRENCH, LannetraResources.Properties.Resources.GEN_French));
-            cmb.Items.Add(new oclTemplateSwitchLanguage(oclConfig.oeLangID.GERMAN, LannetraResources.Properties.Resources.GEN_German));
+            cmb.Items.Add(new oclTemplateSwitchLanguage(oclConfig.oeLangID.English, PmgResources.Properties.Resources.GEN_English));
+            cmb.Items.Add(new oclTemplateSwitchLanguage(oclConfig.oeLangID.French, PmgResources.Properties.Resources.GEN_French));
+            cmb.Items.Add(new oclTemplateSwitchLanguage(oclConfig.oeLangID.German, PmgResources.Properties.Resources.GEN_German));
         }
 
 
@@ -84,8 +84,8 @@ namespace Lannetra.Templates
         {
             //Ask first whether the user really wants to do this
             if (MessageBox.Show(frmOwner, 
-                                LannetraResources.Properties.Resources.UCTLCONFIG_ReplaceWithStandardTemplates,
-                                LannetraResources.Properties.Resources.UCTLCONFIG_ReplaceWithStandardTemplatesTitle,
+                                PmgResources.Properties.Resources.UCTLCONFIG_ReplaceWithStandardTemplates,
+                                PmgResources.Properties.Resources.UCTLCONFIG_ReplaceWithStandardTemplatesTitle,
                                 MessageBoxButtons.YesNo, 
                                 MessageBoxIcon.Question,
                                 MessageBoxDefaultButton.Button2) == DialogResult.Yes)

@@ -1,7 +1,7 @@
 using System;
 using System.Drawing;
 using System.Windows.Forms;
-using LannetraResources.Properties;
+using PmgResources.Properties;
 
 namespace Lannetra.Config.Utility
 {

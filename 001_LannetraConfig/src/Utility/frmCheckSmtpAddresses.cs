@@ -6,7 +6,7 @@ using System.Threading;
 using System.Windows.Forms;
 
 using TalneFen;
-using LannetraResources.Properties;
+using PmgResources.Properties;
 
 namespace Lannetra.Config.Utility
 {

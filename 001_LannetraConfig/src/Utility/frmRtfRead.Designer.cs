@@ -1,7 +1,7 @@
 namespace Lannetra.Config.Utility {
     partial class frmRtfRead {
         private System.ComponentModel.IContainer components;
-        private Pmg.Controls.Specials.oclRtbWithEdit rtbLicenseAgreement;
+        private Lannetra.Controls.Specials.oclRtbWithEdit rtbLicenseAgreement;
 
         protected override void Dispose(bool disposing) {
             if (disposing && (components != null)) {
@@ -12,7 +12,7 @@ namespace Lannetra.Config.Utility {
 
         private void InitializeComponent() {
             System.ComponentModel.ComponentResourceManager resources = new System.ComponentModel.ComponentResourceManager(typeof(frmRtfRead));
-            this.rtbLicenseAgreement = new Pmg.Controls.Specials.oclRtbWithEdit();
+            this.rtbLicenseAgreement = new Lannetra.Controls.Specials.oclRtbWithEdit();
             this.SuspendLayout();
             // 
             // rtbLicenseAgreement

@@ -1,7 +1,7 @@
 using System;
 using System.Windows.Forms;
 using PmgResources;
-using Pmg.Controls.Specials;
+using Lannetra.Controls.Specials;
 
 namespace Lannetra.Config.Utility {
     public partial class frmRtfRead : Form {

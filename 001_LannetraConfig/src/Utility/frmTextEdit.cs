@@ -3,7 +3,7 @@ using System.Drawing;
 using System.Windows.Forms;
 using TalneFen;
 using PmgResources;
-using Pmg.Controls.Specials;
+using Lannetra.Controls.Specials;
 
 namespace Lannetra.Config.Utility {
     public partial class frmTextEdit : Form {

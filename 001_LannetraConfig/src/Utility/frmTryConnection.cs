@@ -5,7 +5,7 @@ using System.Windows.Forms;
 using System.Threading;
 using System.Globalization;
 
-using LannetraResources.Properties;
+using PmgResources.Properties;
 using RenroLin;
 
 using GenUtilC;
@@ -87,18 +87,18 @@ namespace Lannetra.Config.Utility
 
 			// Connection to the POP3 server
 			#region connection
-			moPop3Client.PPop3TraceOption = oclVBPop3AccountRebex.TraceOption.enuTraceConsole;
+			moPop3Client.PPop3TraceOption = oclVBPop3AccountRebex.TraceOption.ToEvent;
 
             // These notices are logged only when SSL is requested and the matching option allows
             // everything.
-            if (enuSSL != oclVBSmtpClient.SSLOption.enuSmtp_SSL_None)
+            if (enuSSL != oclVBSmtpClient.SSLOption.NoSSL)
             {
                 if (oOptions == null || oOptions.PAllowAllSslCipherSuites)
                 {
                     AddToLog(Resources.TRYCONN_SslAllCipherSuitesEnabled);
                 }
             }
-            if (enuSSL != oclVBSmtpClient.SSLOption.enuSmtp_SSL_None)
+            if (enuSSL != oclVBSmtpClient.SSLOption.NoSSL)
             {
                 if (oOptions == null || oOptions.PAllowAllSslVersions)
                 {
@@ -184,7 +184,7 @@ namespace Lannetra.Config.Utility
 
             // An error while already disconnected is logged as a warning. In every other state it
             // is an error.
-            if (enumState == oclVBPop3AccountRebex.Pop3State.enuState_Disconnected)
+            if (enumState == oclVBPop3AccountRebex.Pop3State.Disconnected)
             {
                 AddToLog(string.Format(Resources.TRYCONN_Warning, strErrMsg));
             }
@@ -247,14 +247,14 @@ namespace Lannetra.Config.Utility
 			moSmtpClient.PSslAllowAllSuites = (oOptions == null || oOptions.PAllowAllSslCipherSuites);
 			moSmtpClient.PSslAllowAllVersions = (oOptions == null || oOptions.PAllowAllSslVersions);
 			
-            if (enuSSL != oclVBSmtpClient.SSLOption.enuSmtp_SSL_None)
+            if (enuSSL != oclVBSmtpClient.SSLOption.NoSSL)
             {
                 if (oOptions == null || oOptions.PAllowAllSslCipherSuites)
                 {
                     AddToLog(Resources.TRYCONN_SslAllCipherSuitesEnabled);
                 }
             }
-            if (enuSSL != oclVBSmtpClient.SSLOption.enuSmtp_SSL_None)
+            if (enuSSL != oclVBSmtpClient.SSLOption.NoSSL)
             {
                 if (oOptions == null || oOptions.PAllowAllSslVersions)
                 {
@@ -264,7 +264,7 @@ namespace Lannetra.Config.Utility
 
 			// Without login, both the authentication mode and the credentials passed to M_Connect
 			// are blanked.
-			oclVBSmtpClient.LannetraSmtpAuthentication enuAuth = (fDoLogin ? oclVBSmtpClient.LannetraSmtpAuthentication.enuLannetraSmtpAuth_Automatic : oclVBSmtpClient.LannetraSmtpAuthentication.enuLannetraSmtpAuth_None);
+			oclVBSmtpClient.LannetraSmtpAuthentication enuAuth = (fDoLogin ? oclVBSmtpClient.LannetraSmtpAuthentication.Auto : oclVBSmtpClient.LannetraSmtpAuthentication.None);
             this.mfCloseAfterComplete = fCloseAfterComplete;
 			string strErrMsg = string.Empty;
 
@@ -445,14 +445,14 @@ namespace Lannetra.Config.Utility
 			// Assign html body
 			moPop3Client.M_MsgSetHtml(intMessIndex, strBody);
 
-            if (enuSSL != oclVBSmtpClient.SSLOption.enuSmtp_SSL_None)
+            if (enuSSL != oclVBSmtpClient.SSLOption.NoSSL)
             {
                 if (oOptions == null || oOptions.PAllowAllSslCipherSuites)
                 {
                     AddToLog(Resources.TRYCONN_SslAllCipherSuitesEnabled);
                 }
             }
-            if (enuSSL != oclVBSmtpClient.SSLOption.enuSmtp_SSL_None)
+            if (enuSSL != oclVBSmtpClient.SSLOption.NoSSL)
             {
                 if (oOptions == null || oOptions.PAllowAllSslVersions)
                 {
@@ -500,23 +500,23 @@ namespace Lannetra.Config.Utility
             // oOptions.
             if (oOptions.PfInboundSmtpTrace)
 			{
-				moPop3Client.PSmtpTraceOption = oclVBPop3AccountRebex.TraceOption.enuTraceFile;
+				moPop3Client.PSmtpTraceOption = oclVBPop3AccountRebex.TraceOption.ToFileCleartext;
                 moPop3Client.PSmtpTraceFile = oOptions.PstrInboundSmtpTraceFile;
 				AddToLog(Resources.TRYCONN_TestMessage_TraceActivated);
 			}
 			else
 			{
-				moPop3Client.PSmtpTraceOption = oclVBPop3AccountRebex.TraceOption.enuTraceNone;
+				moPop3Client.PSmtpTraceOption = oclVBPop3AccountRebex.TraceOption.None;
 			}
 
-            if (enuSSL != oclVBSmtpClient.SSLOption.enuSmtp_SSL_None)
+            if (enuSSL != oclVBSmtpClient.SSLOption.NoSSL)
             {
                 if (oOptions == null || oOptions.PAllowAllSslCipherSuites)
                 {
                     AddToLog(Resources.TRYCONN_SslAllCipherSuitesEnabled);
                 }
             }
-            if (enuSSL != oclVBSmtpClient.SSLOption.enuSmtp_SSL_None)
+            if (enuSSL != oclVBSmtpClient.SSLOption.NoSSL)
             {
                 if (oOptions == null || oOptions.PAllowAllSslVersions)
                 {

@@ -10,7 +10,7 @@ namespace Lannetra.Config.Utility
 	/// Dialog that runs the content-filtering rules against either a message typed into the fields
 	/// or one read from a file, and shows whether the first matching rule holds it or lets it pass.
 	/// </summary>
-	public class frmTryContentCheck : Lannetra.Config.Utility.frmProp
+	public class frmTryContentCheck : Lannetra.Config.frmProp
 	{
 		#region Windows Form Designer generated code
 		private Button cmdTry;
@@ -48,14 +48,14 @@ namespace Lannetra.Config.Utility
 		private System.ComponentModel.IContainer components = null;
 		#endregion
 
-		public frmTryContentCheck( oclLannetraConfig oLannetraConfig )
+		public frmTryContentCheck( oclPmgConfig oLannetraConfig )
 		{
 			InitializeComponent();
 
 			moRules = oLannetraConfig.PRules;
 			FillPop3Combo( cmbPop3Account, oLannetraConfig.PPop3Accounts );
 
-			cmdClose.Text = LannetraResources.Properties.Resources.GEN_Close;
+			cmdClose.Text = PmgResources.Properties.Resources.GEN_Close;
 
 			moPop3Client.EUnexpectedError += new RenroLin.oclVBPop3AccountRebex.EUnexpectedErrorEventHandler( moPop3Client_EUnexpectedError );
 		}
@@ -145,12 +145,12 @@ namespace Lannetra.Config.Utility
 		{
 			using( OpenFileDialog dlg = new OpenFileDialog() )
 			{
-				dlg.Filter = LannetraResources.Properties.Resources.GEN_FileMaskEmail;
+				dlg.Filter = PmgResources.Properties.Resources.GEN_FileMaskEmail;
 				dlg.FilterIndex = 0;
 				dlg.CheckFileExists = true;
 				dlg.CheckPathExists = true;
 				dlg.AddExtension = true;
-				dlg.Title = LannetraResources.Properties.Resources.TRYCONTENTCHECK_SelectFileWithMessage;
+				dlg.Title = PmgResources.Properties.Resources.TRYCONTENTCHECK_SelectFileWithMessage;
 
 				if( dlg.ShowDialog() == DialogResult.OK )
 				{
@@ -163,7 +163,7 @@ namespace Lannetra.Config.Utility
 						EnableControls( false );
 						chkMsgFromFile.Checked = true;
 						chkMsgFromFile.Enabled = true;
-						txtSenderAddress.Text = moPop3Client.get_PIncFrom( false, 0, RenroLin.oclVBPop3AccountRebex.MailAddressField.eMailAddress );
+						txtSenderAddress.Text = moPop3Client.get_PIncFrom( false, 0, RenroLin.oclVBPop3AccountRebex.MailAddressField.Address );
 						txtSubject.Text = moPop3Client.get_PIncSubject( false );
 						txtHtml.Text = moPop3Client.PIncHtmlText;
 						List<string> sl = TalneFen.oclRule.GetListOfAttachments( moPop3Client );
@@ -225,13 +225,13 @@ namespace Lannetra.Config.Utility
 			// so a warning is appended to the result.
 			if( moRules.P_fWeHavePop3AccountSelectiveRules && oPop3Account == null )
 			{
-				strPop3SensitiveWarning = LannetraResources.Properties.Resources.TRYCCHECK_Pop3SensitiveWarning;
+				strPop3SensitiveWarning = PmgResources.Properties.Resources.TRYCCHECK_Pop3SensitiveWarning;
 			}
 
 			if( oActiveRule == null )
 			{
 				txtResult.ForeColor = SystemColors.WindowText;
-				txtResult.Text = LannetraResources.Properties.Resources.TRYCCHECK_NotIntercepted + "\r\n" + strReason + strPop3SensitiveWarning;
+				txtResult.Text = PmgResources.Properties.Resources.TRYCCHECK_NotIntercepted + "\r\n" + strReason + strPop3SensitiveWarning;
 				lbResultColor.BackColor = Color.Transparent;
 			}
 			else
@@ -241,10 +241,10 @@ namespace Lannetra.Config.Utility
 				switch( oActiveRule.PFunction )
 				{
 					case TalneFen.oclRule.RuleFunction.Intercept:
-						txtResult.Text = LannetraResources.Properties.Resources.TRYCCHECK_Intercepted + "\r\n" + strReason + strPop3SensitiveWarning;
+						txtResult.Text = PmgResources.Properties.Resources.TRYCCHECK_Intercepted + "\r\n" + strReason + strPop3SensitiveWarning;
 						break;
-					case TalneFen.oclRule.RuleFunction.NotIntercept:
-						txtResult.Text = LannetraResources.Properties.Resources.TRYCCHECK_PassThrough + "\r\n" + strReason + strPop3SensitiveWarning;
+					case TalneFen.oclRule.RuleFunction.PassThrough:
+						txtResult.Text = PmgResources.Properties.Resources.TRYCCHECK_PassThrough + "\r\n" + strReason + strPop3SensitiveWarning;
 						break;
 				}
 				lbResultColor.BackColor = oActiveRule.PDisplayColor;

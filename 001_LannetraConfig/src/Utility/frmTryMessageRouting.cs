@@ -11,7 +11,7 @@ namespace Lannetra.Config.Utility
 	/// destination server, bounce notices to the sender, and warnings for undeletable,
 	/// undeliverable or over-recipient messages.
 	/// </summary>
-	public class frmTryMessageRouting : Lannetra.Config.Utility.frmProp
+	public class frmTryMessageRouting : Lannetra.Config.frmProp
 	{
 
 		#region Constants
@@ -23,7 +23,7 @@ namespace Lannetra.Config.Utility
 		#region Variables
 
 		private TalneFen.oclPop3Account	moPop3Account;
-		private oclLannetraConfig				moLannetraConfig;
+		private oclPmgConfig				moLannetraConfig;
 		private RenroLin.oclVBPop3AccountRebex moPop3ClientWithMsg = new RenroLin.oclVBPop3AccountRebex();
 		/// <summary>
 		/// Captured on the UI thread, because the error event can arrive on another thread whose UI
@@ -53,7 +53,7 @@ namespace Lannetra.Config.Utility
 		private System.ComponentModel.IContainer components = null;
 		#endregion
 
-		public frmTryMessageRouting( oclLannetraConfig oLannetraConfig, TalneFen.oclPop3Account oPop3Account )
+		public frmTryMessageRouting( oclPmgConfig oLannetraConfig, TalneFen.oclPop3Account oPop3Account )
 		{
 			InitializeComponent();
 
@@ -62,7 +62,7 @@ namespace Lannetra.Config.Utility
 			// The designer title holds a {0} placeholder that is replaced by the account label.
 			this.Text = string.Format( this.Text, oPop3Account.PstrLabel );
 
-			cmdClose.Text = LannetraResources.Properties.Resources.GEN_Close;
+			cmdClose.Text = PmgResources.Properties.Resources.GEN_Close;
 			// The designer text is a format string with a recipient count placeholder; it is kept
 			// in Tag because Text is overwritten with the formatted result on each run.
 			lbTooMany.Tag = lbTooMany.Text;	// to save text and inject arg1
@@ -98,7 +98,7 @@ namespace Lannetra.Config.Utility
 
 				if( moPop3Account.ParrRoutingCrit == null || moPop3Account.ParrRoutingCrit.Count == 0 )
 				{
-					txtResult.Text = LannetraResources.Properties.Resources.TRYMSGROUT_NoRoutingCrit;
+					txtResult.Text = PmgResources.Properties.Resources.TRYMSGROUT_NoRoutingCrit;
 				}
 				else
 				{
@@ -144,7 +144,7 @@ namespace Lannetra.Config.Utility
 					// written.
 					if( ! string.IsNullOrEmpty( strSrvr ) )
 					{
-						strConsoleOut += string.Format( LannetraResources.Properties.Resources.TRYMSGROUT_RoutedTo + "\r\n", strSrvr, strListSrvr );
+						strConsoleOut += string.Format( PmgResources.Properties.Resources.TRYMSGROUT_RoutedTo + "\r\n", strSrvr, strListSrvr );
 					}
 
 					if( moLannetraConfig.POptions.PfDebug )
@@ -160,11 +160,11 @@ namespace Lannetra.Config.Utility
 					// empty, still produces a line.
 					if( slUnknownRecip != null )
 					{
-						strConsoleOut += string.Format( LannetraResources.Properties.Resources.TRYMSGROUT_NotifBackToSenderUnknown + "\r\n", strToRecip, string.Join( ", ", slUnknownRecip.ToArray() ) );
+						strConsoleOut += string.Format( PmgResources.Properties.Resources.TRYMSGROUT_NotifBackToSenderUnknown + "\r\n", strToRecip, string.Join( ", ", slUnknownRecip.ToArray() ) );
 					}
 					if( slLeftCompanyRecip != null )
 					{
-						strConsoleOut += string.Format( LannetraResources.Properties.Resources.TRYMSGROUT_NotifBackToSenderLeftCompany + "\r\n",
+						strConsoleOut += string.Format( PmgResources.Properties.Resources.TRYMSGROUT_NotifBackToSenderLeftCompany + "\r\n",
 							strToRecip, moLannetraConfig.PRules.P_LabelLeftOrgList, string.Join( ", ", slLeftCompanyRecip.ToArray() ) );
 					}
 
@@ -186,12 +186,12 @@ namespace Lannetra.Config.Utility
 		{
 			using( OpenFileDialog dlg = new OpenFileDialog() )
 			{
-				dlg.Filter = LannetraResources.Properties.Resources.GEN_FileMaskEmail;
+				dlg.Filter = PmgResources.Properties.Resources.GEN_FileMaskEmail;
 				dlg.FilterIndex = 0;
 				dlg.CheckFileExists = true;
 				dlg.CheckPathExists = true;
 				dlg.AddExtension = true;
-				dlg.Title = LannetraResources.Properties.Resources.TRYCONTENTCHECK_SelectFileWithMessage;
+				dlg.Title = PmgResources.Properties.Resources.TRYCONTENTCHECK_SelectFileWithMessage;
 
 				if( dlg.ShowDialog() == DialogResult.OK )
 				{

@@ -1,4 +1,4 @@
-using Lannetra.Config.Resources;
+
 
 namespace Lannetra.Config.Utility
 {

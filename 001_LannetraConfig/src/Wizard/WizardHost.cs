@@ -246,7 +246,7 @@ namespace Lannetra.Config.Wizard
             // no modifications ...
 
             // Options:
-            moPmgConfig.POptions.PSchedule.P_enumSequence = oclOptions.CSchedule.SessionSequence.Normal;
+            moPmgConfig.POptions.PSchedule.P_enumSequence = oclOptions.CSchedule.SessionSequence.OutQIndependent;
             moPmgConfig.POptions.PSchedule.M_SendOutSetDefaults();
 
             // Add entries in collections:

@@ -116,7 +116,7 @@ namespace Lannetra.Config.Wizard
             }
             else
             {
-                this.uctlSSL.PSelectedOption = oclVBSmtpClient.SSLOption.SSLOff;
+                this.uctlSSL.PSelectedOption = oclVBSmtpClient.SSLOption.NoSSL;
                 this.uctlSSL.Enabled = false;
             }
             // This must follow the SSL option assignment, because CurrentSendToPort can return the
@@ -314,7 +314,7 @@ namespace Lannetra.Config.Wizard
             {
                 switch (this.pSelectedMailserverType.PType)
                 {
-                    case oclInternalMailServer.SmtpServerType.CustomSmtp:
+                    case oclInternalMailServer.SmtpServerType.OTHER:
                         this.txtSendIncomingTo.Enabled = true;
                         break;
                     default:
@@ -578,7 +578,7 @@ namespace Lannetra.Config.Wizard
             this.uctlSSL.PCurrentPort = 0;
             this.uctlSSL.PfNotSelected = false;
             this.uctlSSL.PProtocol = TalneFen.oclConfig.oeMailProtocol.SMTP;
-            this.uctlSSL.PSelectedOption = RenroLin.oclVBSmtpClient.SSLOption.SSLOff;
+            this.uctlSSL.PSelectedOption = RenroLin.oclVBSmtpClient.SSLOption.NoSSL;
             this.uctlSSL.SettingsChanged += new System.EventHandler(this.uctlSSL_SettingsChanged);
             this.uctlSSL.Change_Port += new System.EventHandler(this.uctlSSL_Change_Port);
             // 

@@ -5,7 +5,7 @@ using System.Windows.Forms;
 using TalneFen;
 using RenroLin;
 using Lannetra.Config.Utility;
-using LannetraResources.Properties;
+using PmgResources.Properties;
 using GenUtilB;
 using GenUtilC;
 
@@ -53,7 +53,7 @@ namespace Lannetra.Config.Wizard
             moWizConfig = oWizConfig;
 
             WizardHost.ControlTextSaveAndRestore(lblinkExplanation, ref m_lblinkExplationtext);
-            oclUtilC.LinkLabelAddLink(lblinkExplanation, oclConfig.URL_Lannetra + Resources.GEN_LangFolderURL + "/getstarted.asp#Outgoing");
+            oclUtilC.LinkLabelAddLink(lblinkExplanation, oclConfig.URL_Pmg + Resources.GEN_LangFolderURL + "/getstarted.asp#Outgoing");
 
             // The designer puts the hint text in Tag. With no Tag the cast gives null and no cue
             // text is set.
@@ -207,7 +207,7 @@ namespace Lannetra.Config.Wizard
             lbSmtpRelayPort.Enabled = f;
             txtIspSmtpPort.Enabled = f;
             // SSL/TLS can be chosen only in relay mode and only when the license allows it.
-            uctlUseSslTls.Enabled = f && moWizConfig.PLicenseLannetra.P_AllowSSL;
+            uctlUseSslTls.Enabled = f && moWizConfig.PLicensePmg.P_AllowSSL;
             // Disabling this box also raises EnabledChanged, which is wired to
             // chkRequiresLogin_CheckedChanged. That keeps the credential fields in step with relay
             // mode.

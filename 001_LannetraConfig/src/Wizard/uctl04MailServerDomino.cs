@@ -3,7 +3,7 @@ using System.Collections.Generic;
 using System.Drawing;
 using System.Windows.Forms;
 using TalneFen;
-using LannetraResources.Properties;
+using PmgResources.Properties;
 using GenUtilC;
 
 namespace Lannetra.Config.Wizard
@@ -49,7 +49,7 @@ namespace Lannetra.Config.Wizard
             // The saved and restored label text is formatted on every Load. Without the restore, a
             // second Load would format text whose placeholder was already filled in.
             WizardHost.ControlTextSaveAndRestore(linklabelSeeWeb, ref m_linklabelSeeWeb);
-            oclUtilC.LinkLabelAddLink(linklabelSeeWeb, oclConfig.URL_Lannetra + Resources.GEN_LangFolderURL + "/dominor5.asp");
+            oclUtilC.LinkLabelAddLink(linklabelSeeWeb, oclConfig.URL_Pmg + Resources.GEN_LangFolderURL + "/dominor5.asp");
 
             WizardHost.ControlTextSaveAndRestore(lbCurrentServerDocExpl, ref m_lbCurrentServerDocExpl);
             // The {0} in the label text receives the incoming port.

@@ -1,7 +1,7 @@
 using System.Collections.Generic;
 using System.Drawing;
 using System.Windows.Forms;
-using LannetraResources.Properties;
+using PmgResources.Properties;
 using TalneFen;
 
 namespace Lannetra.Config.Wizard

@@ -46,17 +46,17 @@ namespace Lannetra.Config.Wizard
 			string strFileName;
 			switch (oWizConfig.PInternalMailServer.P_ServerType)
 			{
-				case oclInternalMailServer.SmtpServerType.eV2007: strFilePrefix = "msexchange2007.asp"; break;
-				case oclInternalMailServer.SmtpServerType.eV2010: strFilePrefix = "msexchange2010.asp"; break;
-				case oclInternalMailServer.SmtpServerType.eV2013: strFilePrefix = "msexchange2013.asp"; break;
+				case oclInternalMailServer.SmtpServerType.Exch2k7: strFilePrefix = "msexchange2007.asp"; break;
+				case oclInternalMailServer.SmtpServerType.Exch2k10: strFilePrefix = "msexchange2010.asp"; break;
+				case oclInternalMailServer.SmtpServerType.Exch2k13: strFilePrefix = "msexchange2013.asp"; break;
 				// Only these three Exchange types have a guide page. Any other server type
 				// reaching this page throws, so RelevantForServerType must keep other types away.
 				default:
 					throw new System.ComponentModel.InvalidEnumArgumentException("Exchange 20XX page: wizard routing problem");
 			}
-			strFileName = oclConfig.URL_Lannetra + strFilePrefix;
+			strFileName = oclConfig.URL_Pmg + strFilePrefix;
 
-			string strParams = "?" + string.Format("Lang={0}", LannetraResources.Properties.Resources.GEN_LangFolderURL);
+			string strParams = "?" + string.Format("Lang={0}", PmgResources.Properties.Resources.GEN_LangFolderURL);
 			if (oWizConfig.POutgoing.P_TakeCareOf)
 			{
 				// A remote mail server gets this machine's address and a port of 0. Only a local

@@ -8,7 +8,7 @@ using Lannetra.Config.Utility;
 using TalneFen;
 using Lannetra.Config.Wizard;
 using RenroLin;
-using LannetraResources;
+using PmgResources;
 
 namespace Lannetra.Config.Wizard
 {
@@ -41,11 +41,11 @@ namespace Lannetra.Config.Wizard
 			moWizConfig = oWizConfig;
 
 			// The SSL choice is enabled only when the license allows SSL.
-			this.uctlSslOption.Enabled = oWizConfig.PLicenseLannetra.P_AllowSSL;
+			this.uctlSslOption.Enabled = oWizConfig.PLicensePmg.P_AllowSSL;
 
-			this.lbUsername.Text = LannetraResources.Properties.Resources.GEN_Username;
-			this.lbPassword.Text = LannetraResources.Properties.Resources.GEN_Password;
-			this.cmdTryConnection.Text = LannetraResources.Properties.Resources.GEN_TryConnection;
+			this.lbUsername.Text = PmgResources.Properties.Resources.GEN_Username;
+			this.lbPassword.Text = PmgResources.Properties.Resources.GEN_Password;
+			this.cmdTryConnection.Text = PmgResources.Properties.Resources.GEN_TryConnection;
 		}
 
 		/// <summary>
@@ -117,7 +117,7 @@ namespace Lannetra.Config.Wizard
 				this.txtPop3Server.Text = this.txtPop3Server.Text.Trim();
 				if (string.IsNullOrEmpty(this.txtPop3Server.Text))
 				{
-					this.mstrValidationMessage = LannetraResources.Properties.Resources.POP3ACCNT_NeedHostName;
+					this.mstrValidationMessage = PmgResources.Properties.Resources.POP3ACCNT_NeedHostName;
 					this.txtPop3Server.Focus();
 					return false;
 				}
@@ -132,7 +132,7 @@ namespace Lannetra.Config.Wizard
 				this.txtUsername.Text = this.txtUsername.Text.Trim();
 				if (string.IsNullOrEmpty(this.txtUsername.Text) || string.IsNullOrEmpty(this.uctlPop3Password.txtPassword.Text))
 				{
-					this.mstrValidationMessage = LannetraResources.Properties.Resources.POP3ACCNT_MissingCredentials;
+					this.mstrValidationMessage = PmgResources.Properties.Resources.POP3ACCNT_MissingCredentials;
 					this.txtUsername.Focus();
 					return false;
 				}
@@ -208,8 +208,8 @@ namespace Lannetra.Config.Wizard
 			this.lbPassword = new System.Windows.Forms.Label();
 			this.txtPop3Server = new System.Windows.Forms.TextBox();
 			this.cmdTryConnection = new System.Windows.Forms.Button();
-			this.uctlSslOption = new Lannetra.Config.Wizard.uctlSSL();
-			this.uctlPop3Password = new Lannetra.Config.Wizard.uctlPassword();
+			this.uctlSslOption = new Lannetra.Config.uctlSSL();
+			this.uctlPop3Password = new Lannetra.Config.uctlPassword();
 			this.chkDontDelete = new System.Windows.Forms.CheckBox();
 			this.SuspendLayout();
 			// 

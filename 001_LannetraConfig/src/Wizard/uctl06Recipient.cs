@@ -108,7 +108,7 @@ namespace Lannetra.Config.Wizard
 				bool IsEx;
 				if (!GenUtilC.oclInetMail.ValidSmtpAddr(this.txtSmtpAddress.Text, out IsEx))
 				{
-					this.mstrValidationMessage = LannetraResources.Properties.Resources.RECIP_SmtpAddrNonValid;
+					this.mstrValidationMessage = PmgResources.Properties.Resources.RECIP_SmtpAddrNonValid;
 					return false;
 				}
 				return true;

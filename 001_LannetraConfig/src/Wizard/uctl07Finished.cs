@@ -36,14 +36,14 @@ namespace Lannetra.Config.Wizard
         {
             // Runs before the links are added on each Load, with m_lbGettingStarted holding the
             // label text between visits. Both addresses put the language folder in the path. For a
-            // language folder "en", the guide is URL_Lannetra + "en/getstarted.asp", while the
+            // language folder "en", the guide is URL_Pmg + "en/getstarted.asp", while the
             // Exchange page passes the language as a query parameter instead.
             WizardHost.ControlTextSaveAndRestore(this.lblinkGettingStarted, ref m_lbGettingStarted);
             
             //Getting Started guide and FAQ links
             GenUtilC.oclUtilC.LinkLabelAddLink(this.lblinkGettingStarted,
-                TalneFen.oclConfig.URL_Lannetra + LannetraResources.Properties.Resources.GEN_LangFolderURL + "/getstarted.asp",
-                TalneFen.oclConfig.URL_Lannetra + LannetraResources.Properties.Resources.GEN_LangFolderURL + "/faq.asp");
+                TalneFen.oclConfig.URL_Pmg + PmgResources.Properties.Resources.GEN_LangFolderURL + "/getstarted.asp",
+                TalneFen.oclConfig.URL_Pmg + PmgResources.Properties.Resources.GEN_LangFolderURL + "/faq.asp");
         }
 
         /// <summary>

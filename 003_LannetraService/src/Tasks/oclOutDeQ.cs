@@ -141,7 +141,7 @@ namespace Lannetra.Service.Tasks
 					case HowToSend.ErrorMissingCredentials:
 						oQedMsg.P_Done = true;
 						oQedMsg.P_ErrorInfo = "No SMTP login credentials available for sender";
-						oQedMsg.P_SendNotification = oclQedSmtpMsg.Notification.AllRecipFailed;
+						oQedMsg.P_SendNotification = oclQedSmtpMsg.Notification.Error;
 						break;
 				} // switch (enuHowToSend)
 				
@@ -180,12 +180,12 @@ namespace Lannetra.Service.Tasks
 					string strErrMsg;
 					if (oRebexSync.M_Connect(moOutgoing.P_strHelo
 					                         , strSmtpServer, intToPort, enuSSLOption, strLogin, strPwd, oclConfig.BoolToSmtpAuth(fAuth, moOutgoing.P_fUseCramMd5IfAvail), mOutDeQs.PConnectionTimeout
-					                         , out strErrMsg
-					                         , out strSyncMsg)) {
+					                         , out strSyncMsg
+					                         , out strErrMsg)) {
 						strStep = "after.conn";
 						if (oSmtpClient.P_IsConnected) {
 							fConnectionEstablished = true;
-							SmtpConnectDone(strConnecting, oSmtpClient, fAuth, strErrMsg);
+							SmtpConnectDone(strConnecting, oSmtpClient, fAuth, strSyncMsg);
 						} else {
 							AddToLog(strConnecting, false, oclServiceMessage.MessageStyle.Error);
 							AddToLog(Resources.GEN_Error + "Lost connection to SMTP relay server.", false, oclServiceMessage.MessageStyle.Error);
@@ -403,7 +403,7 @@ namespace Lannetra.Service.Tasks
 					}
 				
 					oQedMsg.P_Done = true;
-					oQedMsg.P_SendNotification = fNotify ? oclQedSmtpMsg.Notification.SomeRcptFailed : oclQedSmtpMsg.Notification.AllOK;
+					oQedMsg.P_SendNotification = fNotify ? oclQedSmtpMsg.Notification.Short : oclQedSmtpMsg.Notification.None;
 					oQedMsg.P_SendToArchive = fRcptSuccessful1stTime && moOutgoing.PArchiveToRecipient != null;
 				} else {
 					strStep = "result.false";
@@ -420,7 +420,7 @@ namespace Lannetra.Service.Tasks
 		
 		private void SendMailMsgDoneNOKDirect(oclQedSmtpMsg oQedMsg, bool fNotify, bool fExGood, string strGoodRecips, bool fRcptSuccessful1stTime)
 		{
-			oQedMsg.P_SendNotification = fNotify ? oclQedSmtpMsg.Notification.SomeRcptFailed : oclQedSmtpMsg.Notification.AllOK;
+			oQedMsg.P_SendNotification = fNotify ? oclQedSmtpMsg.Notification.Short : oclQedSmtpMsg.Notification.None;
 		
 			oQedMsg.P_SendToArchive = fRcptSuccessful1stTime && moOutgoing.PArchiveToRecipient != null;
 		
@@ -471,7 +471,7 @@ namespace Lannetra.Service.Tasks
 			if (fNotifyNow) {
 				oQedMsg.P_Done = true;
 				oQedMsg.P_ErrorInfo = strErrDesc;
-				oQedMsg.P_SendNotification = oclQedSmtpMsg.Notification.AllRecipFailed;
+				oQedMsg.P_SendNotification = oclQedSmtpMsg.Notification.Error;
 			} else
 				TempErrorFreezeMsg(oQedMsg, false);
 		}
@@ -517,7 +517,7 @@ namespace Lannetra.Service.Tasks
 					}
 
 					oQedMsg.P_Done = true;
-					oQedMsg.P_SendNotification = oclQedSmtpMsg.Notification.AllRecipFailed;
+					oQedMsg.P_SendNotification = oclQedSmtpMsg.Notification.Error;
 					if (oQedMsg.P_ErrorInfo == null) oQedMsg.P_ErrorInfo = string.Empty;
 					oQedMsg.P_ErrorInfo += " - Inconsistent message status: Found message with no pending Recipients to send it to. You may need to resend the message.";
 		    		return false;
@@ -868,12 +868,12 @@ namespace Lannetra.Service.Tasks
 					enuSSL = sr.P_enumSslOption;
 
 					switch (sr.P_DoLogin) {
-						case oclSmtpRelay.DoLogin.YES:
+						case oclSmtpRelay.DoLogin.Single:
 							strLogin = sr.P_Login;
 							strPwd = sr.P_Pwd;
 							fAuth = true;
 							break;
-						case oclSmtpRelay.DoLogin.IndividualLogin:
+						case oclSmtpRelay.DoLogin.WithSendersCreds:
 							oclPop3Account oLogin = SmtpConnectGetPop3Account(oQedMsg, sr.P_Domain);
 							if (oLogin == null) {
 								strLogin = string.Empty;
@@ -968,7 +968,7 @@ namespace Lannetra.Service.Tasks
 			
 			if (oLogin == null) {
 				foreach (oclSmtpAddress oAddress in moSmtpAddresses.PList) {
-					if (oAddress.P_fIsPrincipalSmtpAddress && oAddress.P_SmtpCredStatus == oclSmtpAddress.SmtpCred.ok) {
+					if (oAddress.P_fIsPrincipalSmtpAddress && oAddress.P_SmtpCredStatus == oclSmtpAddress.SmtpCred.OK) {
 						if (string.IsNullOrEmpty(strDomainSelection) == false) {
 							if (oAddress.P_strSmtpAddress.EndsWith("@" + strDomainSelection, StringComparison.InvariantCultureIgnoreCase) == false) {
 								continue;

@@ -405,7 +405,7 @@ namespace Lannetra.Service.Tasks
                             if ((!oMsg.P_Done)
                                 && string.IsNullOrEmpty(oMsg.P_DeletedByAdmin)
                                 && (!oMsg.P_IsFrozen)
-                                && (!oMsg.P_BeingSent) && (oclQedSmtpMsg.ErrQedSmtpMsg.NONE == oMsg.MCheckForErrors(out strErrText)))
+                                && (!oMsg.P_BeingSent) && (oclQedSmtpMsg.ErrQedSmtpMsg.NoError == oMsg.MCheckForErrors(out strErrText)))
                             {
                                 // take this message for sending
                                 pass = "05";

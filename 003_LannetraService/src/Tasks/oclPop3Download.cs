@@ -295,11 +295,11 @@ namespace Lannetra.Service.Tasks
 
                 switch (oVCheck.PDoVCheck)
                 {
-                    case oclVirusCheck.DoIt.No:
+                    case oclVirusCheck.DoIt.Never:
                         return false;
-                    case oclVirusCheck.DoIt.DependsOnPOP3:
+                    case oclVirusCheck.DoIt.WhenTagged:
                         return (oPop3Account.PVcheck ?? false);
-                    case oclVirusCheck.DoIt.AllDoItByDefaultConfigurable:
+                    case oclVirusCheck.DoIt.Always:
                         return (oPop3Account.PVcheck ?? true);
                 }
 
@@ -461,7 +461,7 @@ namespace Lannetra.Service.Tasks
 
                 try
                 {
-                    var oTempl = new oclTemplate(this.moPmgConfig.PConfig, oclTemplate.TemplateType.ToVCheckNotification);
+                    var oTempl = new oclTemplate(this.moPmgConfig.PConfig, oclTemplate.TemplateType.VCheck);
 
                     string strMsgText = oTempl.PText;
 
@@ -507,10 +507,10 @@ namespace Lannetra.Service.Tasks
                     {
                         switch (this.moPmgConfig.PRules.PVirusCheck.PFwdInfectedWhat)
                         {
-                            case oclRule.WhatToSend.AddToOthers:
+                            case oclRule.WhatToSend.NotifyAndMsg:
                                 GenUtilC.oclUtilC.AddToListIfNotInIt(arrInsert2TmpMsg, strToInfIfNotInfToo);
                                 break;
-                            case oclRule.WhatToSend.SendThis:
+                            case oclRule.WhatToSend.PlainMsg:
                                 GenUtilC.oclUtilC.RemoveValueFromList(arrInsert2TmpMsg, strToInfIfNotInfToo);
                                 break;
                             default:
@@ -1046,7 +1046,7 @@ namespace Lannetra.Service.Tasks
                             {
                                 switch (this.moSpamAssConfig.PHiSpamFwd)
                                 {
-                                    case oclRules.CSpamAssassin.SPAMASS_Fwd.SendAsIs:
+                                    case oclRules.CSpamAssassin.SPAMASS_Fwd.Never:
                                         // SendAsIs clears the special routing.
                                         // SMTP_SendNormalAndNotify then treats the message as
                                         // routed nowhere and only logs and counts it as spam.
@@ -1054,7 +1054,7 @@ namespace Lannetra.Service.Tasks
                                         this.moPop3Download.mstrRStratTo = string.Empty;
                                         this.moPop3Download.mstrNewToHdrForLog = string.Empty;
                                         break;
-                                    case oclRules.CSpamAssassin.SPAMASS_Fwd.ForwardAsIs:
+                                    case oclRules.CSpamAssassin.SPAMASS_Fwd.To:
                                         this.moPop3Download.marrRouteTo = new List<string> { this.moSpamAssConfig.PHiSpamFwdToRecip.PSmtpAddress };
                                         this.moPop3Download.mstrRStratTo = "HiLevelSpam";
                                         this.moPop3Download.mstrNewToHdrForLog = this.moSpamAssConfig.PHiSpamFwdToRecip.PSmtpAddress;
@@ -1065,12 +1065,12 @@ namespace Lannetra.Service.Tasks
                             {
                                 switch (this.moSpamAssConfig.PSpamFwd)
                                 {
-                                    case oclRules.CSpamAssassin.SPAMASS_Fwd.SendAsIs:
+                                    case oclRules.CSpamAssassin.SPAMASS_Fwd.Never:
                                         this.moPop3Download.marrRouteTo = null;
                                         this.moPop3Download.mstrRStratTo = string.Empty;
                                         this.moPop3Download.mstrNewToHdrForLog = string.Empty;
                                         break;
-                                    case oclRules.CSpamAssassin.SPAMASS_Fwd.ForwardAsIs:
+                                    case oclRules.CSpamAssassin.SPAMASS_Fwd.To:
                                         this.moPop3Download.marrRouteTo = new List<string> { this.moSpamAssConfig.PSpamFwdToRecip.PSmtpAddress };
                                         this.moPop3Download.mstrRStratTo = "Spam";
                                         this.moPop3Download.mstrNewToHdrForLog = this.moSpamAssConfig.PSpamFwdToRecip.PSmtpAddress;
@@ -3047,7 +3047,7 @@ namespace Lannetra.Service.Tasks
                     {
                         string  strAddress = this.marrUnknownInDomain[i];
                         if (!this.moPmgConfig.PServiceData.PBounceMsgs.M_ShouldSend(strSenderAddress, 
-                                                oclBounceMsg.Reason.Unknown_in_Domain, strAddress))
+                                                oclBounceMsg.Reason.UnknownInDomain, strAddress))
                         {
                             if (this.moPmgConfig.POptions.PfDebug)
                                 this.WriteLog(Resources.GEN_Debug + Resources.GEN_No + @" " +
@@ -3172,7 +3172,7 @@ namespace Lannetra.Service.Tasks
                     return false;
                 }
 
-                var		oMail = new oclTemplate(this.moPmgConfig.PConfig, oclTemplate.TemplateType.ToBigNotification);
+                var		oMail = new oclTemplate(this.moPmgConfig.PConfig, oclTemplate.TemplateType.NotReceivedTooBig);
                 string  strMsgText = oMail.PText;
 
                 this.moPop3Rbx.M_MsgClear();
@@ -3869,7 +3869,7 @@ namespace Lannetra.Service.Tasks
                 if (this.marrUnknownInDomain != null && this.marrUnknownInDomain.Count > 0)
                 {
                     bool    fHeaderMissing;
-                    iMsgT = this.SMTP_PrepBounce(this.marrUnknownInDomain, oclBounceMsg.Reason.Unknown_in_Domain, 
+                    iMsgT = this.SMTP_PrepBounce(this.marrUnknownInDomain, oclBounceMsg.Reason.UnknownInDomain, 
                                                                                             out fHeaderMissing);
                     if (iMsgT < 0)
                     {
@@ -4014,17 +4014,17 @@ namespace Lannetra.Service.Tasks
             oclTemplate.TemplateType     enTypeOfTemplate;
             switch (enumBounceMsgReason)
             {
-                case oclBounceMsg.Reason.Unknown_in_Domain:
-                    enTypeOfTemplate = oclTemplate.TemplateType.ToUnknownInDomain;
+                case oclBounceMsg.Reason.UnknownInDomain:
+                    enTypeOfTemplate = oclTemplate.TemplateType.UnknownInDomain;
                     break;
                 case oclBounceMsg.Reason.LeftCompany:
-                    enTypeOfTemplate = oclTemplate.TemplateType.ToLeftCompany;
+                    enTypeOfTemplate = oclTemplate.TemplateType.LeftCompany;
                     break;
                 case oclBounceMsg.Reason.TooBig:
-                    enTypeOfTemplate = oclTemplate.TemplateType.ToBigBounce;
+                    enTypeOfTemplate = oclTemplate.TemplateType.BounceTooBig;
                     break;
                 default:
-                    enTypeOfTemplate = oclTemplate.TemplateType.Unknown;
+                    enTypeOfTemplate = oclTemplate.TemplateType.Undefined;
                     break;
             }
             var oMsg = new oclTemplate(this.moPmgConfig.PConfig, enTypeOfTemplate);
@@ -4268,6 +4268,7 @@ namespace Lannetra.Service.Tasks
                     return false;
                 }
                 string strReason;
+                string strNewTo4HdrOriginal;
 
                 oclRule         oActiveRule;
                 if (!this.moPmgConfig.PRules.M_ContentCheck(fOnlyHeaders, this.mstrCleanSubject, this.moPop3Rbx, this.moPop3Account, out oActiveRule,
@@ -4309,21 +4310,21 @@ namespace Lannetra.Service.Tasks
                         if (oActiveRule.PfForwardToRecips)
                             switch (oActiveRule.PWhatToSendRecips)
                                 {
-                                case oclRule.WhatToSend.SendThis:
+                                case oclRule.WhatToSend.PlainMsg:
                                     this.AddToArray(this.marrRouteTo, ref arrFwdFullChecked, ref arrFwdRecips);
                                         break;
                                 }
                         if (oActiveRule.PDest1 != null)
                             switch (oActiveRule.PWhatToSendDest1)
                             {
-                                case oclRule.WhatToSend.SendThis:
+                                case oclRule.WhatToSend.PlainMsg:
                                     this.AddToArray(oActiveRule.PDest1.PSmtpAddress, ref arrFwdFullChecked, ref arrFwdRecips);
                                     break;
                             }
                         if (oActiveRule.PDest2 != null)
                             switch (oActiveRule.PWhatToSendDest2)
                             {
-                                case oclRule.WhatToSend.SendThis:
+                                case oclRule.WhatToSend.PlainMsg:
                                     this.AddToArray(oActiveRule.PDest2.PSmtpAddress, ref arrFwdFullChecked, ref arrFwdRecips);
                                     break;
                             }
@@ -4331,21 +4332,21 @@ namespace Lannetra.Service.Tasks
                         if (oActiveRule.PfForwardToRecips)
                             switch (oActiveRule.PWhatToSendRecips)
                             {
-                                case oclRule.WhatToSend.AddToOthers:
+                                case oclRule.WhatToSend.NotifyAndMsg:
                                     this.AddToArray(this.marrRouteTo, ref arrFwdPlainChecked, ref arrFwdRecips);
                                     break;
                             }
                         if (oActiveRule.PDest1 != null)
                             switch (oActiveRule.PWhatToSendDest1)
                             {
-                                case oclRule.WhatToSend.AddToOthers:
+                                case oclRule.WhatToSend.NotifyAndMsg:
                                     this.AddToArray(oActiveRule.PDest1.PSmtpAddress, ref arrFwdPlainChecked, ref arrFwdRecips);
                                     break;
                             }
                         if (oActiveRule.PDest2 != null)
                             switch (oActiveRule.PWhatToSendDest2)
                             {
-                                case oclRule.WhatToSend.AddToOthers:
+                                case oclRule.WhatToSend.NotifyAndMsg:
                                     this.AddToArray(oActiveRule.PDest2.PSmtpAddress, ref arrFwdPlainChecked, ref arrFwdRecips);
                                     break;
                             }
@@ -4353,28 +4354,28 @@ namespace Lannetra.Service.Tasks
                         if (oActiveRule.PfForwardToRecips)
                             switch (oActiveRule.PWhatToSendRecips)
                             {
-                                case oclRule.WhatToSend.NotifyAboutContent:
+                                case oclRule.WhatToSend.NotifyAndHdrs:
                                     this.AddToArray(this.marrRouteTo, ref arrNotifyChecked, ref arrFwdRecips);
                                     break;
                             }
                         if (oActiveRule.PDest1 != null)
                             switch (oActiveRule.PWhatToSendDest1)
                             {
-                                case oclRule.WhatToSend.NotifyAboutContent:
+                                case oclRule.WhatToSend.NotifyAndHdrs:
                                     this.AddToArray(oActiveRule.PDest1.PSmtpAddress, ref arrNotifyChecked, ref arrFwdRecips);
                                     break;
                             }
                         if (oActiveRule.PDest2 != null)
                             switch (oActiveRule.PWhatToSendDest2)
                             {
-                                case oclRule.WhatToSend.NotifyAboutContent:
+                                case oclRule.WhatToSend.NotifyAndHdrs:
                                     this.AddToArray(oActiveRule.PDest2.PSmtpAddress, ref arrNotifyChecked, ref arrFwdRecips);
                                     break;
                             }
 
                     }
 
-                    string          strNewTo4HdrOriginal = this.mstrNewToHdrForLog;
+                    strNewTo4HdrOriginal = this.mstrNewToHdrForLog;
                     this.mstrNewToHdrForLog = this.ArrFusionToStr("Intercept", arrFwdFullChecked, arrFwdPlainChecked, arrNotifyChecked, oclPop3Download.DELIM_AddrList);
                     if (arrFwdFullChecked != null && arrFwdFullChecked.Count > 0)
                     {
@@ -4499,7 +4500,7 @@ namespace Lannetra.Service.Tasks
             {
                 int iMsg = this.moPop3Rbx.M_MsgAdd("<>", strSendto);
 
-                var oMail = new oclTemplate(this.moPmgConfig.PConfig, oclTemplate.TemplateType.FromContentCheckNotification);
+                var oMail = new oclTemplate(this.moPmgConfig.PConfig, oclTemplate.TemplateType.Intercepted);
                 string          strText = oMail.PText;
 
                 this.TemplateCheckError(oMail);
@@ -4661,7 +4662,7 @@ namespace Lannetra.Service.Tasks
             if (!String.IsNullOrEmpty(oTempl.PErrorMsg))
             {
                 WriteLog(Resources.GEN_Error + string.Format("reading text for notification template: {0} ({1}).",
-                            oTempl.PFileName(oclConfig.oeLangID.Undefined), oTempl.PErrorMsg), false, oclServiceMessage.MessageStyle.Critical);
+                            oTempl.PFileName(oclConfig.oeLangID.UseTemplate), oTempl.PErrorMsg), false, oclServiceMessage.MessageStyle.Critical);
             }
         }
 

@@ -604,7 +604,7 @@ namespace Lannetra.Service.Tasks
 		/// Show count down display.
 		/// </summary>
 		/// <param name="fIncrement"></param>
-		public void MInitCountdown(bool? fIncrement)
+		public void MInitCountdown(bool? fIncrement = null)
 		{
 			this.moServiceHost.MInitCountdown(fIncrement);
 		}
@@ -1092,7 +1092,7 @@ namespace Lannetra.Service.Tasks
 		private void CheckVcheckLicenseAndFolderPermissions()
 		{
 			// If virus-check, load and initialize it for all POP3 download threads to check.
-			this.PDoVcheck = (this.moPmgConfig.PRules.PVirusCheck.PDoVCheck == TalneFen.oclVirusCheck.VCheckDo.NotUsed)
+			this.PDoVcheck = (this.moPmgConfig.PRules.PVirusCheck.PDoVCheck == TalneFen.oclVirusCheck.DoIt.Never)
 				? false : true;
 
 			// Check whether virus check is allowed with license
@@ -1139,7 +1139,7 @@ namespace Lannetra.Service.Tasks
 				{
 					TalneFen.oclOptions.CLogging o = moPmgConfig.POptions.PLogging;
 					this.mIncomingLogFile = new Lannetra.Service.oclLogFile(
-							moPmgConfig.PConfig, o, TalneFen.oclOptions.CLogging.LogType.LogIncoming,
+							moPmgConfig.PConfig, o, TalneFen.oclOptions.CLogging.LogType.Incoming,
 							o.PLogPeriod );
 				}
 				else

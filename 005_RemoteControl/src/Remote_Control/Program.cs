@@ -75,13 +75,13 @@ namespace Remote_Control
 
             switch (oRemCtlParms.oeLanguage)
             {
-                case (TalneFen.oclConfig.oeLangID.ENG):
+                case (TalneFen.oclConfig.oeLangID.English):
                     Thread.CurrentThread.CurrentUICulture = new CultureInfo("en");
                     break;
-                case (TalneFen.oclConfig.oeLangID.FRA):
+                case (TalneFen.oclConfig.oeLangID.French):
                     Thread.CurrentThread.CurrentUICulture = new CultureInfo("fr");
                     break;
-                case (TalneFen.oclConfig.oeLangID.DEU):
+                case (TalneFen.oclConfig.oeLangID.German):
                     Thread.CurrentThread.CurrentUICulture = new CultureInfo("de");
                     break;
             }

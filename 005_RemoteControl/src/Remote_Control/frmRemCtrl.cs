@@ -374,7 +374,7 @@ namespace Remote_Control
 
       oclTemplateSwitchLanguage.AddItemsToCombobox(cmbDisplayLanguage);
       // "(Automatic)" is inserted at the top after the language list has been filled.
-      cmbDisplayLanguage.Items.Insert(0, new oclTemplateSwitchLanguage(oclConfig.oeLangID.AUTO, "(Automatic)"));
+      cmbDisplayLanguage.Items.Insert(0, new oclTemplateSwitchLanguage(oclConfig.oeLangID.Default, "(Automatic)"));
     }
 
     private void AutoStartConfiguration()
