@@ -188,6 +188,8 @@ namespace Lannetra.Service
 				timerTick.Stop();
 				timerTick.Close();
 			}
+			if (mOutQ != null)
+				mOutQ.MStopServer();
 			if (mOutQMaint != null)
 				mOutQMaint.MWriteOutQXMLNow();
 			if (mRemCtlServer != null)
