@@ -1,0 +1,115 @@
+using System;
+using System.Collections.Generic;
+using System.IO;
+using System.Linq;
+using System.Net;
+using System.Threading;
+using AsyncClientServerLib.Client;
+using AsyncClientServerLib.Message;
+using Lannetra.Service;
+using Xunit;
+
+namespace Lannetra.Tests
+{
+    /// <summary>The service's jobs, from its own start (OnStart), against test servers on 127.0.0.1.</summary>
+    public class ServiceJobsTests : IDisposable
+    {
+        readonly string mstrDir = GenUtilC.oclUtilC.AppPath();
+        readonly CPop3Server mPop3 = new CPop3Server("pw1");
+        readonly CSmtpSink mIntern = new CSmtpSink();
+        readonly List<oclServiceMessage> mLog = new List<oclServiceMessage>();
+        oclServiceHost mHost;
+        oclServiceSocketClient mRemote;
+
+        static string Msg(string strTo, string strSubject, string strBody)
+        {
+            return "From: Sender <sender@outside.test>\r\nTo: " + strTo + "\r\nSubject: " + strSubject +
+                   "\r\nMessage-ID: <" + Guid.NewGuid().ToString("N") + "@outside.test>\r\nDate: Mon, 14 Dec 2026 10:00:00 +0000\r\n\r\n" + strBody + "\r\n";
+        }
+
+        /// <summary>
+        /// Starts the service on PMailGat.ini beside the program: one POP3 account for firm.test,
+        /// anna (keeps her messages on the server) and bob, the internal mail server mIntern.
+        /// </summary>
+        void StartHost(string strAccountPassword = "pw1", string strExtraIni = "")
+        {
+            File.WriteAllText(Path.Combine(mstrDir, "PMailGat.ini"),
+                "[Options]\r\nPOP3 Password not encrypted=1\r\nExchangeServer IP Name=127.0.0.1\r\nInternal mail server SMTP port override=" + mIntern.PPort + "\r\n" +
+                "[POP Accounts]\r\n1=127.0.0.1,u1," + strAccountPassword + ",0,@firm.test,1,0,0,<none>,1," + mPop3.PPort + ",0,,0,0,1,<none>,<none>,,0,0\r\n" +
+                "[Recipients]\r\n1=anna@firm.test,127.0.0.1/u1,anna,1,0,0,1\r\n2=bob@firm.test,127.0.0.1/u1,bob,0,0,0,0\r\n" + strExtraIni);
+            mHost = new oclServiceHost();
+            mHost.OnStart(new string[0]);
+            mRemote = new oclServiceSocketClient();
+            var connected = new ManualResetEventSlim();
+            mRemote.ConnectionEvent += h => connected.Set();
+            mRemote.ReceiveMessageEvent += (h, m) =>
+            {
+                var msg = (oclServiceMessage)m;
+                msg.MSetMsgProperties();
+                lock (mLog) mLog.Add(msg);
+            };
+            mRemote.Connect(new IPEndPoint(IPAddress.Loopback, 31754));
+            Assert.True(connected.Wait(5000));
+        }
+
+        /// <summary>A download session now, as the console's "1"; returns when it has ended.</summary>
+        void RunSession()
+        {
+            mHost.OnCustomCommand(1);
+            Assert.True(mPop3.MWaitFor(() => !mHost.PSessionInProgress), "session did not end");
+        }
+
+        string LogText(oclServiceMessage.MsgType type)
+        {
+            bool f;
+            lock (mLog) return string.Join("\n", mLog.Where(m => m.PMsgType == type).Select(m => m.PMsgText(out f)));
+        }
+
+        public void Dispose()
+        {
+            if (mRemote != null) mRemote.Close();
+            if (mHost != null) mHost.OnStop();
+            foreach (string strName in new[] { "PMailGat.ini", "LannetraMsgID.xml", "LannetraMsgID.old", "LannetraMsgID.new", "PmgRules.xml" })
+                File.Delete(Path.Combine(mstrDir, strName));
+            foreach (string strSub in new[] { "Log", "Outgoing", "Templates", "Incoming" })
+                if (Directory.Exists(Path.Combine(mstrDir, strSub))) Directory.Delete(Path.Combine(mstrDir, strSub), true);
+            mPop3.Dispose();
+            mIntern.Dispose();
+        }
+
+        [Fact]
+        public void DownloadSessionDeliversEachMessageOnceToItsRecipient()
+        {
+            mPop3.MAdd(Msg("anna@firm.test", "first", "hello anna"));
+            mPop3.MAdd(Msg("Bob <bob@firm.test>", "second", "hello bob"));
+            StartHost();
+            RunSession();
+
+            CSmtpMsg[] msgs = mIntern.MMsgs().OrderBy(m => m.Rcpts.FirstOrDefault()).ToArray();
+            Assert.Equal(2, msgs.Length);
+            Assert.Equal(new[] { "anna@firm.test" }, msgs[0].Rcpts);
+            Assert.Equal(new[] { "bob@firm.test" }, msgs[1].Rcpts);
+            Assert.Equal("sender@outside.test", msgs[1].From);
+            Assert.Contains("hello bob", msgs[1].Data.ToString());
+            Assert.Contains("X-Pmg-Routed-To: anna@firm.test", msgs[0].Data.ToString());
+            // anna keeps her messages on the server; the second session does not fetch it again.
+            Assert.Equal(1, mPop3.PCount);
+            RunSession();
+            Assert.Equal(2, mIntern.MMsgs().Length);
+            Assert.Equal(1, mPop3.PCount);
+            // The session's log lines reach the remote control in the inbound task group.
+            Assert.Contains("Routed to bob@firm.test", LogText(oclServiceMessage.MsgType.LOGINBOUND));
+        }
+
+        [Fact]
+        public void WrongPop3PasswordDeliversNothingAndLogsTheError()
+        {
+            mPop3.MAdd(Msg("anna@firm.test", "first", "hello anna"));
+            StartHost("wrong");
+            RunSession();
+            Assert.Empty(mIntern.MMsgs());
+            Assert.Equal(1, mPop3.PCount);
+            Assert.Contains("Invalid login", LogText(oclServiceMessage.MsgType.LOGINBOUND));
+        }
+    }
+}
