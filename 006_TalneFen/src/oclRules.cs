@@ -424,11 +424,11 @@ namespace TalneFen
                                 oRule.PstrBounceMsgSubjectPrefix = strVal;
                                 break;
                             case XML_BounceMsgText:
-                                // The xml reader keeps line ends as LF; the leading newline written
-                                // by MToXml is dropped.
-                                strVal = strVal.Replace("\r\n", "\n").Replace("\n", Environment.NewLine);
-                                if (strVal.StartsWith(Environment.NewLine))
-                                    strVal = strVal.Substring(Environment.NewLine.Length);
+                                // The xml reader keeps line ends as LF; they become CRLF (mail text) and
+                                // the leading newline written by MToXml is dropped.
+                                strVal = strVal.Replace("\r\n", "\n").Replace("\n", "\r\n");
+                                if (strVal.StartsWith("\r\n"))
+                                    strVal = strVal.Substring(2);
                                 oRule.PstrBounceMsg = oclConfig.XML_Encode(strVal, false, false);
                                 break;
                         }
