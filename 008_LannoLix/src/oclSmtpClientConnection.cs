@@ -849,7 +849,7 @@ namespace LannoLix
                 mstrPrevBuf3 = "   ";
                 try
                 {
-                    mtextwrQedMsg.WriteLine(strInternalHeader);
+                    mtextwrQedMsg.Write(strInternalHeader + "\r\n");
                 }
                 catch (Exception exc)
                 {
