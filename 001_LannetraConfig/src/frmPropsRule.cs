@@ -896,7 +896,7 @@ namespace Lannetra.Config
             // Open text body interface
             if (String.IsNullOrEmpty(mstrBounceMsgSubjectPrefix) && String.IsNullOrEmpty(mstrBounceMsgText))
             {
-                oclTemplate tpl = new oclTemplate(moConfig, oclTemplate.TemplateType.Intercepted);
+                oclTemplate tpl = new oclTemplate(moConfig, oclTemplate.TemplateType.InterceptedBounce);
                 mstrBounceMsgSubjectPrefix = tpl.PSubjectPrefix;
                 mstrBounceMsgText = tpl.PText;
             }

@@ -71,7 +71,7 @@ namespace Lannetra.Tests
             if (mHost != null) mHost.OnStop();
             foreach (string strName in new[] { "PMailGat.ini", "LannetraMsgID.xml", "LannetraMsgID.old", "LannetraMsgID.new", "PmgRules.xml" })
                 File.Delete(Path.Combine(mstrDir, strName));
-            foreach (string strSub in new[] { "Log", "Outgoing", "Templates", "Incoming" })
+            foreach (string strSub in new[] { "Log", "Outgoing", "Incoming" })
                 if (Directory.Exists(Path.Combine(mstrDir, strSub))) Directory.Delete(Path.Combine(mstrDir, strSub), true);
             mPop3.Dispose();
             mIntern.Dispose();
@@ -99,6 +99,59 @@ namespace Lannetra.Tests
             Assert.Equal(1, mPop3.PCount);
             // The session's log lines reach the remote control in the inbound task group.
             Assert.Contains("Routed to bob@firm.test", LogText(oclServiceMessage.MsgType.LOGINBOUND));
+        }
+
+        /// <summary>
+        /// Behind the licence check: the test gives the host's licence object the outgoing option
+        /// and starts the outgoing queue as OpenHost does when the licence allows it.
+        /// </summary>
+        Lannetra.Config.oclPmgConfig AllowOutgoing()
+        {
+            var flags = System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.Instance;
+            var cfg = (Lannetra.Config.oclPmgConfig)typeof(oclServiceHost).GetField("moPmgConfig", flags).GetValue(mHost);
+            cfg.PLicensePmg.P_AllowOutgoing = true;
+            cfg.POutgoing.P_fLic = true;
+            typeof(oclServiceHost).GetMethod("StartOutQ", flags).Invoke(mHost, null);
+            typeof(oclServiceHost).GetMethod("OutDeQStart", flags).Invoke(mHost, null);
+            return cfg;
+        }
+
+        static void SendSmtp(int intPort, string strFrom, string[] arrTo, string strSubject)
+        {
+            using (var client = new System.Net.Sockets.TcpClient("127.0.0.1", intPort))
+            {
+                var reader = new StreamReader(client.GetStream());
+                var writer = new StreamWriter(client.GetStream()) { AutoFlush = true, NewLine = "\r\n" };
+                Func<string, string> cmd = strLine => { if (strLine != null) writer.WriteLine(strLine); string r; do r = reader.ReadLine(); while (r[3] == '-'); return r; };
+                cmd(null);
+                cmd("EHLO mailserver.firm.test");
+                Assert.StartsWith("250", cmd("MAIL FROM:<" + strFrom + ">"));
+                foreach (string strTo in arrTo) Assert.StartsWith("250", cmd("RCPT TO:<" + strTo + ">"));
+                Assert.StartsWith("354", cmd("DATA"));
+                Assert.StartsWith("250", cmd("From: " + strFrom + "\r\nTo: " + string.Join(", ", arrTo) + "\r\nSubject: " + strSubject + "\r\n\r\nbody of " + strSubject + "\r\n."));
+                cmd("QUIT");
+            }
+        }
+
+        [Fact]
+        public void OutgoingMailIsQueuedAndSentToTheSmartHost()
+        {
+            int intListen = ServiceTests.FreePort();
+            using (var smartHost = new CSmtpSink())
+            {
+                smartHost.PRefused.Add("nobody@outside.test");
+                StartHost(strExtraIni: "[Outgoing mail]\r\nTake care of outgoing mail=1\r\nListen for outgoing mail on port=" + intListen +
+                    "\r\nListen on IP address=127.0.0.1\r\nRelay from any IP address=1\r\nISP Mailserver IP Name=127.0.0.1\r\nISP Mailserver SocketNumber=" + smartHost.PPort + "\r\n");
+                AllowOutgoing();
+                SendSmtp(intListen, "anna@firm.test", new[] { "friend@outside.test", "nobody@outside.test" }, "to the world");
+                string strQueue = Path.Combine(mstrDir, "Outgoing", "Pmg_OutQ.xml");
+                Assert.True(mIntern.MWaitFor(() => File.Exists(strQueue) && File.ReadAllText(strQueue).Contains("to the world"), 8), "not queued");
+                Assert.True(smartHost.MWaitFor(() => smartHost.MMsgs().Length == 1, 40), "not sent: " + LogText(oclServiceMessage.MsgType.LOGOUT_SEND));
+                CSmtpMsg sent = smartHost.MMsgs()[0];
+                Assert.Equal("anna@firm.test", sent.From);
+                Assert.Equal(new[] { "friend@outside.test" }, sent.Rcpts);
+                Assert.Contains("body of to the world", sent.Data.ToString());
+            }
         }
 
         [Fact]
