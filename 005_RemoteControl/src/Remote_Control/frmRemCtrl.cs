@@ -2105,14 +2105,14 @@ namespace Remote_Control
     /// <summary>
     /// FrmHelp
     /// </summary>
-    public Utility.frmRtfRead PfrmHelp { get; set; }
+    public Lannetra.Config.Utility.frmRtfRead PfrmHelp { get; set; }
 
     private void toolcmdHelp_Click(object sender, EventArgs e)
     {
       // One help window is created on first use and reused after that.
       if (PfrmHelp == null)
       {
-        PfrmHelp = new Utility.frmRtfRead();
+        PfrmHelp = new Lannetra.Config.Utility.frmRtfRead();
         PfrmHelp.Show(this);
         return;
       }
