@@ -164,7 +164,7 @@ namespace Lannetra.Service
 			{
 				foreach (string strPrefix in arrSilentDrop)
 				{
-					if (oSmtpMsg.P_MessageSubject.StartsWith(strPrefix, StringComparison.InvariantCultureIgnoreCase))
+					if (oSmtpMsg.P_MessageSubject.TrimStart().StartsWith(strPrefix, StringComparison.InvariantCultureIgnoreCase))
 					{
 						AddToLog(string.Format("Message silently dropped: {0}", oSmtpMsg.P_MessageSubject), oclServiceMessage.MessageStyle.Normal);
 						return;

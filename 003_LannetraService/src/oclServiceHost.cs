@@ -183,6 +183,7 @@ namespace Lannetra.Service
 
 			if (mCurrentTaskLocks != null)
 				WaitHandle.WaitAll(mCurrentTaskLocks, 30000);
+			OutDeQStop();
 			if (timerTick != null)
 			{
 				timerTick.Stop();

@@ -217,8 +217,11 @@ namespace Rebex.Mime.Headers
         }
 
         /// <summary>Parses the text; throws on bad syntax.</summary>
+        /// <summary>Parses the text (throws on bad syntax); an empty text adds nothing.</summary>
         public void Add(string address)
         {
+            if (string.IsNullOrWhiteSpace(address))
+                return;
             Kit.AddRange(InternetAddressList.Parse(address));
         }
 

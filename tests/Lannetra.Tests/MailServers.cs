@@ -137,6 +137,8 @@ namespace Lannetra.Tests
 
         public void MAdd(string strMsg) { lock (mMsgs) mMsgs.Add(new KeyValuePair<string, string>("uid-" + (++mUid), strMsg)); }
         public int PCount { get { lock (mMsgs) return mMsgs.Count; } }
+        /// <summary>Delay before each RETR answer, to keep a session running.</summary>
+        public int PRetrDelayMs;
 
         protected override string Answer(string strLine, out bool fClose)
         {
@@ -156,7 +158,9 @@ namespace Lannetra.Tests
                     case "LIST": return Multi(mMsgs.Select((m, i) => (i + 1) + " " + m.Value.Length).ToArray());
                     case "UIDL": return Multi(mMsgs.Select((m, i) => (i + 1) + " " + m.Key).ToArray());
                     case "TOP": return Multi(strMsg.Substring(0, strMsg.IndexOf("\r\n\r\n")) + "\r\n");
-                    case "RETR": return Multi(strMsg.TrimEnd());
+                    case "RETR":
+                        Thread.Sleep(PRetrDelayMs);
+                        return Multi(strMsg.TrimEnd());
                     case "DELE":
                         mDeleted.Add(int.Parse(arr[1]));
                         return "+OK deleted";

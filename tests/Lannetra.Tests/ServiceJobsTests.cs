@@ -31,12 +31,15 @@ namespace Lannetra.Tests
         /// Starts the service on PMailGat.ini beside the program: one POP3 account for firm.test,
         /// anna (keeps her messages on the server) and bob, the internal mail server mIntern.
         /// </summary>
-        void StartHost(string strAccountPassword = "pw1", string strExtraIni = "")
+        void StartHost(string strAccountPassword = "pw1", string strExtraIni = "", string strOptions = "", string strAccountOptions = ",0,,0,0,1,<none>,<none>,,0,0")
         {
             File.WriteAllText(Path.Combine(mstrDir, "PMailGat.ini"),
-                "[Options]\r\nPOP3 Password not encrypted=1\r\nExchangeServer IP Name=127.0.0.1\r\nInternal mail server SMTP port override=" + mIntern.PPort + "\r\n" +
-                "[POP Accounts]\r\n1=127.0.0.1,u1," + strAccountPassword + ",0,@firm.test,1,0,0,<none>,1," + mPop3.PPort + ",0,,0,0,1,<none>,<none>,,0,0\r\n" +
+                "[Options]\r\nPOP3 Password not encrypted=1\r\nExchangeServer IP Name=127.0.0.1\r\nInternal mail server SMTP port override=" + mIntern.PPort + "\r\n" + strOptions +
+                "[POP Accounts]\r\n1=127.0.0.1,u1," + strAccountPassword + ",0,@firm.test,1,0,0,<none>,1," + mPop3.PPort + strAccountOptions + "\r\n" +
                 "[Recipients]\r\n1=anna@firm.test,127.0.0.1/u1,anna,1,0,0,1\r\n2=bob@firm.test,127.0.0.1/u1,bob,0,0,0,0\r\n" + strExtraIni);
+            // The notification templates in the configuration folder, as the configuration tool sets them up.
+            foreach (string strFile in Directory.GetFiles(Path.Combine(mstrDir, "Templates"), "*En.txt"))
+                File.Copy(strFile, strFile.Substring(0, strFile.Length - 6) + ".txt", true);
             mHost = new oclServiceHost();
             mHost.OnStart(new string[0]);
             mRemote = new oclServiceSocketClient();
@@ -82,7 +85,7 @@ namespace Lannetra.Tests
         {
             mPop3.MAdd(Msg("anna@firm.test", "first", "hello anna"));
             mPop3.MAdd(Msg("Bob <bob@firm.test>", "second", "hello bob"));
-            StartHost();
+            StartHost(strOptions: "Incoming message log=11111\r\nConnection log=1\r\nLogMsg to disk=1\r\n");
             RunSession();
 
             CSmtpMsg[] msgs = mIntern.MMsgs().OrderBy(m => m.Rcpts.FirstOrDefault()).ToArray();
@@ -99,6 +102,11 @@ namespace Lannetra.Tests
             Assert.Equal(1, mPop3.PCount);
             // The session's log lines reach the remote control in the inbound task group.
             Assert.Contains("Routed to bob@firm.test", LogText(oclServiceMessage.MsgType.LOGINBOUND));
+            // The incoming log, the connection log and the session log are written.
+            string strLogDir = Path.Combine(mstrDir, "Log");
+            Assert.Contains("second", File.ReadAllText(Directory.GetFiles(strLogDir, "Incoming*").Single()));
+            Assert.Single(Directory.GetFiles(strLogDir, "Connect*"));
+            Assert.Contains("Routed to bob@firm.test", string.Concat(Directory.GetFiles(strLogDir, "PmgLog*").Select(File.ReadAllText)));
         }
 
         /// <summary>
@@ -136,14 +144,11 @@ namespace Lannetra.Tests
         [Fact]
         public void OutgoingMailIsQueuedAndSentToTheSmartHost()
         {
-            int intListen = ServiceTests.FreePort();
             using (var smartHost = new CSmtpSink())
             {
                 smartHost.PRefused.Add("nobody@outside.test");
-                StartHost(strExtraIni: "[Outgoing mail]\r\nTake care of outgoing mail=1\r\nListen for outgoing mail on port=" + intListen +
-                    "\r\nListen on IP address=127.0.0.1\r\nRelay from any IP address=1\r\nISP Mailserver IP Name=127.0.0.1\r\nISP Mailserver SocketNumber=" + smartHost.PPort + "\r\n");
-                AllowOutgoing();
-                SendSmtp(intListen, "anna@firm.test", new[] { "friend@outside.test", "nobody@outside.test" }, "to the world");
+                StartHost(strExtraIni: OutgoingIni(smartHost.PPort));
+                SendSmtp(AllowOutgoing().POutgoing.P_intListenOnPort, "anna@firm.test", new[] { "friend@outside.test", "nobody@outside.test" }, "to the world");
                 string strQueue = Path.Combine(mstrDir, "Outgoing", "Pmg_OutQ.xml");
                 Assert.True(mIntern.MWaitFor(() => File.Exists(strQueue) && File.ReadAllText(strQueue).Contains("to the world"), 8), "not queued");
                 Assert.True(smartHost.MWaitFor(() => smartHost.MMsgs().Length == 1, 40), "not sent: " + LogText(oclServiceMessage.MsgType.LOGOUT_SEND));
@@ -151,7 +156,104 @@ namespace Lannetra.Tests
                 Assert.Equal("anna@firm.test", sent.From);
                 Assert.Equal(new[] { "friend@outside.test" }, sent.Rcpts);
                 Assert.Contains("body of to the world", sent.Data.ToString());
+                // The refused recipient is reported to the sender through the internal mail server,
+                // and the message leaves the queue.
+                Assert.True(mIntern.MWaitFor(() => mIntern.MMsgs().Length == 1, 40), "no notice: " + LogText(oclServiceMessage.MsgType.LOGOUT_QUEUE));
+                CSmtpMsg notice = mIntern.MMsgs()[0];
+                Assert.Equal(new[] { "anna@firm.test" }, notice.Rcpts);
+                Assert.Contains("nobody@outside.test", notice.Data.ToString());
+                Assert.True(mIntern.MWaitFor(() => !File.ReadAllText(strQueue).Contains("to the world"), 30), "still queued: " + LogText(oclServiceMessage.MsgType.LOGOUT_QUEUE) + LogText(oclServiceMessage.MsgType.LOGINFO) + File.ReadAllText(strQueue));
             }
+        }
+
+        string OutgoingIni(int intSmartHostPort)
+        {
+            return "[Outgoing mail]\r\nTake care of outgoing mail=1\r\nListen for outgoing mail on port=" + ServiceTests.FreePort() +
+                "\r\nListen on IP address=127.0.0.1\r\nRelay from any IP address=1\r\nISP Mailserver IP Name=127.0.0.1\r\nISP Mailserver SocketNumber=" + intSmartHostPort + "\r\n";
+        }
+
+        [Fact]
+        public void AdministratorDeletesAndFreezesQueuedMessages()
+        {
+            // No smart host listens: the messages stay in the queue.
+            StartHost(strExtraIni: OutgoingIni(ServiceTests.FreePort()));
+            Lannetra.Config.oclPmgConfig cfg = AllowOutgoing();
+            SendSmtp(cfg.POutgoing.P_intListenOnPort, "anna@firm.test", new[] { "friend@outside.test" }, "delete me");
+            SendSmtp(cfg.POutgoing.P_intListenOnPort, "bob@firm.test", new[] { "friend@outside.test" }, "freeze me");
+            var queue = cfg.PServiceData.POutgoingTemp.PQueuedSmtpMsgs.P_List;
+            Assert.Equal(2, queue.Count);
+            // What the configuration tool's out-queue window writes (PmgDelFromQ.xml).
+            var toDo = new TalneFen.oclMsgsToDeleteFreeze(cfg.POutgoing);
+            toDo.AddToList(new TalneFen.oclMsgToDelete { P_FileKey = queue.Single(m => m.P_MessageSubject.Trim() == "delete me").P_FileKey, P_Admin = "admin" });
+            toDo.AddToList(new TalneFen.oclMsgToFreeze(queue.Single(m => m.P_MessageSubject.Trim() == "freeze me").P_FileKey, DateTime.Now.AddDays(1)));
+            string strErr;
+            toDo.M_ToXML(out strErr);
+            Assert.Equal(string.Empty, strErr ?? string.Empty);
+
+            Assert.True(mIntern.MWaitFor(() => mIntern.MMsgs().Any(m => m.Rcpts.Contains("anna@firm.test")), 30), "no notice: " + LogText(oclServiceMessage.MsgType.LOGOUT_QUEUE));
+            Assert.True(mIntern.MWaitFor(() => queue.Count == 1, 10), "not removed");
+            Assert.True(queue[0].P_IsFrozen);
+            Assert.Contains("delete me", mIntern.MMsgs().First(m => m.Rcpts.Contains("anna@firm.test")).Data.ToString());
+        }
+
+        [Fact]
+        public void UnroutableAndTooBigMessagesAreHandledAsTheAccountSays()
+        {
+            using (var smartHost = new CSmtpSink())
+            {
+                mPop3.MAdd(Msg("stranger@firm.test", "lost", "who is it for"));
+                mPop3.MAdd(Msg("bob@firm.test", "huge", new string('x', 3000)));
+                // Size limit 1 kB, unknown in domain: bounce and still deliver, too big: bounce.
+                StartHost(strExtraIni: OutgoingIni(smartHost.PPort), strAccountOptions: ",0,,0,1,1,2,<none>,,0,1");
+                AllowOutgoing();
+                RunSession();
+
+                CSmtpMsg[] msgs = mIntern.MMsgs().OrderBy(m => m.Rcpts.FirstOrDefault()).ToArray();
+                Assert.Equal(2, msgs.Length);
+                // The unroutable message goes to the recipient who takes unroutable mail, marked.
+                Assert.Equal(new[] { "anna@firm.test" }, msgs[0].Rcpts);
+                Assert.Contains("Subject: [Man.Distr] lost", msgs[0].Data.ToString());
+                // The too-big message stays out; its recipient gets a notice instead.
+                Assert.Equal(new[] { "bob@firm.test" }, msgs[1].Rcpts);
+                Assert.DoesNotContain("xxxxxxxxxx", msgs[1].Data.ToString());
+                Assert.Contains("huge", msgs[1].Data.ToString());
+                // Both bounces go to the sender through the out-queue.
+                Assert.True(smartHost.MWaitFor(() => smartHost.MMsgs().Length == 2, 40), "bounces not sent: " + LogText(oclServiceMessage.MsgType.LOGINBOUND));
+                Assert.All(smartHost.MMsgs(), m => Assert.Equal(new[] { "sender@outside.test" }, m.Rcpts));
+            }
+        }
+
+        [Fact]
+        public void SavedChangeIsReadAtTheNextTick()
+        {
+            StartHost();
+            mPop3.MAdd(Msg("carl@firm.test", "for carl", "hello carl"));
+            // What the configuration tool's save does: a new recipient, then the change tag.
+            var ini = new GenUtilC.oclIniReader(Path.Combine(mstrDir, "PMailGat.ini"));
+            ini.Write("Recipients", "3", "carl@firm.test,127.0.0.1/u1,carl,0,0,0,0");
+            new TalneFen.oclConfig(string.Empty, string.Empty, @"SOFTWARE\Belbedor\BELBEDOR MailGate", false).ParmsChanged();
+            string strUpdated = string.Format(PmgResources.Properties.Resources.GEN_Config_Read, PmgResources.Properties.Resources.GEN_Config_Update);
+            Assert.True(mIntern.MWaitFor(() => LogText(oclServiceMessage.MsgType.LOGINFO).Contains(strUpdated), 15), "no reload");
+            RunSession();
+            Assert.Equal(new[] { "carl@firm.test" }, mIntern.MMsgs().Single().Rcpts);
+        }
+
+        [Fact]
+        public void RemoteStartAndStopReachTheSession()
+        {
+            for (int i = 0; i < 4; i++) mPop3.MAdd(Msg("bob@firm.test", "msg " + i, "hello"));
+            mPop3.PRetrDelayMs = 1500;
+            StartHost();
+            // Behind the licence check: the scheduler runs only with a valid licence key.
+            var flags = System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.Instance;
+            ((oclScheduler)typeof(oclServiceHost).GetField("mScheduler", flags).GetValue(mHost)).PStopped = false;
+
+            mRemote.Send(new oclServiceMessage(oclServiceMessage.MsgType.CONNECT_START));
+            Assert.True(mIntern.MWaitFor(() => mIntern.MMsgs().Length >= 1, 20), "no session started");
+            mRemote.Send(new oclServiceMessage(oclServiceMessage.MsgType.CONNECT_STOP));
+            Assert.True(mIntern.MWaitFor(() => !mHost.PSessionInProgress, 20), "session not stopped");
+            Assert.True(mIntern.MMsgs().Length < 4);
+            Assert.Contains(PmgResources.Properties.Resources.SESS_RequestStop.Split('{')[0], LogText(oclServiceMessage.MsgType.LOGINFO));
         }
 
         [Fact]
