@@ -257,6 +257,26 @@ namespace Lannetra.Tests
         }
 
         [Fact]
+        public void ContentRuleInterceptsAndNotifies()
+        {
+            // Subject keyword "lotto": intercept, notice (with the headers) to anna, the message stays out.
+            File.WriteAllText(Path.Combine(mstrDir, "PmgRules.xml"),
+                "<Incoming_Msg_Rules_Root><Rule Name=\"Lotto\" Enabled=\"Y\" Function=\"0\" ErrFlag=\"N\"><KW_MsgSubject>lotto</KW_MsgSubject>" +
+                "<Forward_1>anna@firm.test,1</Forward_1><Forward_Recips>N,0</Forward_Recips></Rule></Incoming_Msg_Rules_Root>");
+            mPop3.MAdd(Msg("bob@firm.test", "win the lotto", "send money"));
+            mPop3.MAdd(Msg("bob@firm.test", "lunch", "at noon"));
+            StartHost();
+            RunSession();
+            CSmtpMsg[] msgs = mIntern.MMsgs().OrderBy(m => m.Rcpts.FirstOrDefault()).ToArray();
+            Assert.Equal(2, msgs.Length);
+            Assert.Equal(new[] { "anna@firm.test" }, msgs[0].Rcpts);
+            Assert.Contains("win the lotto", msgs[0].Data.ToString());
+            Assert.DoesNotContain("send money", msgs[0].Data.ToString());
+            Assert.Equal(new[] { "bob@firm.test" }, msgs[1].Rcpts);
+            Assert.Contains("at noon", msgs[1].Data.ToString());
+        }
+
+        [Fact]
         public void WrongPop3PasswordDeliversNothingAndLogsTheError()
         {
             mPop3.MAdd(Msg("anna@firm.test", "first", "hello anna"));
