@@ -153,11 +153,13 @@ namespace Lannetra.Config
                 // is, is described as Unknown with the generic hint.
                 switch (oInternalMailServer.P_ServerType)
                 {
-                    case oclInternalMailServer.SmtpServerType.DeliverMail:
+                    case oclInternalMailServer.SmtpServerType.DOMINOSMTPMTA:
                     case oclInternalMailServer.SmtpServerType.DominoR5:
+                    case oclInternalMailServer.SmtpServerType.Exch55:
+                    case oclInternalMailServer.SmtpServerType.Exch2k:
+                    case oclInternalMailServer.SmtpServerType.Exch2k7:
+                    case oclInternalMailServer.SmtpServerType.Exch2k10:
                     case oclInternalMailServer.SmtpServerType.Exch2k13:
-                    case oclInternalMailServer.SmtpServerType.SbsServer:
-                    case oclInternalMailServer.SmtpServerType.PmgServer:
                         oMailServerDescription = new oclInternalMailServer.CMailServerType(oInternalMailServer.P_ServerType);
                         strServerTypeHint = string.Format(Resources.UCTLCONFIG_PortProblemExchDom, oMailServerDescription.PName);
                         break;

@@ -309,7 +309,6 @@ namespace Lannetra.Config
 
             case oclInternalMailServer.SmtpServerType.Exch2k10:
             case oclInternalMailServer.SmtpServerType.Exch2k13:
-            case oclInternalMailServer.SmtpServerType.Exch2k13:
                return 800;
 
             default:

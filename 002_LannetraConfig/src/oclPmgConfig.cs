@@ -405,7 +405,8 @@ namespace Lannetra.Config
         public enum UIElement
         {
             Pop3Accounts,
-            Recipients
+            Recipients,
+            SecondAddressField
         }
 
         public oclUIConfig()

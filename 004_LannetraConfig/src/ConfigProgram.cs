@@ -241,7 +241,7 @@ namespace Lannetra.Config
 					iPage, new System.Collections.Generic.List<oclInternalMailServer.SmtpServerType>() { 
 						oclInternalMailServer.SmtpServerType.Exch2k10, 
 						oclInternalMailServer.SmtpServerType.Exch2k13,
-						oclInternalMailServer.SmtpServerType.Exch2k13
+						oclInternalMailServer.SmtpServerType.Exch2k7
 					});
 				wiz.WizardPages.Add(
 					(int)Lannetra.Config.Wizard.WizardHost.EPage.Internal_Bonn, new Lannetra.Config.Wizard.uctl04MailServerGeneric(),

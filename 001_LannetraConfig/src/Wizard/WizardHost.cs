@@ -372,6 +372,7 @@ namespace Lannetra.Config.Wizard
 
             if (WizardPages.CanMoveNext)
             {
+                WizardPages.CurrentPage.Save(); // the server type chosen on this page picks the next one
                 WizardPages.MovePageNext(moWizConfig.PInternalMailServer.P_ServerType);
             }    
 
