@@ -16,7 +16,7 @@ namespace Lannetra.Config
         public uctlPassword()
         {
             txtPassword = new TextBox { UseSystemPasswordChar = true, BorderStyle = BorderStyle.FixedSingle, Dock = DockStyle.Fill };
-            cmdShow = new Button { Text = "abc", Width = 36, Dock = DockStyle.Right, TabStop = false };
+            cmdShow = new Button { Text = "abc", Width = 40, Dock = DockStyle.Right, TabStop = false, Padding = Padding.Empty, Font = new System.Drawing.Font(System.Drawing.FontFamily.GenericSansSerif, 6.5f) };
             txtPassword.TextChanged += (s, e) => { if (Text_Changed != null) Text_Changed(this, e); };
             cmdShow.MouseDown += (s, e) => txtPassword.UseSystemPasswordChar = false;
             cmdShow.MouseUp += (s, e) => txtPassword.UseSystemPasswordChar = true;
