@@ -31,12 +31,12 @@ namespace Lannetra.Tests
         /// Starts the service on PMailGat.ini beside the program: one POP3 account for firm.test,
         /// anna (keeps her messages on the server) and bob, the internal mail server mIntern.
         /// </summary>
-        void StartHost(string strAccountPassword = "pw1", string strExtraIni = "", string strOptions = "", string strAccountOptions = ",0,,0,0,1,<none>,<none>,,0,0")
+        void StartHost(string strAccountPassword = "pw1", string strExtraIni = "", string strOptions = "", string strAccountOptions = ",0,,0,0,1,<none>,<none>,,0,0", string strBobFlags = "0,0,0,0")
         {
             File.WriteAllText(Path.Combine(mstrDir, "PMailGat.ini"),
                 "[Options]\r\nPOP3 Password not encrypted=1\r\nExchangeServer IP Name=127.0.0.1\r\nInternal mail server SMTP port override=" + mIntern.PPort + "\r\n" + strOptions +
                 "[POP Accounts]\r\n1=127.0.0.1,u1," + strAccountPassword + ",0,@firm.test,1,0,0,<none>,1," + mPop3.PPort + strAccountOptions + "\r\n" +
-                "[Recipients]\r\n1=anna@firm.test,127.0.0.1/u1,anna,1,0,0,1\r\n2=bob@firm.test,127.0.0.1/u1,bob,0,0,0,0\r\n" + strExtraIni);
+                "[Recipients]\r\n1=anna@firm.test,127.0.0.1/u1,anna,1,0,0,1\r\n2=bob@firm.test,127.0.0.1/u1,bob," + strBobFlags + "\r\n" + strExtraIni);
             // The notification templates in the configuration folder, as the configuration tool sets them up.
             foreach (string strFile in Directory.GetFiles(Path.Combine(mstrDir, "Templates"), "*En.txt"))
                 File.Copy(strFile, strFile.Substring(0, strFile.Length - 6) + ".txt", true);
@@ -85,11 +85,14 @@ namespace Lannetra.Tests
         {
             mPop3.MAdd(Msg("anna@firm.test", "first", "hello anna"));
             mPop3.MAdd(Msg("Bob <bob@firm.test>", "second", "hello bob"));
-            StartHost(strOptions: "Incoming message log=11111\r\nConnection log=1\r\nLogMsg to disk=1\r\n");
+            // bob also gets the session log by mail.
+            StartHost(strOptions: "Incoming message log=11111\r\nConnection log=1\r\nLogMsg to disk=1\r\n", strBobFlags: "0,1,0,0");
             RunSession();
 
-            CSmtpMsg[] msgs = mIntern.MMsgs().OrderBy(m => m.Rcpts.FirstOrDefault()).ToArray();
-            Assert.Equal(2, msgs.Length);
+            Assert.True(mIntern.MWaitFor(() => mIntern.MMsgs().Length == 3), "no session log mail");
+            CSmtpMsg[] msgs = mIntern.MMsgs().OrderBy(m => m.Rcpts.FirstOrDefault()).ThenBy(m => m.From).ToArray();
+            Assert.Contains("Routed to bob@firm.test", msgs[1].Data.ToString());
+            msgs = new[] { msgs[0], msgs[2] };
             Assert.Equal(new[] { "anna@firm.test" }, msgs[0].Rcpts);
             Assert.Equal(new[] { "bob@firm.test" }, msgs[1].Rcpts);
             Assert.Equal("sender@outside.test", msgs[1].From);
@@ -98,8 +101,8 @@ namespace Lannetra.Tests
             // anna keeps her messages on the server; the second session does not fetch it again.
             Assert.Equal(1, mPop3.PCount);
             RunSession();
-            Assert.Equal(2, mIntern.MMsgs().Length);
             Assert.Equal(1, mPop3.PCount);
+            Assert.Equal(2, mIntern.MMsgs().Count(m => m.Data.ToString().Contains("hello")));
             // The session's log lines reach the remote control in the inbound task group.
             Assert.Contains("Routed to bob@firm.test", LogText(oclServiceMessage.MsgType.LOGINBOUND));
             // The incoming log, the connection log and the session log are written.
