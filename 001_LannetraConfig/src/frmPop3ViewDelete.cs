@@ -513,6 +513,7 @@ namespace Lannetra.Config {
                     // The form is hidden, not closed.
                     mstrMboxStatus = string.Empty;      // Clear at exit
                     CHourGlass.Enabled = false;
+                    DialogResult = System.Windows.Forms.DialogResult.Cancel;    // ends ShowDialog: under Mono a plain Hide leaves the owner disabled
                     this.Hide();
                     break;
                 case NextAction.HourglassFalse:
