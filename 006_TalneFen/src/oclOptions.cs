@@ -535,6 +535,9 @@ namespace TalneFen
 						P_enumSequence = SessionSequence.OutQIndependent;
 						break;
 				}
+				// Without send entries the sequence's own defaults apply (CollectFor is not offered with OutQIndependent).
+				if( string.IsNullOrEmpty(oIni.ReadString(INISECTION_SCHEDULE, INIPARM_SendHighPri, string.Empty)) )
+					M_SendOutSetDefaults();
 			}
 
 			/// <summary>
