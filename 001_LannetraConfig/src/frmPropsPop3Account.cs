@@ -662,7 +662,7 @@ namespace Lannetra.Config
 
             if (fCloseForm)
             {
-                DialogResult = DialogResult.OK;
+                mfSaveClicked = true; DialogResult = DialogResult.OK;     // under Mono this closes the modal form at once, so FormClosing must see the save
             }
 
             return true;

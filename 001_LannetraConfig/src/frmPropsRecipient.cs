@@ -373,7 +373,7 @@ namespace Lannetra.Config
                 frmPropsPop3Account.M_Check4UnroutableDest(this, SelectedPop3Account(), this.moPmgConfig.PRecipients, fInitital: false, fAlwaysDoIt: true);
             }
 
-            DialogResult = DialogResult.OK ;
+            mfSaveClicked = true; DialogResult = DialogResult.OK ;     // under Mono this closes the modal form at once, so FormClosing must see the save
             return true;
         }
 

@@ -1,0 +1,247 @@
+using System;
+using System.Collections.Generic;
+using System.IO;
+using System.Linq;
+using System.Reflection;
+using System.Threading;
+using System.Windows.Forms;
+using Lannetra.Config;
+using TalneFen;
+using Xunit;
+using RS = PmgResources.Properties.Resources;
+
+namespace Lannetra.Tests
+{
+    /// <summary>
+    /// The configuration tool's dialogs, driven from its own buttons on a configuration folder made here; what they save
+    /// is read back by a new oclPmgConfig after the main window's Save (needs a display: xvfb-run).
+    /// </summary>
+    public class ConfigDialogTests : IDisposable
+    {
+        private readonly string mstrFolder = Path.Combine(Path.GetTempPath(), "cfgdlg" + Guid.NewGuid().ToString("N"));
+        private string Ini { get { return Path.Combine(mstrFolder, "PMailGat.ini"); } }
+        private frmConfigMain mMain;
+        private Thread mUi;
+        private Exception mUiEx;
+
+        public ConfigDialogTests()
+        {
+            Directory.CreateDirectory(mstrFolder);
+            File.WriteAllText(Ini, string.Empty);
+            oclPmgConfig cfg = Read();
+            cfg.PInternalMailServer.P_ServerType = oclInternalMailServer.SmtpServerType.Exch2k13;
+            cfg.PInternalMailServer.P_strSendIncomingTo = "mail.example.test";
+            cfg.PPop3Accounts.PstrBounceMsgSender = "postmaster@example.test";
+            cfg.POptions.PSchedule.P_enumSequence = oclOptions.CSchedule.SessionSequence.OutQIndependent;
+            cfg.POptions.PSchedule.M_SendOutSetDefaults();
+            var acct = new oclPop3Account { PPop3Server = "pop.example.test", PPop3UserName = "anna", PPop3Password = "pw" };
+            cfg.PPop3Accounts.PList.Add(acct);
+            var recip = new oclRecipient(cfg.PConfig) { PSmtpAddress = "anna@example.test", PPop3Account = acct, PRoutingInfo = "*" };
+            cfg.PRecipients.PList.Add(recip);
+            cfg.PRules.PList.Add(new oclRule(cfg.PConfig) { PstrDisplayname = "Lotto", PfEnabled = true, ParrKWforSubject = new[] { "lotto" }, PThisPop3Account = acct, PDest1 = recip });
+            string strErr;
+            Assert.True(cfg.MSave(out strErr), strErr);
+        }
+
+        public void Dispose()
+        {
+            try { Directory.Delete(mstrFolder, true); } catch (IOException) { }
+        }
+
+        private oclPmgConfig Read()
+        {
+            bool fOk; string strSrc; List<string> aErr;
+            var cfg = new oclPmgConfig(Ini, null, true, out fOk, out strSrc, out aErr, false);
+            Assert.True(fOk, aErr == null ? null : string.Join("\n", aErr));
+            return cfg;
+        }
+
+        /// <summary>Opens the main window on its own UI thread with every licence flag set, the account limit given.</summary>
+        private oclPmgConfig Open(int intLicences = 0)
+        {
+            oclPmgConfig cfg = Read();
+            cfg.PLicensePmg.P_NombreLicences = intLicences;
+            cfg.PLicensePmg.P_AllowRules = cfg.PLicensePmg.P_AllowOutgoing = cfg.PLicensePmg.P_AllowSSL = true;
+            var shown = new ManualResetEventSlim();
+            mUi = new Thread(() =>
+            {
+                mMain = new frmConfigMain(cfg, false);
+                mMain.Shown += (s, e) => shown.Set();
+                Application.ThreadException += UiException;
+                Application.Run(mMain);
+                Application.ThreadException -= UiException;
+            });
+            mUi.SetApartmentState(ApartmentState.STA);
+            mUi.IsBackground = true;
+            mUi.Start();
+            Assert.True(shown.Wait(30000), "the main window did not show");
+            return cfg;
+        }
+
+        private void UiException(object sender, ThreadExceptionEventArgs e)
+        {
+            mUiEx = mUiEx ?? e.Exception;
+        }
+
+        /// <summary>Runs func on the UI thread; fails instead of hanging when a dialog holds the thread.</summary>
+        private T Ui<T>(Func<T> func)
+        {
+            IAsyncResult ar = mMain.BeginInvoke(func);
+            Assert.True(ar.AsyncWaitHandle.WaitOne(20000), "the UI thread is held (an unanswered dialog?)");
+            Assert.True(mUiEx == null, mUiEx?.ToString());
+            return (T)mMain.EndInvoke(ar);
+        }
+
+        private void Ui(Action action)
+        {
+            Ui(() => { action(); return true; });
+        }
+
+        private static void Until(Func<bool> cond, string strWhat)
+        {
+            for (int i = 0; i < 300 && !cond(); i++)
+                Thread.Sleep(50);
+            Assert.True(cond(), strWhat);
+        }
+
+        private static TC Find<TC>(Control parent, string strName) where TC : Control
+        {
+            return (TC)parent.Controls.Find(strName, true).Single();
+        }
+
+        /// <summary>Clicks a button without waiting: it may open a modal dialog or a message box.</summary>
+        private void Click(Control parent, string strButton)
+        {
+            Button cmd = Ui(() => Find<Button>(parent, strButton));
+            Assert.True(Ui(() => cmd.Enabled), strButton + " is disabled");
+            mMain.BeginInvoke((Action)cmd.PerformClick);
+        }
+
+        private Form Top(Func<Form, bool> match)
+        {
+            return Ui(() => Application.OpenForms.Cast<Form>().LastOrDefault(f => !f.InvokeRequired && f.Visible && match(f)));
+        }
+
+        /// <summary>Waits for the dialog of type T that the last click opened.</summary>
+        private T Dialog<T>() where T : Form
+        {
+            T frm = null;
+            Until(() => (frm = Top(f => f is T) as T) != null, typeof(T).Name + " did not open");
+            Ui(() => { });      // after the Shown handlers
+            return frm;
+        }
+
+        /// <summary>Answers the message box that is open, returning its text.</summary>
+        private string Answer(DialogResult answer)
+        {
+            Form box = null;
+            Until(() => (box = Top(f => f.GetType().Name == "MessageBoxForm")) != null, "no message box");
+            return Ui(() =>
+            {
+                string strText = (string)box.GetType().GetField("msgbox_text", BindingFlags.NonPublic | BindingFlags.Instance).GetValue(box);
+                box.DialogResult = answer;
+                return strText;
+            });
+        }
+
+        private void Closed(Form frm)
+        {
+            Until(() => Ui(() => !frm.Visible), frm.GetType().Name + " is still open; " + string.Join("|", Ui(() => Application.OpenForms.Cast<Form>().Select(f => f.GetType().Name + ":" + f.Text).ToArray())));
+        }
+
+        private Control Pane(string strButton)
+        {
+            Ui(() => Find<Button>(mMain, strButton).PerformClick());
+            return Ui(() => Find<SplitContainer>(mMain, "splitMain").Panel2.Controls[0]);
+        }
+
+        private void SelectRow(Control pane, string strGrid, Func<DataGridViewRow, bool> match)
+        {
+            Ui(() =>
+            {
+                var grid = Find<DataGridView>(pane, strGrid);
+                grid.ClearSelection();
+                grid.Rows.Cast<DataGridViewRow>().Single(match).Selected = true;
+            });
+        }
+
+        private void SetText(Control parent, string strName, string strText)
+        {
+            Ui(() => Find<Control>(parent, strName).Text = strText);
+        }
+
+        private void Check(Control parent, string strName, bool fChecked)
+        {
+            Ui(() => Find<CheckBox>(parent, strName).Checked = fChecked);
+        }
+
+        /// <summary>The main window's Save, then closing it; returns the configuration as read anew.</summary>
+        private oclPmgConfig SaveAndClose()
+        {
+            Click(mMain, "cmdSave");
+            Until(() => Ui(() => !Find<Button>(mMain, "cmdSave").Enabled), "Save stayed enabled");
+            mMain.BeginInvoke((Action)mMain.Close);
+            Assert.True(mUi.Join(20000), "the main window did not close");
+            Assert.True(mUiEx == null, mUiEx?.ToString());
+            return Read();
+        }
+
+        [Fact]
+        public void Pop3AccountsNewEditDeleteUpToTheLicensedCount()
+        {
+            Open(3);
+            Control pane = Pane("cmdPop3Accounts");
+            foreach (string strUser in new[] { "bert", "carl" })
+            {
+                Click(pane, "cmdNew");
+                var dlg = Dialog<frmPropsPop3Account>();
+                SetText(dlg, "txtPop3Server", "pop2.example.test");
+                if (strUser == "bert")
+                {
+                    Click(dlg, "cmdSave");          // no user name yet
+                    Assert.Equal(RS.POP3ACCNT_MissingCredentials, Answer(DialogResult.OK));
+                }
+                SetText(dlg, "txtUsername", strUser);
+                Ui(() => Find<uctlPassword>(dlg, "uctlPop3Password").txtPassword.Text = "pw-" + strUser);
+                SetText(dlg, "txtPort", "1995");
+                Ui(() => Find<RadioButton>(dlg, "radioDeleteDont").Checked = true);
+                var tabs = Ui(() => Find<TabControl>(dlg, "tabControlProps"));
+                Ui(() => tabs.SelectedTab = Find<TabPage>(dlg, "tabPageMsgRouting"));
+                SetText(dlg, "txtAddressValidation", "@example.test");
+                Ui(() => Find<ComboBox>(dlg, "cmbSpecialHeader").SelectedItem = "Delivered-To");
+                Ui(() => tabs.SelectedTab = Find<TabPage>(dlg, "tabpageNotifications"));
+                Check(dlg, "chkUnknownInDomainBounce", true);
+                Ui(() => tabs.SelectedTab = Find<TabPage>(dlg, "tabPageRecipients"));
+                Click(dlg, "cmdNew");
+                var rec = Dialog<frmPropsRecipient>();
+                SetText(rec, "txtSmtpAddress", strUser + "@example.test");
+                Click(rec, "cmdSave");
+                Closed(rec);
+                Ui(() => tabs.SelectedTab = Find<TabPage>(dlg, "tabPageMisc"));
+                SetText(dlg, "txtComment", "sales " + strUser);
+                Click(dlg, "cmdSave");
+                Closed(dlg);
+            }
+            Assert.False(Ui(() => Find<Button>(pane, "cmdNew").Enabled));     // 3 accounts, 3 licences
+
+            SelectRow(pane, "dgridPop3Accounts", r => ((oclPop3Account)r.DataBoundItem).PPop3UserName == "bert");
+            Click(pane, "cmdEdit");
+            var edit = Dialog<frmPropsPop3Account>();
+            SetText(edit, "txtPort", "2995");
+            Click(edit, "cmdSave");
+            Closed(edit);
+
+            SelectRow(pane, "dgridPop3Accounts", r => ((oclPop3Account)r.DataBoundItem).PPop3UserName == "anna");
+            Click(pane, "cmdDelete");
+            Answer(DialogResult.OK);
+            Assert.True(Ui(() => Find<Button>(pane, "cmdNew").Enabled));
+
+            oclPmgConfig saved = SaveAndClose();
+            Assert.Equal(new[] { "pop2.example.test/bert|2995|pw-bert|sales bert|@example.test|True|Delivered-To", "pop2.example.test/carl|1995|pw-carl|sales carl|@example.test|True|Delivered-To" },
+                saved.PPop3Accounts.PList.Select(a => string.Join("|", a.PstrKey, a.PintPop3Port, a.PPop3Password, a.PstrComment, a.PstrAddress, a.PfUnknownInDomainSendBounceMsg, a.PstrEnvelopeInfoHeader)));
+            Assert.Equal(new[] { "anna@example.test||False", "bert@example.test|pop2.example.test/bert|True", "carl@example.test|pop2.example.test/carl|True" },
+                saved.PRecipients.PList.Select(r => r.PSmtpAddress + "|" + r.PPop3Account?.PstrKey + "|" + r.PDontDelete).OrderBy(s => s));
+            Assert.Null(saved.PRules.PList.Single().PThisPop3Account);
+        }
+    }
+}
