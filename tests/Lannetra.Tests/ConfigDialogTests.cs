@@ -57,9 +57,10 @@ namespace Lannetra.Tests
         }
 
         /// <summary>Opens the main window on its own UI thread with every licence flag set, the account limit given.</summary>
-        private oclPmgConfig Open(int intLicences = 0)
+        private oclPmgConfig Open(int intLicences = 0, Action<oclPmgConfig> setup = null)
         {
             oclPmgConfig cfg = Read();
+            setup?.Invoke(cfg);
             cfg.PLicensePmg.P_NombreLicences = intLicences;
             cfg.PLicensePmg.P_AllowRules = cfg.PLicensePmg.P_AllowOutgoing = cfg.PLicensePmg.P_AllowSSL = true;
             var shown = new ManualResetEventSlim();
@@ -189,7 +190,7 @@ namespace Lannetra.Tests
         [Fact]
         public void Pop3AccountsNewEditDeleteUpToTheLicensedCount()
         {
-            Open(3);
+            oclPmgConfig cfg = Open(3);
             Control pane = Pane("cmdPop3Accounts");
             foreach (string strUser in new[] { "bert", "carl" })
             {
@@ -235,13 +236,59 @@ namespace Lannetra.Tests
             Click(pane, "cmdDelete");
             Answer(DialogResult.OK);
             Assert.True(Ui(() => Find<Button>(pane, "cmdNew").Enabled));
+            Assert.Null(Ui(() => cfg.PRules.PList[0].PThisPop3Account));
 
             oclPmgConfig saved = SaveAndClose();
             Assert.Equal(new[] { "pop2.example.test/bert|2995|pw-bert|sales bert|@example.test|True|Delivered-To", "pop2.example.test/carl|1995|pw-carl|sales carl|@example.test|True|Delivered-To" },
                 saved.PPop3Accounts.PList.Select(a => string.Join("|", a.PstrKey, a.PintPop3Port, a.PPop3Password, a.PstrComment, a.PstrAddress, a.PfUnknownInDomainSendBounceMsg, a.PstrEnvelopeInfoHeader)));
             Assert.Equal(new[] { "anna@example.test||False", "bert@example.test|pop2.example.test/bert|True", "carl@example.test|pop2.example.test/carl|True" },
                 saved.PRecipients.PList.Select(r => r.PSmtpAddress + "|" + r.PPop3Account?.PstrKey + "|" + r.PDontDelete).OrderBy(s => s));
-            Assert.Null(saved.PRules.PList.Single().PThisPop3Account);
+        }
+    
+        [Fact]
+        public void RecipientsNewEditDeleteClearingEveryReference()
+        {
+            oclPmgConfig cfg = Open(0, c =>
+            {
+                oclRecipient anna = c.PRecipients.PList[0];
+                c.PRules.PSpamAssassin.PSpamFwdToRecip = c.PRules.PSpamAssassin.PHiSpamFwdToRecip = c.PRules.PVirusCheck.PFwdInfectedTo = anna;
+                c.POutgoing.PArchiveToRecipient = anna;
+            });
+            Control pane = Pane("cmdRecips");
+            foreach (string strUser in new[] { "bert", "carl" })
+            {
+                Click(pane, "cmdNew");
+                var dlg = Dialog<frmPropsRecipient>();
+                if (strUser == "bert")
+                {
+                    SetText(dlg, "txtSmtpAddress", "bert@");
+                    Click(dlg, "cmdSave");
+                    Assert.Equal(RS.RECIP_SmtpAddrNonValid, Answer(DialogResult.OK));
+                }
+                SetText(dlg, "txtSmtpAddress", strUser + "@example.test");
+                Ui(() => Find<ComboBox>(dlg, "cmbPop3Account").SelectedIndex = 1);       // after <none>: the only account
+                Check(dlg, "chkAllMessages", false);
+                SetText(dlg, "txtRoutingInfo", strUser);
+                Check(dlg, "chkSessionLog", true);
+                Click(dlg, "cmdSave");
+                Closed(dlg);
+            }
+            SelectRow(pane, "dgridRecipients", r => ((oclRecipient)r.DataBoundItem).PSmtpAddress == "bert@example.test");
+            Click(pane, "cmdEdit");
+            var edit = Dialog<frmPropsRecipient>();
+            SetText(edit, "txtRoutingInfo", "bert; sales");
+            Click(edit, "cmdSave");
+            Closed(edit);
+            SelectRow(pane, "dgridRecipients", r => ((oclRecipient)r.DataBoundItem).PSmtpAddress == "anna@example.test");
+            Click(pane, "cmdDelete");
+            Answer(DialogResult.OK);
+            Assert.Equal(",,,,", Ui(() => string.Join(",", new object[] { cfg.PRules.PList[0].PDest1, cfg.PRules.PSpamAssassin.PSpamFwdToRecip,
+                cfg.PRules.PSpamAssassin.PHiSpamFwdToRecip, cfg.PRules.PVirusCheck.PFwdInfectedTo, cfg.POutgoing.PArchiveToRecipient })));
+
+            oclPmgConfig saved = SaveAndClose();
+            Assert.Equal(new[] { "bert@example.test|pop.example.test/anna|bert;sales|True", "carl@example.test|pop.example.test/anna|carl|True" },
+                saved.PRecipients.PList.Select(r => string.Join("|", r.PSmtpAddress, r.PPop3Account?.PstrKey, r.PRoutingInfo, r.PSendLogMessage)).OrderBy(s => s));
+            Assert.Equal("Lotto", saved.PRules.PList.Single().PstrDisplayname);
         }
     }
 }
