@@ -331,7 +331,7 @@ namespace Lannetra.Config
 
             this.moRules.PSpamAssassin.PHiSpamFwdToRecip = cmbForwardHilevelTo.SelectedItem == null ? null : ((frmProp.CListRecip)this.cmbForwardHilevelTo.SelectedItem).PRecipient;
 
-            this.DialogResult = DialogResult.OK;
+            this.mfSaveClicked = true; this.DialogResult = DialogResult.OK;     // under Mono this closes the modal form at once, so FormClosing must see the save
 
             // We did a change, no error occured so far, wait for next config-check 
             // or error...

@@ -89,7 +89,7 @@ namespace Lannetra.Config
             moVirusCheck.PFwdInfectedTo = cmbFwdTo.SelectedItem == null ? null : ((CListRecip)cmbFwdTo.SelectedItem).PRecipient;
             if (cmbFwdWhat.SelectedItem != null)
                 moVirusCheck.PFwdInfectedWhat = ((CListWhatToSend)cmbFwdWhat.SelectedItem).PWhatToSend;
-            DialogResult = DialogResult.OK;
+            mfSaveClicked = true; DialogResult = DialogResult.OK;     // under Mono this closes the modal form at once, so FormClosing must see the save
             return true;
         }
 

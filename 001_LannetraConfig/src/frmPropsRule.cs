@@ -718,7 +718,7 @@ namespace Lannetra.Config
             moRule.PfSetErrorFlag = this.chkSetSessionLogErrFlag.Checked;
 
             // Success
-            this.DialogResult = DialogResult.OK;
+            mfSaveClicked = true; this.DialogResult = DialogResult.OK;     // under Mono this closes the modal form at once, so FormClosing must see the save
             return true;
         }
         #endregion

@@ -166,7 +166,7 @@ namespace Lannetra.Config
             int index = dgridRules.SelectedRows[0].Index;
             if (dgridRules.SelectedRows.Count > 0 && index > 0)
             {
-                List<oclRule> list = new List<oclRule>((BindingList<oclRule>)dgridRules.DataSource);
+                List<oclRule> list = moLannetraConfig.PRules.PList;     // the rules in the order shown, so the move is saved
                 // Reversing the two-item range swaps the selected rule with the one above it. For
                 // a selection at index 3, items 2 and 3 trade places and the selection follows to
                 // 2.
@@ -186,7 +186,7 @@ namespace Lannetra.Config
             int index = dgridRules.SelectedRows[0].Index;
             if (dgridRules.SelectedRows.Count > 0 && index < dgridRules.RowCount - 1)
             {
-                List<oclRule> list = new List<oclRule>((BindingList<oclRule>)dgridRules.DataSource);
+                List<oclRule> list = moLannetraConfig.PRules.PList;     // the rules in the order shown, so the move is saved
                 // Reversing the two-item range starting at the selection swaps it with the rule
                 // below. For a selection at index 3, items 3 and 4 trade places and the selection
                 // follows to 4.

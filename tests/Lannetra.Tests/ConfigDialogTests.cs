@@ -6,6 +6,7 @@ using System.Reflection;
 using System.Threading;
 using System.Windows.Forms;
 using Lannetra.Config;
+using Lannetra.Config.Utility;
 using TalneFen;
 using Xunit;
 using RS = PmgResources.Properties.Resources;
@@ -62,7 +63,7 @@ namespace Lannetra.Tests
             oclPmgConfig cfg = Read();
             setup?.Invoke(cfg);
             cfg.PLicensePmg.P_NombreLicences = intLicences;
-            cfg.PLicensePmg.P_AllowRules = cfg.PLicensePmg.P_AllowOutgoing = cfg.PLicensePmg.P_AllowSSL = true;
+            cfg.PLicensePmg.P_AllowRules = cfg.PLicensePmg.P_AllowOutgoing = cfg.PLicensePmg.P_AllowSSL = cfg.PLicensePmg.P_AllowVCheck = true;
             var shown = new ManualResetEventSlim();
             mUi = new Thread(() =>
             {
@@ -105,9 +106,22 @@ namespace Lannetra.Tests
             Assert.True(cond(), strWhat);
         }
 
+        /// <summary>A control by its name, or by its field's name where the form made it without a name.</summary>
         private static TC Find<TC>(Control parent, string strName) where TC : Control
         {
-            return (TC)parent.Controls.Find(strName, true).Single();
+            Control[] found = parent.Controls.Find(strName, true);
+            return found.Length == 1 ? (TC)found[0] : Field<TC>(parent, strName);
+        }
+
+        private static T Field<T>(object o, string strName)
+        {
+            return (T)o.GetType().GetField(strName, BindingFlags.NonPublic | BindingFlags.Instance).GetValue(o);
+        }
+
+        /// <summary>Runs action on the UI thread without waiting: it may open a modal dialog or a message box.</summary>
+        private void Post(Action action)
+        {
+            mMain.BeginInvoke(action);
         }
 
         /// <summary>Clicks a button without waiting: it may open a modal dialog or a message box.</summary>
@@ -115,7 +129,7 @@ namespace Lannetra.Tests
         {
             Button cmd = Ui(() => Find<Button>(parent, strButton));
             Assert.True(Ui(() => cmd.Enabled), strButton + " is disabled");
-            mMain.BeginInvoke((Action)cmd.PerformClick);
+            Post(cmd.PerformClick);
         }
 
         private Form Top(Func<Form, bool> match)
@@ -137,17 +151,16 @@ namespace Lannetra.Tests
         {
             Form box = null;
             Until(() => (box = Top(f => f.GetType().Name == "MessageBoxForm")) != null, "no message box");
-            return Ui(() =>
-            {
-                string strText = (string)box.GetType().GetField("msgbox_text", BindingFlags.NonPublic | BindingFlags.Instance).GetValue(box);
-                box.DialogResult = answer;
-                return strText;
-            });
+            string strText = Ui(() => Field<string>(box, "msgbox_text"));
+            Ui(() => box.DialogResult = answer);
+            Closed(box);
+            return strText;
         }
 
+        /// <summary>Waits until the dialog is closed and its ShowDialog has returned to the code that opened it.</summary>
         private void Closed(Form frm)
         {
-            Until(() => Ui(() => !frm.Visible), frm.GetType().Name + " is still open; " + string.Join("|", Ui(() => Application.OpenForms.Cast<Form>().Select(f => f.GetType().Name + ":" + f.Text).ToArray())));
+            Until(() => Ui(() => !frm.Visible && !frm.Modal), frm.GetType().Name + " is still open; " + string.Join("|", Ui(() => Application.OpenForms.Cast<Form>().Select(f => f.GetType().Name + ":" + f.Text).ToArray())));
         }
 
         private Control Pane(string strButton)
@@ -289,6 +302,93 @@ namespace Lannetra.Tests
             Assert.Equal(new[] { "bert@example.test|pop.example.test/anna|bert;sales|True", "carl@example.test|pop.example.test/anna|carl|True" },
                 saved.PRecipients.PList.Select(r => string.Join("|", r.PSmtpAddress, r.PPop3Account?.PstrKey, r.PRoutingInfo, r.PSendLogMessage)).OrderBy(s => s));
             Assert.Equal("Lotto", saved.PRules.PList.Single().PstrDisplayname);
+        }
+    
+        [Fact]
+        public void RulesNewEditMoveDeleteAndTheSpamAndVirusSettings()
+        {
+            oclPmgConfig cfg = Open(0, c => c.PRules.MRefresh(true));       // as read with a licence that allows rules
+            Control pane = Pane("cmdRules");
+            Click(pane, "cmdNew");
+            var dlg = Dialog<frmPropsRule>();
+            Ui(() => Find<RadioButton>(dlg, "radioFuncIntercept").Checked = true);
+            Click(dlg, "cmdSave");
+            Assert.Equal(RS.RULE_NoDisplayName, Answer(DialogResult.OK));
+            SetText(dlg, "txtDisplayname", "Casino");
+            SetText(dlg, "txtKwSubject", "casino; poker");
+            Ui(() => Find<ComboBox>(dlg, "cmbRecip1").SelectedIndex = 1);
+            Post(() => Find<CheckBox>(dlg, "chkNotifySender").Checked = true);     // opens the notification template
+            var tpl = Dialog<frmTextEdit>();
+            SetText(tpl, "txtBody", "Not accepted.");
+            Post(Field<ToolStripButton>(tpl, "toolSave").PerformClick);
+            Closed(tpl);
+            Click(dlg, "cmdSave");
+            Closed(dlg);
+            Click(pane, "cmdNew");
+            dlg = Dialog<frmPropsRule>();
+            Ui(() => Find<RadioButton>(dlg, "radioFuncPassThrough").Checked = true);
+            SetText(dlg, "txtDisplayname", "Exe");
+            SetText(dlg, "txtAttachments", "*.exe");
+            Click(dlg, "cmdSave");
+            Closed(dlg);
+            Func<string, Func<DataGridViewRow, bool>> named = strName => r => ((oclRule)r.DataBoundItem).PstrDisplayname == strName;
+            SelectRow(pane, "dgridRules", named("Casino"));         // Exe (pass-through rules first), Lotto, Casino
+            Click(pane, "cmdMoveUp");
+            SelectRow(pane, "dgridRules", named("Lotto"));
+            Click(pane, "cmdEdit");
+            dlg = Dialog<frmPropsRule>();
+            SetText(dlg, "txtKwSubject", "lotto; jackpot");
+            Click(dlg, "cmdSave");
+            Closed(dlg);
+            SelectRow(pane, "dgridRules", named("Exe"));
+            Click(pane, "cmdDelete");
+            Answer(DialogResult.OK);
+
+            Click(pane, "cmdSpamDetection");
+            var spam = Dialog<frmAntiSpam>();
+            Check(spam, "chkDetectExchangeContentFilterRejection", true);
+            SetText(spam, "txtRejectedAsspamSmtpErr", "499");
+            SetText(spam, "txtRjectedAsSpamSmtpResponse", "5.7.1 spam");
+            Click(spam, "cmdSave");
+            Assert.Equal(string.Format(RS.SPAM_ExchangeSmtpErrNOK, string.Empty), Answer(DialogResult.OK));
+            SetText(spam, "txtRejectedAsspamSmtpErr", "554");
+            Ui(() => Find<RadioButton>(spam, "radioCheckAlways").Checked = Find<RadioButton>(spam, "radioFwdTo").Checked = true);
+            Ui(() => Find<ComboBox>(spam, "cmbForwardSpamTo").SelectedIndex = 0);
+            string strSaCmd = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "sa.cmd");     // SpamAssassin is run through it
+            bool fMadeSaCmd = !File.Exists(strSaCmd);
+            File.AppendAllText(strSaCmd, string.Empty);
+            try
+            {
+                Click(spam, "cmdSave");
+                Closed(spam);
+            }
+            finally
+            {
+                if (fMadeSaCmd) File.Delete(strSaCmd);
+            }
+
+            Click(pane, "cmdVirusCheck");
+            var av = Dialog<frmAntiVirus>();
+            string strScan = Path.Combine(mstrFolder, "scan");
+            Ui(() => Field<RadioButton[]>(av, "marrDoIt")[2].Checked = true);
+            SetText(av, "txtFolder", strScan);
+            Click(av, "cmdSave");
+            Assert.Contains(strScan, Answer(DialogResult.OK));
+            Directory.CreateDirectory(strScan);
+            SetText(av, "txtFileExt", ".vir");
+            Ui(() => Find<ComboBox>(av, "cmbFwdTo").SelectedIndex = 1);
+            Click(av, "cmdSave");
+            Closed(av);
+
+            oclPmgConfig saved = SaveAndClose();
+            saved.PRules.MRefresh(true);
+            Assert.Equal(new[] { "Casino|Intercept|casino;poker|anna@example.test|Not accepted.", "Lotto|Intercept|lotto;jackpot|anna@example.test|" },
+                saved.PRules.PList.Select(r => string.Join("|", r.PstrDisplayname, r.PFunction, string.Join(";", r.ParrKWforSubject), r.PDest1?.PSmtpAddress, r.PstrBounceMsg)));
+            oclRules.CSpamAssassin sa = saved.PRules.PSpamAssassin;
+            Assert.Equal("554|5.7.1 spam|Always|To|anna@example.test", string.Join("|", saved.PRules.P_RejectedAsSpamSmtpErr, saved.PRules.P_RejectedAsSpamSmtpResponse,
+                sa.PUseSpamAssassin, sa.PSpamFwd, sa.PSpamFwdToRecip?.PSmtpAddress));
+            oclVirusCheck vc = saved.PRules.PVirusCheck;
+            Assert.Equal("Always|" + strScan + "|vir|anna@example.test", string.Join("|", vc.PDoVCheck, vc.PstrVCheckInFolder, vc.PstrFileExt, vc.PFwdInfectedTo?.PSmtpAddress));
         }
     }
 }
