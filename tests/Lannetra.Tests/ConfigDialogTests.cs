@@ -128,7 +128,7 @@ namespace Lannetra.Tests
         private void Click(Control parent, string strButton)
         {
             Button cmd = Ui(() => Find<Button>(parent, strButton));
-            Assert.True(Ui(() => cmd.Enabled), strButton + " is disabled");
+            Assert.True(Ui(() => cmd.Visible && cmd.Enabled), strButton + " is hidden or disabled");
             Post(cmd.PerformClick);
         }
 
@@ -141,7 +141,7 @@ namespace Lannetra.Tests
         private T Dialog<T>() where T : Form
         {
             T frm = null;
-            Until(() => (frm = Top(f => f is T) as T) != null, typeof(T).Name + " did not open");
+            Until(() => (frm = Top(f => f is T) as T) != null, typeof(T).Name + " did not open; " + OpenForms());
             Ui(() => { });      // after the Shown handlers
             return frm;
         }
@@ -160,7 +160,12 @@ namespace Lannetra.Tests
         /// <summary>Waits until the dialog is closed and its ShowDialog has returned to the code that opened it.</summary>
         private void Closed(Form frm)
         {
-            Until(() => Ui(() => !frm.Visible && !frm.Modal), frm.GetType().Name + " is still open; " + string.Join("|", Ui(() => Application.OpenForms.Cast<Form>().Select(f => f.GetType().Name + ":" + f.Text).ToArray())));
+            Until(() => Ui(() => !frm.Visible && !frm.Modal), frm.GetType().Name + " is still open; " + OpenForms());
+        }
+
+        private string OpenForms()
+        {
+            return string.Join("|", Ui(() => Application.OpenForms.Cast<Form>().Select(f => f.GetType().Name + ":" + f.Text).ToArray()));
         }
 
         private Control Pane(string strButton)
@@ -241,6 +246,11 @@ namespace Lannetra.Tests
             SelectRow(pane, "dgridPop3Accounts", r => ((oclPop3Account)r.DataBoundItem).PPop3UserName == "bert");
             Click(pane, "cmdEdit");
             var edit = Dialog<frmPropsPop3Account>();
+            var editTabs = Ui(() => Find<TabControl>(edit, "tabControlProps"));
+            for (int i = 1; i < 5; i++)
+                Ui(() => editTabs.SelectedIndex = i);
+            Assert.Equal("1995|Delivered-To|@example.test|True|1|sales bert", Ui(() => string.Join("|", Find<TextBox>(edit, "txtPort").Text, Find<ComboBox>(edit, "cmbSpecialHeader").Text,
+                Find<TextBox>(edit, "txtAddressValidation").Text, Find<CheckBox>(edit, "chkUnknownInDomainBounce").Checked, Find<DataGridView>(edit, "dgridRecipients").Rows.Count, Find<TextBox>(edit, "txtComment").Text)));
             SetText(edit, "txtPort", "2995");
             Click(edit, "cmdSave");
             Closed(edit);
@@ -389,6 +399,89 @@ namespace Lannetra.Tests
                 sa.PUseSpamAssassin, sa.PSpamFwd, sa.PSpamFwdToRecip?.PSmtpAddress));
             oclVirusCheck vc = saved.PRules.PVirusCheck;
             Assert.Equal("Always|" + strScan + "|vir|anna@example.test", string.Join("|", vc.PDoVCheck, vc.PstrVCheckInFolder, vc.PstrFileExt, vc.PFwdInfectedTo?.PSmtpAddress));
+        }
+    
+        /// <summary>Clicks the edit button of a uctlDragButton, which opens its file in frmTextEdit, and saves the text given.</summary>
+        private void EditFile(Control dragButton, string strText)
+        {
+            Click(dragButton, "cmdButton");
+            var ed = Dialog<frmTextEdit>();
+            SetText(ed, "txtBody", strText);
+            Post(Field<ToolStripButton>(ed, "toolSave").PerformClick);
+            Closed(ed);
+        }
+
+        [Fact]
+        public void OutgoingDialogsSaveRelaysRealNamesAndTemplatesAndShowLogins()
+        {
+            Open(0, c =>
+            {
+                c.POutgoing.P_TakeCareOf = true;
+                c.POutgoing.P_strSendTo = "smtp.example.test";
+                c.POutgoing.P_fAuthLogin = c.POutgoing.P_fDoIndividualLogin = true;     // with each sender's own login
+                c.PRecipients.PList.Add(new oclRecipient(c.PConfig) { PSmtpAddress = "bert@example.test", PRoutingInfo = "*" });
+            });
+            Control pane = Pane("cmdOutgoing");
+            Click(pane, "cmdMoreSmtpRelays");
+            var relays = Dialog<frmSmtpRelays>();
+            foreach (string strDomain in new[] { "example.org", "example.net" })
+            {
+                Click(relays, "cmdAdd");
+                SetText(relays, "txtDomain", strDomain);
+                SetText(relays, "txtServer", "mx." + strDomain);
+                SetText(relays, "txtPort", "0");
+                Click(relays, "cmdUpdate");
+                Assert.Equal(RS.SMTPRELAY_NeedSmtpPort, Answer(DialogResult.OK));
+                SetText(relays, "txtPort", "2525");
+                Check(relays, "chkLogin", true);
+                SetText(relays, "txtUsername", "relay");
+                Ui(() => Find<uctlPassword>(relays, "uctlPassword").txtPassword.Text = "pw");
+                Click(relays, "cmdUpdate");
+            }
+            Click(relays, "cmdClose");
+            Closed(relays);
+
+            Click(pane, "cmdCheckSmtpCedentialsAvailability");
+            var logins = Dialog<frmCheckSmtpLogins>();
+            Assert.Equal(new[] { "anna@example.test|True", "bert@example.test|False" }, Ui(() => Find<DataGridView>(logins, "dgridSmtpAddresses").Rows.Cast<DataGridViewRow>()
+                .Select(r => (oclSmtpAddress)r.DataBoundItem).Select(a => a.P_strSmtpAddress + "|" + (a.P_SmtpCredStatus == oclSmtpAddress.SmtpCred.OK)).ToArray()));
+            SelectRow(logins, "dgridSmtpAddresses", r => ((oclSmtpAddress)r.DataBoundItem).P_strSmtpAddress == "bert@example.test");
+            Click(logins, "cmdTryConnection");
+            Assert.Equal(RS.SMTPLOGINS_NotAvailable, Answer(DialogResult.OK));
+            Click(logins, "cmdClose");
+            Closed(logins);
+
+            var tabs = Ui(() => Find<TabControl>(pane, "tabOutgoing"));
+            Ui(() => tabs.SelectedTab = Find<TabPage>(pane, "tabPageMessages"));
+            Click(pane, "cmdConfigureNamesRewrite");
+            var names = Dialog<frmOutgoingRewriteRealNames>();
+            Check(names, "chkEnable", true);        // makes the list file
+            EditFile(Find<Control>(names, "uctlDragEditList"), "anna@example.test Anna Smith\r\ncarl@example.test Carl");
+            Click(names, "cmdCheck");
+            Assert.Contains("carl@example.test", Answer(DialogResult.OK));      // not a recipient
+            EditFile(Find<Control>(names, "uctlDragEditList"), "anna@example.test Anna Smith\r\nbert@example.test Bert Jones");
+            Click(names, "cmdCheck");
+            Assert.Equal(string.Format(RS.REWRITEREALNAMES_AllOK, RS.REWRITEREALNAMES_ListName), Answer(DialogResult.OK));
+            Click(names, "cmdOK");
+            Closed(names);
+
+            Ui(() => tabs.SelectedTab = Find<TabPage>(pane, "tabPageQueue"));
+            var types = new[] { oclTemplate.TemplateType.SentSuccessful, oclTemplate.TemplateType.SentSuccUnsucc };
+            for (int i = 0; i < types.Length; i++)
+            {
+                Ui(() => Find<ComboBox>(pane, "cmbTemplateToEdit").SelectedIndex = i);
+                EditFile(Find<Control>(pane, "uctlEditTemplate"), "Done " + i + "\r\nSent to %SuccessfulRecipients%.");
+            }
+
+            oclPmgConfig saved = SaveAndClose();
+            Assert.Equal(new[] { "example.net|mx.example.net|2525|Single|relay|pw", "example.org|mx.example.org|2525|Single|relay|pw" },
+                saved.POutgoing.P_SmtpRelays.PList.Select(r => string.Join("|", r.P_Domain, r.P_Server, r.P_Port, r.P_DoLogin, r.P_Login, r.P_Pwd)).OrderBy(x => x));
+            Assert.True(saved.POutgoing.P_fRewriteRealNames);
+            var smtpAddresses = new oclSmtpAddresses(saved.PRecipients, saved.POutgoing, false);      // reads the list file
+            Assert.Equal(new[] { "anna@example.test|Anna Smith", "bert@example.test|Bert Jones" },
+                smtpAddresses.PList.Select(a => a.P_strSmtpAddress + "|" + a.P_strRewriteRealName).OrderBy(x => x));
+            Assert.Equal(new[] { "[Done 0] |Done 0\r\nSent to %SuccessfulRecipients%.", "[Done 1] |Done 1\r\nSent to %SuccessfulRecipients%." }, types
+                .Select(t => new oclTemplate(saved.PConfig, t)).Select(t => t.PSubjectPrefix + "|" + File.ReadAllText(t.PFileName(oclConfig.oeLangID.UseTemplate))));
         }
     }
 }

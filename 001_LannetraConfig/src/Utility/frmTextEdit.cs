@@ -21,6 +21,8 @@ namespace Lannetra.Config.Utility {
             InitializeComponent();
             Text = strTitle;
             txtSubject.Text = strSubjectPrefix;
+            lbSubject.Visible = txtSubject.Visible = strSubjectPrefix != null;     // a whole file (uctlDragButton) has no subject
+            toolHelp.Visible = oConfig != null;
             txtBody.Text = strText;
             // Setting the two texts above raises TextChanged and marks the form dirty, so the flag
             // is cleared afterwards.
