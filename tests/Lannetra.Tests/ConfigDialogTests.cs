@@ -353,6 +353,7 @@ namespace Lannetra.Tests
             SelectRow(pane, "dgridRules", named("Exe"));
             Click(pane, "cmdDelete");
             Answer(DialogResult.OK);
+            Assert.Equal("Casino|Lotto", Ui(() => string.Join("|", Find<DataGridView>(pane, "dgridRules").Rows.Cast<DataGridViewRow>().Select(r => r.Cells["COLName"].FormattedValue))));
 
             Click(pane, "cmdSpamDetection");
             var spam = Dialog<frmAntiSpam>();
