@@ -74,11 +74,15 @@ namespace Lannetra.Tests
         public StringBuilder Data = new StringBuilder();
     }
 
-    /// <summary>SMTP server that takes every message but refuses the recipients listed in PRefused (550).</summary>
+    /// <summary>
+    /// SMTP server that takes every message but refuses the recipients listed in PRefused (550);
+    /// with PPassword set it offers AUTH PLAIN and takes any user with that password.
+    /// </summary>
     public class CSmtpSink : CLineServer
     {
         public readonly List<CSmtpMsg> PMsgs = new List<CSmtpMsg>();
         public readonly List<string> PRefused = new List<string>();
+        public string PPassword;
         CSmtpMsg mCurrent;
         bool mfData;
 
@@ -97,7 +101,10 @@ namespace Lannetra.Tests
             string strCmd = strLine.Split(' ', ':')[0].ToUpperInvariant();
             switch (strCmd)
             {
-                case "EHLO": return "250-localhost\r\n250-SIZE 10000000\r\n250 8BITMIME";
+                case "EHLO": return "250-localhost\r\n250-SIZE 10000000\r\n" + (PPassword == null ? "" : "250-AUTH PLAIN\r\n") + "250 8BITMIME";
+                case "AUTH":
+                    string strPlain = Encoding.UTF8.GetString(Convert.FromBase64String(strLine.Split(' ').Last()));
+                    return strPlain.EndsWith("\0" + PPassword) ? "235 2.7.0 authenticated" : "535 5.7.8 authentication failed";
                 case "MAIL":
                     mCurrent = new CSmtpMsg { From = Between(strLine) };
                     return "250 ok";

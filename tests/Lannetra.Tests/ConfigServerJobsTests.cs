@@ -1,0 +1,212 @@
+using System;
+using System.Collections.Generic;
+using System.IO;
+using System.Linq;
+using System.Threading;
+using System.Windows.Forms;
+using Lannetra.Config;
+using Lannetra.Config.Utility;
+using TalneFen;
+using Xunit;
+using Res = PmgResources.Properties.Resources;
+
+namespace Lannetra.Tests
+{
+    /// <summary>
+    /// The configuration tool's jobs that reach another program, against servers on 127.0.0.1 (needs a display: xvfb-run).
+    /// </summary>
+    public class ConfigServerJobsTests : IDisposable
+    {
+        readonly string mstrFolder = Path.Combine(Path.GetTempPath(), "cfgsrv" + Guid.NewGuid().ToString("N"));
+        readonly CPop3Server mPop3 = new CPop3Server("pw1");
+        readonly CSmtpSink mSmtp = new CSmtpSink();
+        readonly oclPmgConfig mCfg;
+        readonly oclPop3Account mAcct;
+
+        public ConfigServerJobsTests()
+        {
+            Directory.CreateDirectory(mstrFolder);
+            string strIni = Path.Combine(mstrFolder, "PMailGat.ini");
+            File.WriteAllText(strIni, string.Empty);
+            bool fOk; string strSrc; List<string> aErr;
+            mCfg = new oclPmgConfig(strIni, null, true, out fOk, out strSrc, out aErr, false);
+            mCfg.PInternalMailServer.P_ServerType = oclInternalMailServer.SmtpServerType.OTHER;
+            mCfg.PInternalMailServer.P_strSendIncomingTo = "127.0.0.1";
+            mCfg.PInternalMailServer.P_intSendIncomingToPortForConfig = mSmtp.PPort;
+            mCfg.PInternalMailServer.P_IsLocal = false;
+            mAcct = new oclPop3Account { PPop3Server = "127.0.0.1", PintPop3Port = mPop3.PPort, PPop3UserName = "u1", PPop3Password = "pw1", PstrAddress = "@firm.test" };
+            mCfg.PPop3Accounts.PList.Add(mAcct);
+            foreach (string strName in new[] { "anna", "bob" })
+                mCfg.PRecipients.PList.Add(new oclRecipient(mCfg.PConfig) { PSmtpAddress = strName + "@firm.test", PPop3Account = mAcct, PRoutingInfo = strName });
+        }
+
+        public void Dispose()
+        {
+            mPop3.Dispose();
+            mSmtp.Dispose();
+            try { Directory.Delete(mstrFolder, true); } catch (IOException) { }
+        }
+
+        static string Msg(string strTo, string strSubject)
+        {
+            return "From: Sender <sender@outside.test>\r\nTo: " + strTo + "\r\nSubject: " + strSubject + "\r\nMessage-ID: <" + Guid.NewGuid().ToString("N") +
+                   "@outside.test>\r\nDate: Mon, 14 Dec 2026 10:00:00 +0000\r\n\r\nbody of " + strSubject + "\r\n";
+        }
+
+        /// <summary>Runs start on its own UI thread; each timer tick runs the next step until it returns true.</summary>
+        static void Ui(Action start, params Func<bool>[] steps)
+        {
+            Exception ex = null;
+            int i = 0;
+            var done = new ManualResetEventSlim();
+            string strOpen = null;
+            var thread = new Thread(() =>
+            {
+                var timer = new System.Windows.Forms.Timer { Interval = 150 };
+                timer.Tick += (s, e) =>
+                {
+                    strOpen = DateTime.Now.ToString("HH:mm:ss ") + string.Join(",", Application.OpenForms.Cast<Form>().Select(f => f.GetType().Name + (f.Visible ? "+" : "-") + f.Text));
+                    try { if (steps[i]()) i++; }
+                    catch (Exception exStep) { ex = exStep; i = steps.Length; done.Set(); }
+                    if (i == steps.Length) timer.Stop();
+                };
+                timer.Start();
+                try { start(); } catch (Exception exStart) { ex = ex ?? exStart; }
+                timer.Dispose();
+                done.Set();
+            });
+            thread.SetApartmentState(ApartmentState.STA);
+            thread.IsBackground = true;
+            thread.Start();
+            Assert.True(done.Wait(90000) && ex == null, DateTime.Now.ToString("HH:mm:ss ") + "the window did not close at step " + i + " of " + steps.Length + ", open: " + strOpen + " " + ex);
+        }
+
+        static T Open<T>() where T : Form { return Application.OpenForms.OfType<T>().LastOrDefault(f => f.Visible); }
+
+        static TC Find<TC>(Control parent, string strName) where TC : Control { return (TC)parent.Controls.Find(strName, true).Single(); }
+
+        /// <summary>A step: once a form of type T shows, does act on it.</summary>
+        static Func<bool> On<T>(Action<T> act) where T : Form
+        {
+            return () => { T frm = Open<T>(); if (frm == null) return false; act(frm); return true; };
+        }
+
+        /// <summary>A step: clicks the button after the tick, so the timer (which does not tick inside its own handler) runs on in a modal window the click opens.</summary>
+        static Func<bool> Click<T>(string strButton) where T : Form { return On<T>(f => f.BeginInvoke((Action)Find<Button>(f, strButton).PerformClick)); }
+
+        /// <summary>A step: once the try-connection window has finished, adds its log to aLogs and closes it.</summary>
+        static Func<bool> TryDone(List<string> aLogs)
+        {
+            return () =>
+            {
+                frmTryConnection frm = Open<frmTryConnection>();
+                if (frm == null || Find<Button>(frm, "cmdClose").Text != Res.GEN_Close) return false;
+                aLogs.Add(Find<Label>(frm, "lbGoodNews").Visible + "|" + Find<TextBox>(frm, "txtLog").Text);
+                Find<Button>(frm, "cmdClose").PerformClick();
+                return true;
+            };
+        }
+
+        /// <summary>A step: answers the message box that shows, adding its text to aTexts.</summary>
+        static Func<bool> Answer(DialogResult res, List<string> aTexts = null)
+        {
+            return () =>
+            {
+                Form box = Application.OpenForms.Cast<Form>().LastOrDefault(f => f.Visible && f.GetType().Name == "MessageBoxForm");
+                if (box == null) return false;
+                if (aTexts != null) aTexts.Add((string)box.GetType().GetField("msgbox_text", System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.Instance).GetValue(box));
+                box.DialogResult = res;
+                return true;
+            };
+        }
+
+        static void Close(Form frm) { frm.BeginInvoke((Action)frm.Close); }
+
+        static int ClosedPort() { return ServiceTests.FreePort(); }
+
+        static Func<bool> Set<T>(string strControl, string strText) where T : Form { return On<T>(f => Find<Control>(f, strControl).Text = strText); }
+
+        [Fact]
+        public void TryConnectionLogsInAndReportsTheServersAnswer()
+        {
+            mSmtp.PPassword = "pw1";
+            mCfg.PLicensePmg.P_AllowOutgoing = true;
+            mCfg.POutgoing.P_TakeCareOf = true;
+            mCfg.POutgoing.P_strSendTo = "127.0.0.1";
+            mCfg.POutgoing.P_intSendToPort = mSmtp.PPort;
+            mCfg.POutgoing.P_fAuthLogin = true;
+            mCfg.POutgoing.P_strUsername = "u1";
+            mCfg.POutgoing.P_strPassword = "pw1";
+            mCfg.POutgoing.P_SmtpRelays.PList.Add(new oclSmtpRelay { P_Domain = "firm2.test", P_Server = "127.0.0.1", P_Port = mSmtp.PPort, P_DoLogin = oclSmtpRelay.DoLogin.Single, P_Login = "u1", P_Pwd = "wrong" });
+            mPop3.MAdd(Msg("anna@firm.test", "first"));
+            mPop3.MAdd(Msg("bob@firm.test", "second"));
+            var aLogs = new List<string>();
+            Ui(() => Application.Run(new frmConfigMain(mCfg, false)),
+                // Mail server pane: the server's greeting, then a port nobody listens on.
+                Click<frmConfigMain>("cmdMailSrv"), Click<frmConfigMain>("cmdTryConnection"), TryDone(aLogs),
+                Set<frmConfigMain>("txtSendIncomingToPortSpec", ClosedPort().ToString()), Click<frmConfigMain>("cmdTryConnection"), TryDone(aLogs),
+                // Outgoing pane: the smart host with its login; the relay dialog: a relay with a wrong password.
+                Click<frmConfigMain>("cmdOutgoing"), Click<frmConfigMain>("cmdTryConnection"), TryDone(aLogs),
+                Click<frmConfigMain>("cmdMoreSmtpRelays"), On<frmSmtpRelays>(f => Find<DataGridView>(f, "dgridSmtpRelays").Rows[0].Selected = true),
+                Click<frmSmtpRelays>("cmdTryConnection"), TryDone(aLogs), On<frmSmtpRelays>(Close),
+                // POP3 account dialog: logs in and counts the messages, then a wrong password.
+                On<frmConfigMain>(f => f.BeginInvoke((Action)(() => new frmPropsPop3Account(mCfg, mAcct).ShowDialog(f)))),
+                Click<frmPropsPop3Account>("cmdTryConnection"), TryDone(aLogs),
+                On<frmPropsPop3Account>(f => Find<uctlPassword>(f, "uctlPop3Password").txtPassword.Text = "wrong"), Click<frmPropsPop3Account>("cmdTryConnection"), TryDone(aLogs),
+                On<frmPropsPop3Account>(Close), Answer(DialogResult.No), On<frmConfigMain>(Close), Answer(DialogResult.No));
+
+            Assert.Equal(6, aLogs.Count);
+            Assert.Contains("True|", aLogs[0]);
+            Assert.Contains("<< 220 localhost test SMTP server", aLogs[0]);
+            Assert.StartsWith("False|", aLogs[1]);
+            Assert.Contains("<< 235 2.7.0 authenticated", aLogs[2]);
+            Assert.Contains("535 5.7.8 authentication failed", aLogs[3]);
+            Assert.StartsWith("False|", aLogs[3]);
+            Assert.Contains("+OK logged in", aLogs[4]);
+            Assert.Contains(string.Format(Res.TRYCONN_POP3_MsgCount, 2), aLogs[4]);
+            Assert.Contains("-ERR [AUTH] Invalid login", aLogs[5]);
+            Assert.StartsWith("False|", aLogs[5]);
+        }
+
+        /// <summary>A step: waits until the form of type T meets fReady.</summary>
+        static Func<bool> Until<T>(Func<T, bool> fReady) where T : Form { return () => { T frm = Open<T>(); return frm != null && fReady(frm); }; }
+
+        static string Status(frmPop3ViewDelete f) { return Find<StatusStrip>(f, "statusStrip").Items[0].Text; }
+
+        [Fact]
+        public void ViewDeleteListsShowsAndDeletesTheChosenMessages()
+        {
+            mPop3.MAdd(Msg("anna@firm.test", "first"));
+            mPop3.MAdd(Msg("bob@firm.test", "second"));
+            string strFailed = null, strHeaders = null;
+            var aSubjects = new List<string>();
+            Func<frmPop3ViewDelete, DataGridView> grid = f => Find<DataGridView>(f, "dgridMessages");
+            Ui(() => Application.Run(new frmConfigMain(mCfg, false)),
+                On<frmConfigMain>(f => f.BeginInvoke((Action)(() => new frmPropsPop3Account(mCfg, mAcct).ShowDialog(f)))),
+                Click<frmPropsPop3Account>("cmdViewDeleteMessages"), Until<frmPop3ViewDelete>(f => grid(f).Rows.Count == 2 && Find<Button>(f, "cmdGetAllMsgHeaders").Enabled),
+                Click<frmPop3ViewDelete>("cmdGetAllMsgHeaders"), Until<frmPop3ViewDelete>(f => grid(f).Rows[1].Cells["COL_Subject"].FormattedValue.ToString() == "second"),
+                On<frmPop3ViewDelete>(f => { aSubjects.AddRange(grid(f).Rows.Cast<DataGridViewRow>().Select(r => r.Cells["COL_Subject"].FormattedValue.ToString())); grid(f).Rows[1].Selected = true; }),
+                Click<frmPop3ViewDelete>("cmdViewMsgHeaders"), On<frmTextRead>(f => { strHeaders = f.Controls[0].Text; f.Close(); }),
+                // The first message flagged, "delete flagged" on, Close: deleted on the server.
+                On<frmPop3ViewDelete>(f =>
+                {
+                    object msg = grid(f).Rows[0].DataBoundItem;
+                    msg.GetType().GetProperty("PDeleteIt").SetValue(msg, true);
+                    Find<CheckBox>(f, "chkDeleteFlagged").Checked = true;
+                }),
+                Click<frmPop3ViewDelete>("cmdClose"), Until<frmPropsPop3Account>(f => Open<frmPop3ViewDelete>() == null),
+                // A wrong password: the server's refusal in the status line.
+                On<frmPropsPop3Account>(f => Find<uctlPassword>(f, "uctlPop3Password").txtPassword.Text = "wrong"),
+                Click<frmPropsPop3Account>("cmdViewDeleteMessages"), Until<frmPop3ViewDelete>(f => Status(f).Contains("Invalid login")),
+                On<frmPop3ViewDelete>(f => strFailed = Status(f)), Click<frmPop3ViewDelete>("cmdClose"),
+                Until<frmPropsPop3Account>(f => Open<frmPop3ViewDelete>() == null), On<frmPropsPop3Account>(Close), Answer(DialogResult.No), On<frmConfigMain>(Close), Answer(DialogResult.No));
+
+            Assert.Contains("[AUTH] Invalid login", strFailed);
+            Assert.Equal(new[] { "first", "second" }, aSubjects);
+            Assert.Contains("To: bob@firm.test", strHeaders);
+            Assert.DoesNotContain("body of", strHeaders);
+            Assert.Equal(1, mPop3.PCount);
+            Assert.Equal(new[] { "DELE 1" }, mPop3.PLines.Where(l => l.StartsWith("DELE")));
+        }
+    }
+}
