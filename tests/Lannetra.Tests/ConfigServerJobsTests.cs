@@ -29,11 +29,11 @@ namespace Lannetra.Tests
             string strIni = Path.Combine(mstrFolder, "PMailGat.ini");
             File.WriteAllText(strIni, string.Empty);
             bool fOk; string strSrc; List<string> aErr;
-            mCfg = new oclPmgConfig(strIni, null, true, out fOk, out strSrc, out aErr, false);
+            // The folder (trailing backslash) as this machine's configuration: the tool tries servers on 127.0.0.1.
+            mCfg = new oclPmgConfig(mstrFolder + "\\", null, true, out fOk, out strSrc, out aErr, false);
             mCfg.PInternalMailServer.P_ServerType = oclInternalMailServer.SmtpServerType.OTHER;
             mCfg.PInternalMailServer.P_strSendIncomingTo = "127.0.0.1";
             mCfg.PInternalMailServer.P_intSendIncomingToPortForConfig = mSmtp.PPort;
-            mCfg.PInternalMailServer.P_IsLocal = false;
             mAcct = new oclPop3Account { PPop3Server = "127.0.0.1", PintPop3Port = mPop3.PPort, PPop3UserName = "u1", PPop3Password = "pw1", PstrAddress = "@firm.test" };
             mCfg.PPop3Accounts.PList.Add(mAcct);
             foreach (string strName in new[] { "anna", "bob" })
@@ -65,7 +65,7 @@ namespace Lannetra.Tests
                 var timer = new System.Windows.Forms.Timer { Interval = 150 };
                 timer.Tick += (s, e) =>
                 {
-                    strOpen = DateTime.Now.ToString("HH:mm:ss ") + string.Join(",", Application.OpenForms.Cast<Form>().Select(f => f.GetType().Name + (f.Visible ? "+" : "-") + f.Text));
+                    strOpen = DateTime.Now.ToString("HH:mm:ss ") + string.Join(",", Application.OpenForms.Cast<Form>().Select(f => f.GetType().Name + (f.Visible ? "+" : "-") + f.Text + (f.GetType().Name == "MessageBoxForm" ? BoxText(f) : "")));
                     try { if (steps[i]()) i++; }
                     catch (Exception exStep) { ex = exStep; i = steps.Length; done.Set(); }
                     if (i == steps.Length) timer.Stop();
@@ -114,10 +114,18 @@ namespace Lannetra.Tests
             {
                 Form box = Application.OpenForms.Cast<Form>().LastOrDefault(f => f.Visible && f.GetType().Name == "MessageBoxForm");
                 if (box == null) return false;
-                if (aTexts != null) aTexts.Add((string)box.GetType().GetField("msgbox_text", System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.Instance).GetValue(box));
+                if (aTexts != null) aTexts.Add(BoxText(box));
                 box.DialogResult = res;
                 return true;
             };
+        }
+
+        static string BoxText(Form box) { return (string)box.GetType().GetField("msgbox_text", System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.Instance).GetValue(box); }
+
+        /// <summary>Runs the main window on mCfg (past its no-licence notice) through the steps, then closes it without saving.</summary>
+        void Main(params Func<bool>[] steps)
+        {
+            Ui(() => Application.Run(new frmConfigMain(mCfg, false)), new[] { Answer(DialogResult.OK) }.Concat(steps).Concat(new[] { On<frmConfigMain>(Close), Answer(DialogResult.No) }).ToArray());
         }
 
         static void Close(Form frm) { frm.BeginInvoke((Action)frm.Close); }
@@ -141,7 +149,7 @@ namespace Lannetra.Tests
             mPop3.MAdd(Msg("anna@firm.test", "first"));
             mPop3.MAdd(Msg("bob@firm.test", "second"));
             var aLogs = new List<string>();
-            Ui(() => Application.Run(new frmConfigMain(mCfg, false)),
+            Main(
                 // Mail server pane: the server's greeting, then a port nobody listens on.
                 Click<frmConfigMain>("cmdMailSrv"), Click<frmConfigMain>("cmdTryConnection"), TryDone(aLogs),
                 Set<frmConfigMain>("txtSendIncomingToPortSpec", ClosedPort().ToString()), Click<frmConfigMain>("cmdTryConnection"), TryDone(aLogs),
@@ -153,7 +161,7 @@ namespace Lannetra.Tests
                 On<frmConfigMain>(f => f.BeginInvoke((Action)(() => new frmPropsPop3Account(mCfg, mAcct).ShowDialog(f)))),
                 Click<frmPropsPop3Account>("cmdTryConnection"), TryDone(aLogs),
                 On<frmPropsPop3Account>(f => Find<uctlPassword>(f, "uctlPop3Password").txtPassword.Text = "wrong"), Click<frmPropsPop3Account>("cmdTryConnection"), TryDone(aLogs),
-                On<frmPropsPop3Account>(Close), Answer(DialogResult.No), On<frmConfigMain>(Close), Answer(DialogResult.No));
+                On<frmPropsPop3Account>(Close), Answer(DialogResult.No));
 
             Assert.Equal(6, aLogs.Count);
             Assert.Contains("True|", aLogs[0]);
@@ -181,7 +189,7 @@ namespace Lannetra.Tests
             string strFailed = null, strHeaders = null;
             var aSubjects = new List<string>();
             Func<frmPop3ViewDelete, DataGridView> grid = f => Find<DataGridView>(f, "dgridMessages");
-            Ui(() => Application.Run(new frmConfigMain(mCfg, false)),
+            Main(
                 On<frmConfigMain>(f => f.BeginInvoke((Action)(() => new frmPropsPop3Account(mCfg, mAcct).ShowDialog(f)))),
                 Click<frmPropsPop3Account>("cmdViewDeleteMessages"), Until<frmPop3ViewDelete>(f => grid(f).Rows.Count == 2 && Find<Button>(f, "cmdGetAllMsgHeaders").Enabled),
                 Click<frmPop3ViewDelete>("cmdGetAllMsgHeaders"), Until<frmPop3ViewDelete>(f => grid(f).Rows[1].Cells["COL_Subject"].FormattedValue.ToString() == "second"),
@@ -199,7 +207,7 @@ namespace Lannetra.Tests
                 On<frmPropsPop3Account>(f => Find<uctlPassword>(f, "uctlPop3Password").txtPassword.Text = "wrong"),
                 Click<frmPropsPop3Account>("cmdViewDeleteMessages"), Until<frmPop3ViewDelete>(f => Status(f).Contains("Invalid login")),
                 On<frmPop3ViewDelete>(f => strFailed = Status(f)), Click<frmPop3ViewDelete>("cmdClose"),
-                Until<frmPropsPop3Account>(f => Open<frmPop3ViewDelete>() == null), On<frmPropsPop3Account>(Close), Answer(DialogResult.No), On<frmConfigMain>(Close), Answer(DialogResult.No));
+                Until<frmPropsPop3Account>(f => Open<frmPop3ViewDelete>() == null), On<frmPropsPop3Account>(Close), Answer(DialogResult.No));
 
             Assert.Contains("[AUTH] Invalid login", strFailed);
             Assert.Equal(new[] { "first", "second" }, aSubjects);
@@ -207,6 +215,27 @@ namespace Lannetra.Tests
             Assert.DoesNotContain("body of", strHeaders);
             Assert.Equal(1, mPop3.PCount);
             Assert.Equal(new[] { "DELE 1" }, mPop3.PLines.Where(l => l.StartsWith("DELE")));
+        }
+
+        [Fact]
+        public void RecipientTestMessageGoesThroughTheMailServer()
+        {
+            mSmtp.PRefused.Add("carl@firm.test");
+            var aLogs = new List<string>();
+            Func<bool>[] Send(string strAddress)
+            {
+                return new[] { Set<frmPropsRecipient>("txtSmtpAddress", strAddress), Click<frmPropsRecipient>("cmdSendTestMessage"), Answer(DialogResult.Yes), TryDone(aLogs) };
+            }
+            Main(new[] {
+                On<frmConfigMain>(f => f.BeginInvoke((Action)(() => new frmPropsRecipient(mCfg, mCfg.PRecipients.PList[0], mCfg.PPop3Accounts, false).ShowDialog(f)))) }
+                .Concat(Send("anna@firm.test")).Concat(Send("bob@firm.test")).Concat(Send("carl@firm.test")).Concat(new[] {
+                On<frmPropsRecipient>(Close), Answer(DialogResult.No) }).ToArray());
+
+            Assert.Equal(new[] { "anna@firm.test", "bob@firm.test" }, mSmtp.MMsgs().Select(m => m.Rcpts.Single()));
+            Assert.All(mSmtp.MMsgs(), m => Assert.Contains("Subject: " + Res.TRYCONN_TestMessage_Subject, m.Data.ToString()));
+            Assert.Contains(Res.TRYCONN_TestMessage_Sent, aLogs[1]);
+            Assert.Contains("550 5.1.1 no such user", aLogs[2]);
+            Assert.DoesNotContain(Res.TRYCONN_TestMessage_Sent, aLogs[2]);
         }
     }
 }
