@@ -237,5 +237,34 @@ namespace Lannetra.Tests
             Assert.Contains("550 5.1.1 no such user", aLogs[2]);
             Assert.DoesNotContain(Res.TRYCONN_TestMessage_Sent, aLogs[2]);
         }
+
+        [Fact]
+        public void TryContentCheckAndRoutingShowWhatTheServiceWouldDo()
+        {
+            mCfg.PLicensePmg.P_AllowRules = true;
+            mCfg.PRules.PList.Add(new oclRule(mCfg.PConfig) { PstrDisplayname = "Lotto", PfEnabled = true, PFunction = oclRule.RuleFunction.Intercept, ParrKWforSubject = new[] { "lotto" }, PDest1 = mCfg.PRecipients.PList[0] });
+            mCfg.PRules.PList.Add(new oclRule(mCfg.PConfig) { PstrDisplayname = "News", PfEnabled = true, PFunction = oclRule.RuleFunction.PassThrough, ParrKWforSubject = new[] { "news" } });
+            mAcct.PfUnknownInDomainSendBounceMsg = mAcct.PfUnknownInDomainSendBounceMsgOnly = true;
+            var aResults = new List<string>();
+            Func<bool>[] Try<T>(string strField, string strText) where T : Form
+            {
+                return new[] { Set<T>(strField, strText), Click<T>("cmdTry"), On<T>(f => aResults.Add(Find<TextBox>(f, "txtResult").Text)) };
+            }
+            Main(new[] { Click<frmConfigMain>("cmdRules"), Click<frmConfigMain>("cmdTryContentCheck") }
+                .Concat(Try<frmTryContentCheck>("txtSubject", "Win the lotto")).Concat(Try<frmTryContentCheck>("txtSubject", "Our news")).Concat(Try<frmTryContentCheck>("txtSubject", "Lunch"))
+                .Concat(new[] { On<frmTryContentCheck>(Close),
+                    On<frmConfigMain>(f => f.BeginInvoke((Action)(() => new frmPropsPop3Account(mCfg, mAcct).ShowDialog(f)))), 
+                    On<frmPropsPop3Account>(f => Find<TabControl>(f, "tabControlProps").SelectedTab = Find<TabPage>(f, "tabPageMsgRouting")), Click<frmPropsPop3Account>("cmdTryMessageRouting") })
+                .Concat(Try<frmTryMessageRouting>("txtMessageHeaders", "From: x@outside.test\nTo: anna@firm.test\nCc: Bob <bob@firm.test>\nSubject: hello"))
+                .Concat(Try<frmTryMessageRouting>("txtMessageHeaders", "From: x@outside.test\r\nTo: stranger@firm.test\r\nSubject: hello"))
+                .Concat(new[] { On<frmTryMessageRouting>(Close), On<frmPropsPop3Account>(Close) }).ToArray());
+
+            Assert.StartsWith(Res.TRYCCHECK_Intercepted, aResults[0]);
+            Assert.StartsWith(Res.TRYCCHECK_PassThrough, aResults[1]);
+            Assert.StartsWith(Res.TRYCCHECK_NotIntercepted, aResults[2]);
+            // Typed headers have the line ends of Mono's text box (LF).
+            Assert.Equal(string.Format(Res.TRYMSGROUT_RoutedTo, "anna@firm.test, bob@firm.test", "II") + "\r\n", aResults[3]);
+            Assert.Equal(string.Format(Res.TRYMSGROUT_NotifBackToSenderUnknown, "x@outside.test", "stranger@firm.test") + "\r\n", aResults[4]);
+        }
     }
 }
