@@ -82,12 +82,12 @@ namespace Lannetra.Config
 				// shown as still waiting. The probe carries only the file key.
 				if (oMsgsToDeleteFreeze.FindItem(oMsgToDelete) != null)
 				{
-					datagridOutQ.Rows[rowIndex].Visible = false;
+					HideRow(cm, datagridOutQ.Rows[rowIndex]);
 					continue;
 				}
 				if (oQedSmtpMsg.P_Done)
 				{
-					datagridOutQ.Rows[rowIndex].Visible = false;
+					HideRow(cm, datagridOutQ.Rows[rowIndex]);
 					continue;
 				}
 				if (oQedSmtpMsg.P_BeingSent)
@@ -110,6 +110,17 @@ namespace Lannetra.Config
 			toolStripStatusMessageCount.Text = iNumberClearingMessages.ToString();
 			// "T" is the current culture's long time pattern.
 			toolStripStatusRefreshTime.Text = string.Format("{0:T}", DateTime.Now);
+		}
+
+		/// <summary>
+		/// Mono's grid will not hide the row at the currency manager's position even while binding is suspended: the
+		/// position first moves to another visible, unselected row (with none left, the row stays shown there).
+		/// </summary>
+		private void HideRow(CurrencyManager cm, DataGridViewRow oRow)
+		{
+			foreach (DataGridViewRow oOther in datagridOutQ.Rows)
+				if (cm.Position == oRow.Index && oOther != oRow && oOther.Visible && !oOther.Selected) cm.Position = oOther.Index;
+			try { oRow.Visible = false; } catch (InvalidOperationException) { }
 		}
 
 		private void NoSelection()
@@ -309,7 +320,7 @@ namespace Lannetra.Config
 					oMsgsToDeleteFreeze.AddToList(oMsgToDelete);
 					// The row is hidden but not removed, so it stays in the list until the next
 					// refresh.
-					oRow.Visible = false;
+					HideRow(cm, oRow);
 				}
 				string sException;
 				// The collected deletions are written out in one call after the loop. An error is

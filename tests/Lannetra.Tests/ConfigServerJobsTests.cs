@@ -20,7 +20,7 @@ namespace Lannetra.Tests
         readonly string mstrFolder = Path.Combine(Path.GetTempPath(), "cfgsrv" + Guid.NewGuid().ToString("N"));
         readonly CPop3Server mPop3 = new CPop3Server("pw1");
         readonly CSmtpSink mSmtp = new CSmtpSink();
-        readonly oclPmgConfig mCfg;
+        oclPmgConfig mCfg;
         readonly oclPop3Account mAcct;
 
         public ConfigServerJobsTests()
@@ -62,6 +62,7 @@ namespace Lannetra.Tests
             string strOpen = null;
             var thread = new Thread(() =>
             {
+                Application.ThreadException += (s, e) => { ex = ex ?? e.Exception; done.Set(); };
                 var timer = new System.Windows.Forms.Timer { Interval = 150 };
                 timer.Tick += (s, e) =>
                 {
@@ -92,7 +93,13 @@ namespace Lannetra.Tests
         }
 
         /// <summary>A step: clicks the button after the tick, so the timer (which does not tick inside its own handler) runs on in a modal window the click opens.</summary>
-        static Func<bool> Click<T>(string strButton) where T : Form { return On<T>(f => f.BeginInvoke((Action)Find<Button>(f, strButton).PerformClick)); }
+        static Func<bool> Click<T>(string strButton) where T : Form { return On<T>(f => Later(f, Find<Button>(f, strButton).PerformClick)); }
+
+        /// <summary>Runs act after the tick; its exception fails the test (Mono keeps exceptions of BeginInvoke to itself).</summary>
+        static void Later(Form frm, Action act)
+        {
+            frm.BeginInvoke((Action)(() => { try { act(); } catch (Exception ex) { Application.OnThreadException(ex); } }));
+        }
 
         /// <summary>A step: once the try-connection window has finished, adds its log to aLogs and closes it.</summary>
         static Func<bool> TryDone(List<string> aLogs)
@@ -128,7 +135,7 @@ namespace Lannetra.Tests
             Ui(() => Application.Run(new frmConfigMain(mCfg, false)), new[] { Answer(DialogResult.OK) }.Concat(steps).Concat(new[] { On<frmConfigMain>(Close), Answer(DialogResult.No) }).ToArray());
         }
 
-        static void Close(Form frm) { frm.BeginInvoke((Action)frm.Close); }
+        static void Close(Form frm) { Later(frm, frm.Close); }
 
         static int ClosedPort() { return ServiceTests.FreePort(); }
 
@@ -158,7 +165,7 @@ namespace Lannetra.Tests
                 Click<frmConfigMain>("cmdMoreSmtpRelays"), On<frmSmtpRelays>(f => Find<DataGridView>(f, "dgridSmtpRelays").Rows[0].Selected = true),
                 Click<frmSmtpRelays>("cmdTryConnection"), TryDone(aLogs), On<frmSmtpRelays>(Close),
                 // POP3 account dialog: logs in and counts the messages, then a wrong password.
-                On<frmConfigMain>(f => f.BeginInvoke((Action)(() => new frmPropsPop3Account(mCfg, mAcct).ShowDialog(f)))),
+                On<frmConfigMain>(f => Later(f, () => new frmPropsPop3Account(mCfg, mAcct).ShowDialog(f))),
                 Click<frmPropsPop3Account>("cmdTryConnection"), TryDone(aLogs),
                 On<frmPropsPop3Account>(f => Find<uctlPassword>(f, "uctlPop3Password").txtPassword.Text = "wrong"), Click<frmPropsPop3Account>("cmdTryConnection"), TryDone(aLogs),
                 On<frmPropsPop3Account>(Close), Answer(DialogResult.No));
@@ -190,7 +197,7 @@ namespace Lannetra.Tests
             var aSubjects = new List<string>();
             Func<frmPop3ViewDelete, DataGridView> grid = f => Find<DataGridView>(f, "dgridMessages");
             Main(
-                On<frmConfigMain>(f => f.BeginInvoke((Action)(() => new frmPropsPop3Account(mCfg, mAcct).ShowDialog(f)))),
+                On<frmConfigMain>(f => Later(f, () => new frmPropsPop3Account(mCfg, mAcct).ShowDialog(f))),
                 Click<frmPropsPop3Account>("cmdViewDeleteMessages"), Until<frmPop3ViewDelete>(f => grid(f).Rows.Count == 2 && Find<Button>(f, "cmdGetAllMsgHeaders").Enabled),
                 Click<frmPop3ViewDelete>("cmdGetAllMsgHeaders"), Until<frmPop3ViewDelete>(f => grid(f).Rows[1].Cells["COL_Subject"].FormattedValue.ToString() == "second"),
                 On<frmPop3ViewDelete>(f => { aSubjects.AddRange(grid(f).Rows.Cast<DataGridViewRow>().Select(r => r.Cells["COL_Subject"].FormattedValue.ToString())); grid(f).Rows[1].Selected = true; }),
@@ -227,7 +234,7 @@ namespace Lannetra.Tests
                 return new[] { Set<frmPropsRecipient>("txtSmtpAddress", strAddress), Click<frmPropsRecipient>("cmdSendTestMessage"), Answer(DialogResult.Yes), TryDone(aLogs) };
             }
             Main(new[] {
-                On<frmConfigMain>(f => f.BeginInvoke((Action)(() => new frmPropsRecipient(mCfg, mCfg.PRecipients.PList[0], mCfg.PPop3Accounts, false).ShowDialog(f)))) }
+                On<frmConfigMain>(f => Later(f, () => new frmPropsRecipient(mCfg, mCfg.PRecipients.PList[0], mCfg.PPop3Accounts, false).ShowDialog(f))) }
                 .Concat(Send("anna@firm.test")).Concat(Send("bob@firm.test")).Concat(Send("carl@firm.test")).Concat(new[] {
                 On<frmPropsRecipient>(Close), Answer(DialogResult.No) }).ToArray());
 
@@ -253,7 +260,7 @@ namespace Lannetra.Tests
             Main(new[] { Click<frmConfigMain>("cmdRules"), Click<frmConfigMain>("cmdTryContentCheck") }
                 .Concat(Try<frmTryContentCheck>("txtSubject", "Win the lotto")).Concat(Try<frmTryContentCheck>("txtSubject", "Our news")).Concat(Try<frmTryContentCheck>("txtSubject", "Lunch"))
                 .Concat(new[] { On<frmTryContentCheck>(Close),
-                    On<frmConfigMain>(f => f.BeginInvoke((Action)(() => new frmPropsPop3Account(mCfg, mAcct).ShowDialog(f)))), 
+                    On<frmConfigMain>(f => Later(f, () => new frmPropsPop3Account(mCfg, mAcct).ShowDialog(f))), 
                     On<frmPropsPop3Account>(f => Find<TabControl>(f, "tabControlProps").SelectedTab = Find<TabPage>(f, "tabPageMsgRouting")), Click<frmPropsPop3Account>("cmdTryMessageRouting") })
                 .Concat(Try<frmTryMessageRouting>("txtMessageHeaders", "From: x@outside.test\nTo: anna@firm.test\nCc: Bob <bob@firm.test>\nSubject: hello"))
                 .Concat(Try<frmTryMessageRouting>("txtMessageHeaders", "From: x@outside.test\r\nTo: stranger@firm.test\r\nSubject: hello"))
@@ -265,6 +272,73 @@ namespace Lannetra.Tests
             // Typed headers have the line ends of Mono's text box (LF).
             Assert.Equal(string.Format(Res.TRYMSGROUT_RoutedTo, "anna@firm.test, bob@firm.test", "II") + "\r\n", aResults[3]);
             Assert.Equal(string.Format(Res.TRYMSGROUT_NotifBackToSenderUnknown, "x@outside.test", "stranger@firm.test") + "\r\n", aResults[4]);
+        }
+
+        /// <summary>The tool on the service's configuration folder (beside the test assembly).</summary>
+        static oclPmgConfig ToolOn(ServiceJobsTests svc)
+        {
+            bool fOk; string strSrc; List<string> aErr;
+            return new oclPmgConfig(svc.mstrDir + "\\", null, true, out fOk, out strSrc, out aErr, false);
+        }
+
+        /// <summary>A step: selects the out-queue row of the message with that subject.</summary>
+        static Func<bool> Select(string strSubject)
+        {
+            return On<frmOutQ>(f =>
+            {
+                DataGridView grid = Find<DataGridView>(f, "datagridOutQ");
+                grid.ClearSelection();
+                grid.Rows.Cast<DataGridViewRow>().Single(r => r.Cells["COL_Subject"].FormattedValue.ToString().Trim() == strSubject).Selected = true;
+            });
+        }
+
+        /// <summary>A step: refreshes the out-queue window until its grid meets fDone.</summary>
+        static Func<bool> Refreshed(Func<DataGridView, bool> fDone)
+        {
+            return Until<frmOutQ>(f =>
+            {
+                if (fDone(Find<DataGridView>(f, "datagridOutQ"))) return true;
+                Find<Button>(f, "cmdRefresh").PerformClick();
+                return false;
+            });
+        }
+
+        [Fact]
+        public void OutQueueWindowDeletesFreezesAndUnfreezesAsTheServiceReadsIt()
+        {
+            using (var svc = new ServiceJobsTests())
+            {
+                // No smart host listens: the messages stay in the queue.
+                svc.StartHost(strExtraIni: svc.OutgoingIni(ServiceTests.FreePort()));
+                oclPmgConfig cfgSvc = svc.AllowOutgoing();
+                foreach (string strSubject in new[] { "delete me", "freeze me", "gone" })
+                    ServiceJobsTests.SendSmtp(cfgSvc.POutgoing.P_intListenOnPort, "anna@firm.test", new[] { "friend@outside.test" }, strSubject);
+                var queue = cfgSvc.PServiceData.POutgoingTemp.PQueuedSmtpMsgs.P_List;
+                Func<string, oclQedSmtpMsg> Queued = strSubject => { lock (queue) return queue.SingleOrDefault(m => m.P_MessageSubject.Trim() == strSubject); };
+                mCfg = ToolOn(svc);
+                var aTexts = new List<string>();
+                string strGoneKey = null;
+                Func<bool> freeze = On<frmOutQFreeze>(f => ((Button)f.AcceptButton).PerformClick());
+                // The window is refreshed until it shows what the service has written in its queue.
+                Main(Click<frmConfigMain>("cmdOutQueue"), Refreshed(g => g.Rows.Count == 3),
+                    Select("delete me"), Click<frmOutQ>("cmdDelete"), Answer(DialogResult.Yes), Until<frmOutQ>(f => Queued("delete me") == null),
+                    Select("freeze me"), Click<frmOutQ>("cmdFreeze"), freeze, Until<frmOutQ>(f => Queued("freeze me").P_IsFrozen),
+                    Refreshed(g => g.Rows.Cast<DataGridViewRow>().Any(r => ((oclQedSmtpMsg)r.DataBoundItem).P_IsFrozen)), Select("freeze me"), Click<frmOutQ>("cmdFreeze"), freeze,
+                    // Released: the service tries it at once (no smart host here) and sets its own retry time instead of the freeze date.
+                    Until<frmOutQ>(f => Queued("freeze me").P_FreezeUntil < DateTime.Now.AddHours(1)),
+                    // Another administrator has removed "gone" meanwhile: the window says it is no longer queued.
+                    On<frmOutQ>(f =>
+                    {
+                        var toDo = new oclMsgsToDeleteFreeze(mCfg.POutgoing);
+                        toDo.AddToList(new oclMsgToDelete { P_FileKey = strGoneKey = Queued("gone").P_FileKey, P_Admin = "other" });
+                        string strErr;
+                        toDo.M_ToXML(out strErr);
+                    }),
+                    Until<frmOutQ>(f => Queued("gone") == null), Select("gone"), Click<frmOutQ>("cmdDelete"), Answer(DialogResult.Yes), Answer(DialogResult.OK, aTexts),
+                    On<frmOutQ>(Close));
+                Assert.Equal(new[] { "freeze me" }, queue.Select(m => m.P_MessageSubject.Trim()));
+                Assert.Equal(string.Format(Res.OUTQ_NoLongerInQueue, strGoneKey), aTexts.Single());
+            }
         }
     }
 }

@@ -14,14 +14,14 @@ namespace Lannetra.Tests
     /// <summary>The service's jobs, from its own start (OnStart), against test servers on 127.0.0.1.</summary>
     public class ServiceJobsTests : IDisposable
     {
-        readonly string mstrDir = GenUtilC.oclUtilC.AppPath();
-        readonly CPop3Server mPop3 = new CPop3Server("pw1");
-        readonly CSmtpSink mIntern = new CSmtpSink();
+        internal readonly string mstrDir = GenUtilC.oclUtilC.AppPath();
+        internal readonly CPop3Server mPop3 = new CPop3Server("pw1");
+        internal readonly CSmtpSink mIntern = new CSmtpSink();
         readonly List<oclServiceMessage> mLog = new List<oclServiceMessage>();
-        oclServiceHost mHost;
+        internal oclServiceHost mHost;
         oclServiceSocketClient mRemote;
 
-        static string Msg(string strTo, string strSubject, string strBody)
+        internal static string Msg(string strTo, string strSubject, string strBody)
         {
             return "From: Sender <sender@outside.test>\r\nTo: " + strTo + "\r\nSubject: " + strSubject +
                    "\r\nMessage-ID: <" + Guid.NewGuid().ToString("N") + "@outside.test>\r\nDate: Mon, 14 Dec 2026 10:00:00 +0000\r\n\r\n" + strBody + "\r\n";
@@ -31,7 +31,7 @@ namespace Lannetra.Tests
         /// Starts the service on PMailGat.ini beside the program: one POP3 account for firm.test,
         /// anna (keeps her messages on the server) and bob, the internal mail server mIntern.
         /// </summary>
-        void StartHost(string strAccountPassword = "pw1", string strExtraIni = "", string strOptions = "", string strAccountOptions = ",0,,0,0,1,<none>,<none>,,0,0", string strBobFlags = "0,0,0,0")
+        internal void StartHost(string strAccountPassword = "pw1", string strExtraIni = "", string strOptions = "", string strAccountOptions = ",0,,0,0,1,<none>,<none>,,0,0", string strBobFlags = "0,0,0,0")
         {
             File.WriteAllText(Path.Combine(mstrDir, "PMailGat.ini"),
                 "[Options]\r\nPOP3 Password not encrypted=1\r\nExchangeServer IP Name=127.0.0.1\r\nInternal mail server SMTP port override=" + mIntern.PPort + "\r\n" + strOptions +
@@ -62,7 +62,7 @@ namespace Lannetra.Tests
             Assert.True(mPop3.MWaitFor(() => !mHost.PSessionInProgress), "session did not end");
         }
 
-        string LogText(oclServiceMessage.MsgType type)
+        internal string LogText(oclServiceMessage.MsgType type)
         {
             bool f;
             lock (mLog) return string.Join("\n", mLog.Where(m => m.PMsgType == type).Select(m => m.PMsgText(out f)));
@@ -116,7 +116,7 @@ namespace Lannetra.Tests
         /// Behind the licence check: the test gives the host's licence object the outgoing option
         /// and starts the outgoing queue as OpenHost does when the licence allows it.
         /// </summary>
-        Lannetra.Config.oclPmgConfig AllowOutgoing()
+        internal Lannetra.Config.oclPmgConfig AllowOutgoing()
         {
             var flags = System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.Instance;
             var cfg = (Lannetra.Config.oclPmgConfig)typeof(oclServiceHost).GetField("moPmgConfig", flags).GetValue(mHost);
@@ -127,7 +127,7 @@ namespace Lannetra.Tests
             return cfg;
         }
 
-        static void SendSmtp(int intPort, string strFrom, string[] arrTo, string strSubject)
+        internal static void SendSmtp(int intPort, string strFrom, string[] arrTo, string strSubject)
         {
             using (var client = new System.Net.Sockets.TcpClient("127.0.0.1", intPort))
             {
@@ -169,7 +169,7 @@ namespace Lannetra.Tests
             }
         }
 
-        string OutgoingIni(int intSmartHostPort)
+        internal string OutgoingIni(int intSmartHostPort)
         {
             return "[Outgoing mail]\r\nTake care of outgoing mail=1\r\nListen for outgoing mail on port=" + ServiceTests.FreePort() +
                 "\r\nListen on IP address=127.0.0.1\r\nRelay from any IP address=1\r\nISP Mailserver IP Name=127.0.0.1\r\nISP Mailserver SocketNumber=" + intSmartHostPort + "\r\n";
