@@ -1,15 +1,17 @@
 using System;
 using System.Net;
 using System.Net.Sockets;
+using System.Threading;
 using SocketServerLib.Message;
 using SocketServerLib.SocketHandler;
 
 namespace SocketServerLib.Client
 {
     /// <summary>
-    /// TCP client. Connect returns at once: ConnectionEvent follows on a worker thread once Send
-    /// works, CloseConnectionEvent (handler null) if the connection fails, or later when the link
-    /// is lost. After Close no event is raised; Close does not wait for the reader thread.
+    /// TCP client. Connect returns once connected and throws when the connection cannot be made (the
+    /// remote control and the configuration tool report that error): ConnectionEvent follows on a
+    /// worker thread once Send works, CloseConnectionEvent when the link is lost. After Close no
+    /// event is raised; Close does not wait for the reader thread.
     /// </summary>
     public abstract class oclAbstractTcpSocketClient : IDisposable
     {
@@ -30,23 +32,24 @@ namespace SocketServerLib.Client
         {
             if (endPoint == null)
                 throw new ArgumentNullException(nameof(endPoint));
+            Socket socket;
             lock (mlock)
             {
                 if (mSocket != null || mfClosed)
                     throw new InvalidOperationException("Connect can be called once per client.");
                 PRemoteEndPoint = endPoint;
-                mSocket = new Socket(endPoint.AddressFamily, SocketType.Stream, ProtocolType.Tcp);
-                mSocket.BeginConnect(endPoint, ConnectDone, mSocket);
+                socket = mSocket = new Socket(endPoint.AddressFamily, SocketType.Stream, ProtocolType.Tcp);
             }
+            socket.Connect(endPoint);
+            ThreadPool.QueueUserWorkItem(ConnectDone, socket);
         }
 
-        private void ConnectDone(IAsyncResult ar)
+        private void ConnectDone(object state)
         {
-            Socket socket = (Socket)ar.AsyncState;
+            Socket socket = (Socket)state;
             oclAbstractTcpSocketClientHandler handler;
             try
             {
-                socket.EndConnect(ar);
                 lock (mlock)
                 {
                     if (mfClosed)

@@ -340,5 +340,48 @@ namespace Lannetra.Tests
                 Assert.Equal(string.Format(Res.OUTQ_NoLongerInQueue, strGoneKey), aTexts.Single());
             }
         }
+
+        /// <summary>Process ids of running remote controls started with these arguments.</summary>
+        static int[] RemoteControls()
+        {
+            return Directory.GetDirectories("/proc").Select(d => Path.GetFileName(d)).Where(d => d.All(char.IsDigit)).Where(d =>
+            {
+                try { return File.ReadAllText("/proc/" + d + "/cmdline").Replace('\0', ' ').Contains("PMGateRm.exe /CommTask localhost"); }
+                catch (IOException) { return false; }
+            }).Select(int.Parse).ToArray();
+        }
+
+        [Fact]
+        public void DashboardAndServiceOptionsReachTheService()
+        {
+            // No service control manager here: status, start, stop and install say so; no service listens for the session request.
+            string strStart, strStop;
+            uctlDashboard.ControlPmgService(true, out strStart);
+            uctlDashboard.ControlPmgService(false, out strStop);
+            var aTexts = new List<string>();
+            Main(Until<frmConfigMain>(f => Find<Label>(f, "lbServiceStatus").Text != ""), On<frmConfigMain>(f => aTexts.Add(Find<Label>(f, "lbServiceStatus").Text)),
+                Click<frmConfigMain>("cmdServiceControl"), Answer(DialogResult.OK, aTexts),
+                Click<frmConfigMain>("cmdServiceOptions"), Click<frmConfigMain>("cmdStartDownloadSession"), Answer(DialogResult.OK, aTexts));
+            // The running service: the request starts a download session; the remote control starts.
+            using (var svc = new ServiceJobsTests())
+            {
+                svc.mPop3.MAdd(ServiceJobsTests.Msg("anna@firm.test", "first", "hello"));
+                svc.mPop3.MAdd(ServiceJobsTests.Msg("bob@firm.test", "second", "hello"));
+                svc.StartHost();
+                // Behind the licence check: the scheduler runs only with a valid licence key.
+                ((Lannetra.Service.oclScheduler)typeof(Lannetra.Service.oclServiceHost).GetField("mScheduler", System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.Instance).GetValue(svc.mHost)).PStopped = false;
+                mCfg = ToolOn(svc);
+                Main(Click<frmConfigMain>("cmdRemoteControl"), Click<frmConfigMain>("cmdServiceOptions"), Click<frmConfigMain>("cmdStartDownloadSession"), Answer(DialogResult.OK, aTexts));
+                Assert.True(svc.mIntern.MWaitFor(() => svc.mIntern.MMsgs().Length == 2), "no session");
+                int[] aRc = RemoteControls();
+                foreach (int intPid in aRc) System.Diagnostics.Process.GetProcessById(intPid).Kill();
+                Assert.Single(aRc);
+            }
+            // Mono's ServiceController is not implemented on Linux.
+            string strNoHandle = string.Format("Error: could not get service handle ({0}).", new NotImplementedException().Message);
+            Assert.Equal(new[] { strNoHandle, strNoHandle }, new[] { strStart, strStop });
+            Assert.Equal(new[] { Res.DASH_ServiceNotInstalled, "The Windows service control manager is not available on this system; the service cannot be installed here.",
+                string.Format(Res.SRVOPT_Service_CouldNotBeEstablished, "Connection refused"), Res.SRVOPT_StartSessionSent }, aTexts);
+        }
     }
 }
