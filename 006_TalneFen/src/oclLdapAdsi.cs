@@ -202,7 +202,7 @@ namespace TalneFen
             System.Net.NetworkInformation.IPGlobalProperties properties
                 = System.Net.NetworkInformation.IPGlobalProperties.GetIPGlobalProperties();
 
-            return properties.DomainName;
+            return properties.DomainName == "(none)" ? string.Empty : properties.DomainName;   // Mono on Linux: the NIS marker for no domain
         }        // GetCurrentAdDomain
         
 

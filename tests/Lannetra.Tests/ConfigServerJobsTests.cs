@@ -383,5 +383,72 @@ namespace Lannetra.Tests
             Assert.Equal(new[] { Res.DASH_ServiceNotInstalled, "The Windows service control manager is not available on this system; the service cannot be installed here.",
                 string.Format(Res.SRVOPT_Service_CouldNotBeEstablished, "Connection refused"), Res.SRVOPT_StartSessionSent }, aTexts);
         }
+
+        /// <summary>Debian's slapd in a scratch folder on a free port, with the people of firm.test (anonymous read, empty suffix as a directory server has).</summary>
+        sealed class CSlapd : IDisposable
+        {
+            readonly System.Diagnostics.Process mProcess;
+            public readonly int PPort = ServiceTests.FreePort();
+
+            public CSlapd(string strFolder, params string[] aPeople)
+            {
+                Directory.CreateDirectory(Path.Combine(strFolder, "db"));
+                string strConf = Path.Combine(strFolder, "slapd.conf"), strLdif = Path.Combine(strFolder, "people.ldif");
+                File.WriteAllText(strConf, string.Concat(new[] { "core", "cosine", "inetorgperson" }.Select(s => "include /etc/ldap/schema/" + s + ".schema\n")) +
+                    "modulepath /usr/lib/ldap\nmoduleload back_mdb\ndatabase mdb\nsuffix \"\"\ndirectory " + Path.Combine(strFolder, "db") + "\n");
+                File.WriteAllText(strLdif, "dn: o=firm\nobjectClass: organization\no: firm\n" + string.Concat(aPeople.Select(s =>
+                    "\ndn: cn=" + s + ",o=firm\nobjectClass: inetOrgPerson\ncn: " + s + "\nsn: " + s + "\nmail: " + s + "@firm.test\n")));
+                System.Diagnostics.Process.Start("/usr/sbin/slapadd", "-f " + strConf + " -l " + strLdif).WaitForExit();
+                mProcess = System.Diagnostics.Process.Start(new System.Diagnostics.ProcessStartInfo("/usr/sbin/slapd", "-d 0 -f " + strConf + " -h ldap://127.0.0.1:" + PPort + "/") { UseShellExecute = false, RedirectStandardError = true });
+                for (int i = 0; i < 50; i++)
+                {
+                    try { new System.Net.Sockets.TcpClient("127.0.0.1", PPort).Close(); return; }
+                    catch (System.Net.Sockets.SocketException) { Thread.Sleep(100); }
+                }
+            }
+
+            public void Dispose() { mProcess.Kill(); mProcess.WaitForExit(); }
+        }
+
+        [Fact]
+        public void DirectoryChecksReadThePeopleFromTheDirectoryServer()
+        {
+            using (var slapd = new CSlapd(Path.Combine(mstrFolder, "ldap"), "anna", "bob"))
+            {
+                mCfg.PInternalMailServer.P_ServerType = oclInternalMailServer.SmtpServerType.DominoR5;
+                mCfg.PInternalMailServer.P_strLdapSrvIpAddr = "127.0.0.1";
+                mCfg.PInternalMailServer.P_intLdapSrvPort = slapd.PPort;
+                mCfg.PRecipients.PList.Add(new oclRecipient(mCfg.PConfig) { PSmtpAddress = "carl@firm.test", PPop3Account = mAcct, PRoutingInfo = "carl" });
+                var aTexts = new List<string>();
+                string[] aChecked = null, aSuggested = null;
+                Func<frmCheckSmtpAddresses, Label> notFound = f => Find<Label>(f, "lbAddressesNotFound"), ldapError = f => Find<Label>(f, "lbLdapError");
+                Main(Click<frmConfigMain>("cmdMailSrv"), Click<frmConfigMain>("cmdDirecoryCheck"), Answer(DialogResult.OK, aTexts),
+                    Set<frmConfigMain>("txtDirectoryPort", ClosedPort().ToString()), Click<frmConfigMain>("cmdDirecoryCheck"), Answer(DialogResult.OK, aTexts),
+                    Set<frmConfigMain>("txtDirectoryPort", slapd.PPort.ToString()),
+                    Click<frmConfigMain>("cmdRecips"), Click<frmConfigMain>("cmdCheckSmtpAddresses"), Until<frmCheckSmtpAddresses>(f => notFound(f).Visible),
+                    On<frmCheckSmtpAddresses>(f =>
+                    {
+                        aChecked = Find<ListView>(f, "lstvwSmtpAddresses").Items.Cast<ListViewItem>().Select(i => i.Text + " " + i.SubItems[1].Text).Concat(new[] { notFound(f).Text }).ToArray();
+                        f.Close();
+                    }),
+                    // Address auto-complete in the recipient dialog.
+                    On<frmConfigMain>(f => Later(f, () => new frmPropsRecipient(mCfg, mCfg.PRecipients.PList[0], mCfg.PPop3Accounts, false).ShowDialog(f))),
+                    On<frmPropsRecipient>(f =>
+                    {
+                        Find<RadioButton>(f, "radioSuggestExisting").Checked = true;
+                        aSuggested = Find<TextBox>(f, "txtSmtpAddress").AutoCompleteCustomSource.Cast<string>().ToArray();
+                        f.Close();
+                    }),
+                    // Active Directory (Exchange): this machine is in no domain.
+                    On<frmConfigMain>(f => mCfg.PInternalMailServer.P_ServerType = oclInternalMailServer.SmtpServerType.Exch2k13),
+                    Click<frmConfigMain>("cmdCheckSmtpAddresses"), Until<frmCheckSmtpAddresses>(f => ldapError(f).Visible), On<frmCheckSmtpAddresses>(f => { aTexts.Add(ldapError(f).Text); f.Close(); }));
+
+                Assert.Equal(string.Format(Res.YMS_SmtpAddressesRetrieved, 2), aTexts[0]);
+                Assert.Equal(string.Format(Res.YMS_SmtpAddressesRetrieved, 0) + "\nLDAP connect and search, LDAP query exception: Connect Error", aTexts[1]);
+                Assert.Equal(new[] { "anna@firm.test ok", "bob@firm.test ok", "carl@firm.test " + Res.CHKSMTPADDR_NotFound, "1 address(es) were not found in the directory." }, aChecked);
+                Assert.Equal(new[] { "anna@firm.test", "bob@firm.test" }, aSuggested);
+                Assert.Equal("The directory could not be read:\nThis machine is not member of an Active Directory domain.", aTexts[2]);
+            }
+        }
     }
 }
