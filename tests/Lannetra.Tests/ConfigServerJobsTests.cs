@@ -47,12 +47,6 @@ namespace Lannetra.Tests
             try { Directory.Delete(mstrFolder, true); } catch (IOException) { }
         }
 
-        static string Msg(string strTo, string strSubject)
-        {
-            return "From: Sender <sender@outside.test>\r\nTo: " + strTo + "\r\nSubject: " + strSubject + "\r\nMessage-ID: <" + Guid.NewGuid().ToString("N") +
-                   "@outside.test>\r\nDate: Mon, 14 Dec 2026 10:00:00 +0000\r\n\r\nbody of " + strSubject + "\r\n";
-        }
-
         /// <summary>Runs start on its own UI thread; each timer tick runs the next step until it returns true.</summary>
         static void Ui(Action start, params Func<bool>[] steps)
         {
@@ -63,10 +57,15 @@ namespace Lannetra.Tests
             var thread = new Thread(() =>
             {
                 Application.ThreadException += (s, e) => { ex = ex ?? e.Exception; done.Set(); };
+                // Mono posts the WinForms synchronization context's callbacks (BackgroundWorker events) to one control made on
+                // the first UI thread of the process; this thread takes it over, as the tool's only UI thread would have it.
+                var marshal = new Control();
+                marshal.CreateControl();
+                typeof(WindowsFormsSynchronizationContext).GetField("invoke_control", System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.Static).SetValue(null, marshal);
                 var timer = new System.Windows.Forms.Timer { Interval = 150 };
                 timer.Tick += (s, e) =>
                 {
-                    strOpen = DateTime.Now.ToString("HH:mm:ss ") + string.Join(",", Application.OpenForms.Cast<Form>().Select(f => f.GetType().Name + (f.Visible ? "+" : "-") + f.Text + (f.GetType().Name == "MessageBoxForm" ? BoxText(f) : "")));
+                    strOpen = string.Join(",", Application.OpenForms.Cast<Form>().Select(f => f.GetType().Name + (f.Visible ? "+" : "-") + f.Text + (f.GetType().Name == "MessageBoxForm" ? BoxText(f) : "")));
                     try { if (steps[i]()) i++; }
                     catch (Exception exStep) { ex = exStep; i = steps.Length; done.Set(); }
                     if (i == steps.Length) timer.Stop();
@@ -79,7 +78,7 @@ namespace Lannetra.Tests
             thread.SetApartmentState(ApartmentState.STA);
             thread.IsBackground = true;
             thread.Start();
-            Assert.True(done.Wait(90000) && ex == null, DateTime.Now.ToString("HH:mm:ss ") + "the window did not close at step " + i + " of " + steps.Length + ", open: " + strOpen + " " + ex);
+            Assert.True(done.Wait(90000) && ex == null, "stopped at step " + i + " of " + steps.Length + ", open: " + strOpen + " " + ex);
         }
 
         static T Open<T>() where T : Form { return Application.OpenForms.OfType<T>().LastOrDefault(f => f.Visible); }
@@ -137,8 +136,6 @@ namespace Lannetra.Tests
 
         static void Close(Form frm) { Later(frm, frm.Close); }
 
-        static int ClosedPort() { return ServiceTests.FreePort(); }
-
         static Func<bool> Set<T>(string strControl, string strText) where T : Form { return On<T>(f => Find<Control>(f, strControl).Text = strText); }
 
         [Fact]
@@ -153,13 +150,13 @@ namespace Lannetra.Tests
             mCfg.POutgoing.P_strUsername = "u1";
             mCfg.POutgoing.P_strPassword = "pw1";
             mCfg.POutgoing.P_SmtpRelays.PList.Add(new oclSmtpRelay { P_Domain = "firm2.test", P_Server = "127.0.0.1", P_Port = mSmtp.PPort, P_DoLogin = oclSmtpRelay.DoLogin.Single, P_Login = "u1", P_Pwd = "wrong" });
-            mPop3.MAdd(Msg("anna@firm.test", "first"));
-            mPop3.MAdd(Msg("bob@firm.test", "second"));
+            mPop3.MAdd(ServiceJobsTests.Msg("anna@firm.test", "first", "hello"));
+            mPop3.MAdd(ServiceJobsTests.Msg("bob@firm.test", "second", "hello"));
             var aLogs = new List<string>();
             Main(
                 // Mail server pane: the server's greeting, then a port nobody listens on.
                 Click<frmConfigMain>("cmdMailSrv"), Click<frmConfigMain>("cmdTryConnection"), TryDone(aLogs),
-                Set<frmConfigMain>("txtSendIncomingToPortSpec", ClosedPort().ToString()), Click<frmConfigMain>("cmdTryConnection"), TryDone(aLogs),
+                Set<frmConfigMain>("txtSendIncomingToPortSpec", ServiceTests.FreePort().ToString()), Click<frmConfigMain>("cmdTryConnection"), TryDone(aLogs),
                 // Outgoing pane: the smart host with its login; the relay dialog: a relay with a wrong password.
                 Click<frmConfigMain>("cmdOutgoing"), Click<frmConfigMain>("cmdTryConnection"), TryDone(aLogs),
                 Click<frmConfigMain>("cmdMoreSmtpRelays"), On<frmSmtpRelays>(f => Find<DataGridView>(f, "dgridSmtpRelays").Rows[0].Selected = true),
@@ -191,8 +188,8 @@ namespace Lannetra.Tests
         [Fact]
         public void ViewDeleteListsShowsAndDeletesTheChosenMessages()
         {
-            mPop3.MAdd(Msg("anna@firm.test", "first"));
-            mPop3.MAdd(Msg("bob@firm.test", "second"));
+            mPop3.MAdd(ServiceJobsTests.Msg("anna@firm.test", "first", "hello"));
+            mPop3.MAdd(ServiceJobsTests.Msg("bob@firm.test", "second", "hello"));
             string strFailed = null, strHeaders = null;
             var aSubjects = new List<string>();
             Func<frmPop3ViewDelete, DataGridView> grid = f => Find<DataGridView>(f, "dgridMessages");
@@ -219,7 +216,7 @@ namespace Lannetra.Tests
             Assert.Contains("[AUTH] Invalid login", strFailed);
             Assert.Equal(new[] { "first", "second" }, aSubjects);
             Assert.Contains("To: bob@firm.test", strHeaders);
-            Assert.DoesNotContain("body of", strHeaders);
+            Assert.DoesNotContain("hello", strHeaders);
             Assert.Equal(1, mPop3.PCount);
             Assert.Equal(new[] { "DELE 1" }, mPop3.PLines.Where(l => l.StartsWith("DELE")));
         }
@@ -260,7 +257,7 @@ namespace Lannetra.Tests
             Main(new[] { Click<frmConfigMain>("cmdRules"), Click<frmConfigMain>("cmdTryContentCheck") }
                 .Concat(Try<frmTryContentCheck>("txtSubject", "Win the lotto")).Concat(Try<frmTryContentCheck>("txtSubject", "Our news")).Concat(Try<frmTryContentCheck>("txtSubject", "Lunch"))
                 .Concat(new[] { On<frmTryContentCheck>(Close),
-                    On<frmConfigMain>(f => Later(f, () => new frmPropsPop3Account(mCfg, mAcct).ShowDialog(f))), 
+                    On<frmConfigMain>(f => Later(f, () => new frmPropsPop3Account(mCfg, mAcct).ShowDialog(f))),
                     On<frmPropsPop3Account>(f => Find<TabControl>(f, "tabControlProps").SelectedTab = Find<TabPage>(f, "tabPageMsgRouting")), Click<frmPropsPop3Account>("cmdTryMessageRouting") })
                 .Concat(Try<frmTryMessageRouting>("txtMessageHeaders", "From: x@outside.test\nTo: anna@firm.test\nCc: Bob <bob@firm.test>\nSubject: hello"))
                 .Concat(Try<frmTryMessageRouting>("txtMessageHeaders", "From: x@outside.test\r\nTo: stranger@firm.test\r\nSubject: hello"))
@@ -334,7 +331,7 @@ namespace Lannetra.Tests
                         string strErr;
                         toDo.M_ToXML(out strErr);
                     }),
-                    Until<frmOutQ>(f => Queued("gone") == null), Select("gone"), Click<frmOutQ>("cmdDelete"), Answer(DialogResult.Yes), Answer(DialogResult.OK, aTexts),
+                    Until<frmOutQ>(f => !File.ReadAllText(Path.Combine(svc.mstrDir, "Outgoing", "Pmg_OutQ.xml")).Contains(strGoneKey)), Select("gone"), Click<frmOutQ>("cmdDelete"), Answer(DialogResult.Yes), Answer(DialogResult.OK, aTexts),
                     On<frmOutQ>(Close));
                 Assert.Equal(new[] { "freeze me" }, queue.Select(m => m.P_MessageSubject.Trim()));
                 Assert.Equal(string.Format(Res.OUTQ_NoLongerInQueue, strGoneKey), aTexts.Single());
@@ -423,7 +420,7 @@ namespace Lannetra.Tests
                 string[] aChecked = null, aSuggested = null;
                 Func<frmCheckSmtpAddresses, Label> notFound = f => Find<Label>(f, "lbAddressesNotFound"), ldapError = f => Find<Label>(f, "lbLdapError");
                 Main(Click<frmConfigMain>("cmdMailSrv"), Click<frmConfigMain>("cmdDirecoryCheck"), Answer(DialogResult.OK, aTexts),
-                    Set<frmConfigMain>("txtDirectoryPort", ClosedPort().ToString()), Click<frmConfigMain>("cmdDirecoryCheck"), Answer(DialogResult.OK, aTexts),
+                    Set<frmConfigMain>("txtDirectoryPort", ServiceTests.FreePort().ToString()), Click<frmConfigMain>("cmdDirecoryCheck"), Answer(DialogResult.OK, aTexts),
                     Set<frmConfigMain>("txtDirectoryPort", slapd.PPort.ToString()),
                     Click<frmConfigMain>("cmdRecips"), Click<frmConfigMain>("cmdCheckSmtpAddresses"), Until<frmCheckSmtpAddresses>(f => notFound(f).Visible),
                     On<frmCheckSmtpAddresses>(f =>
