@@ -50,6 +50,8 @@ namespace Lannetra.Config.Utility
 			// Required for Windows Form Designer support
 			//
 			InitializeComponent();
+            // The client's events may come before ShowDialog: with the handle made here they are marshalled to this thread.
+            CreateHandle();
 
             this.mformOwner = formOwner;
 
