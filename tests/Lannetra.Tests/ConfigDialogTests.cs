@@ -1,5 +1,4 @@
 using System;
-using System.Collections.Generic;
 using System.IO;
 using System.Linq;
 using System.Reflection;
@@ -19,43 +18,23 @@ namespace Lannetra.Tests
     /// </summary>
     public class ConfigDialogTests : IDisposable
     {
-        private readonly string mstrFolder = Path.Combine(Path.GetTempPath(), "cfgdlg" + Guid.NewGuid().ToString("N"));
-        private string Ini { get { return Path.Combine(mstrFolder, "PMailGat.ini"); } }
+        private readonly oclConfigFolder mDir = new oclConfigFolder(string.Empty);
         private frmConfigMain mMain;
         private Thread mUi;
         private Exception mUiEx;
 
         public ConfigDialogTests()
         {
-            Directory.CreateDirectory(mstrFolder);
-            File.WriteAllText(Ini, string.Empty);
-            oclPmgConfig cfg = Read();
-            cfg.PInternalMailServer.P_ServerType = oclInternalMailServer.SmtpServerType.Exch2k13;
-            cfg.PInternalMailServer.P_strSendIncomingTo = "mail.example.test";
-            cfg.PPop3Accounts.PstrBounceMsgSender = "postmaster@example.test";
-            cfg.POptions.PSchedule.P_enumSequence = oclOptions.CSchedule.SessionSequence.OutQIndependent;
-            cfg.POptions.PSchedule.M_SendOutSetDefaults();
-            var acct = new oclPop3Account { PPop3Server = "pop.example.test", PPop3UserName = "anna", PPop3Password = "pw" };
-            cfg.PPop3Accounts.PList.Add(acct);
-            var recip = new oclRecipient(cfg.PConfig) { PSmtpAddress = "anna@example.test", PPop3Account = acct, PRoutingInfo = "*" };
-            cfg.PRecipients.PList.Add(recip);
-            cfg.PRules.PList.Add(new oclRule(cfg.PConfig) { PstrDisplayname = "Lotto", PfEnabled = true, ParrKWforSubject = new[] { "lotto" }, PThisPop3Account = acct, PDest1 = recip });
+            oclPmgConfig cfg = mDir.MToolExample();
+            cfg.PRules.PList.Add(new oclRule(cfg.PConfig) { PstrDisplayname = "Lotto", PfEnabled = true, ParrKWforSubject = new[] { "lotto" },
+                PThisPop3Account = cfg.PPop3Accounts.PList[0], PDest1 = cfg.PRecipients.PList[0] });
             string strErr;
             Assert.True(cfg.MSave(out strErr), strErr);
         }
 
-        public void Dispose()
-        {
-            try { Directory.Delete(mstrFolder, true); } catch (IOException) { }
-        }
+        public void Dispose() { mDir.Dispose(); }
 
-        private oclPmgConfig Read()
-        {
-            bool fOk; string strSrc; List<string> aErr;
-            var cfg = new oclPmgConfig(Ini, null, true, out fOk, out strSrc, out aErr, false);
-            Assert.True(fOk, aErr == null ? null : string.Join("\n", aErr));
-            return cfg;
-        }
+        private oclPmgConfig Read() { return mDir.MToolConfig(); }
 
         /// <summary>Opens the main window on its own UI thread with every licence flag set, the account limit given.</summary>
         private oclPmgConfig Open(int intLicences = 0, Action<oclPmgConfig> setup = null)
@@ -380,7 +359,7 @@ namespace Lannetra.Tests
 
             Click(pane, "cmdVirusCheck");
             var av = Dialog<frmAntiVirus>();
-            string strScan = Path.Combine(mstrFolder, "scan");
+            string strScan = mDir.MPath("scan");
             Ui(() => Field<RadioButton[]>(av, "marrDoIt")[2].Checked = true);
             SetText(av, "txtFolder", strScan);
             Click(av, "cmdSave");

@@ -25,6 +25,30 @@ namespace Lannetra.Tests
         /// <summary>The ini file's full path chooses the folder, as on the command line; as a service, so no message box.</summary>
         public oclConfig MConfig() { return new oclConfig(PIni, PDir, @"SOFTWARE\Belbedor\BELBEDOR MailGate", true); }
 
+        /// <summary>PMailGat.ini read as the configuration tool reads it.</summary>
+        public Lannetra.Config.oclPmgConfig MToolConfig()
+        {
+            bool fOk; string strSrc; System.Collections.Generic.List<string> aErr;
+            var cfg = new Lannetra.Config.oclPmgConfig(PIni, null, true, out fOk, out strSrc, out aErr, false);
+            Assert.True(fOk, aErr == null ? null : string.Join("\n", aErr));
+            return cfg;
+        }
+
+        /// <summary>The tool's configuration with an Exchange server, a schedule, the account anna and its recipient; not saved yet.</summary>
+        public Lannetra.Config.oclPmgConfig MToolExample()
+        {
+            Lannetra.Config.oclPmgConfig cfg = MToolConfig();
+            cfg.PInternalMailServer.P_ServerType = oclInternalMailServer.SmtpServerType.Exch2k13;
+            cfg.PInternalMailServer.P_strSendIncomingTo = "mail.example.test";
+            cfg.PPop3Accounts.PstrBounceMsgSender = "postmaster@example.test";
+            cfg.POptions.PSchedule.P_enumSequence = oclOptions.CSchedule.SessionSequence.OutQIndependent;
+            cfg.POptions.PSchedule.M_SendOutSetDefaults();
+            var acct = new oclPop3Account { PPop3Server = "pop.example.test", PPop3UserName = "anna", PPop3Password = "pw" };
+            cfg.PPop3Accounts.PList.Add(acct);
+            cfg.PRecipients.PList.Add(new oclRecipient(cfg.PConfig) { PSmtpAddress = "anna@example.test", PPop3Account = acct, PRoutingInfo = "*" });
+            return cfg;
+        }
+
         public void Dispose() { Directory.Delete(PDir, true); }
     }
 

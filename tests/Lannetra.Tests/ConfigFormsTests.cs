@@ -1,9 +1,6 @@
 using System;
 using System.Collections.Generic;
-using System.IO;
 using System.Linq;
-using System.Net;
-using System.Net.Sockets;
 using System.Threading;
 using System.Windows.Forms;
 using GenUtilB;
@@ -20,34 +17,18 @@ namespace Lannetra.Tests
     /// </summary>
     public class ConfigFormsTests : IDisposable
     {
-        private readonly string mstrFolder = Path.Combine(Path.GetTempPath(), "cfgforms" + Guid.NewGuid().ToString("N"));
+        private readonly oclConfigFolder mDir = new oclConfigFolder(string.Empty);
 
-        public void Dispose()
-        {
-            try { Directory.Delete(mstrFolder, true); } catch (IOException) { }
-        }
-
-        private static int ClosedPort()
-        {
-            var listener = new TcpListener(IPAddress.Loopback, 0);
-            listener.Start();
-            int intPort = ((IPEndPoint)listener.LocalEndpoint).Port;
-            listener.Stop();
-            return intPort;
-        }
+        public void Dispose() { mDir.Dispose(); }
 
         [Fact]
         public void EachDialogAndPaneShowsOnAConfiguration()
         {
-            Directory.CreateDirectory(mstrFolder);
-            string strIni = Path.Combine(mstrFolder, "PMailGat.ini");
-            File.WriteAllText(strIni, string.Empty);
-            bool fOk; string strSrc; List<string> aErr;
-            var cfg = new oclPmgConfig(strIni, null, true, out fOk, out strSrc, out aErr, false);
+            oclPmgConfig cfg = mDir.MToolConfig();
             cfg.PLicensePmg.P_AllowRules = true;
             cfg.PLicensePmg.P_AllowOutgoing = true;
             cfg.POptions.PSchedule.M_SendOutSetDefaults();     // as the wizard leaves a new configuration
-            var acct = new oclPop3Account { PPop3Server = "127.0.0.1", PintPop3Port = ClosedPort(), PPop3UserName = "anna", PPop3Password = "pw" };
+            var acct = new oclPop3Account { PPop3Server = "127.0.0.1", PintPop3Port = ServiceTests.FreePort(), PPop3UserName = "anna", PPop3Password = "pw" };
             cfg.PPop3Accounts.PList.Add(acct);
             cfg.PRecipients.PList.Add(new oclRecipient(cfg.PConfig) { PSmtpAddress = "anna@example.test", PPop3Account = acct, PRoutingInfo = "*" });
 

@@ -22,13 +22,7 @@ namespace Lannetra.Tests
 
         public void Dispose() { mDir.Dispose(); }
 
-        private oclPmgConfig Read()
-        {
-            bool fOk; string strSrc; List<string> aErr;
-            var cfg = new oclPmgConfig(mDir.PIni, null, true, out fOk, out strSrc, out aErr, false);
-            Assert.True(fOk);
-            return cfg;
-        }
+        private oclPmgConfig Read() { return mDir.MToolConfig(); }
 
         /// <summary>A configured mail server, one account and one recipient; no schedule settings.</summary>
         private void Prepare()

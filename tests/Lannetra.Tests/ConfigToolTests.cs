@@ -1,6 +1,5 @@
 using System;
 using System.Collections.Generic;
-using System.IO;
 using System.Linq;
 using System.Reflection;
 using System.Threading;
@@ -18,38 +17,18 @@ namespace Lannetra.Tests
     /// </summary>
     public class ConfigToolTests : IDisposable
     {
-        private readonly string mstrFolder = Path.Combine(Path.GetTempPath(), "cfgtool" + Guid.NewGuid().ToString("N"));
-        private string Ini { get { return Path.Combine(mstrFolder, "PMailGat.ini"); } }
+        private readonly oclConfigFolder mDir = new oclConfigFolder(string.Empty);
 
         public ConfigToolTests()
         {
-            Directory.CreateDirectory(mstrFolder);
-            File.WriteAllText(Ini, string.Empty);
-            oclPmgConfig cfg = Read();
-            cfg.PInternalMailServer.P_ServerType = oclInternalMailServer.SmtpServerType.Exch2k13;
-            cfg.PInternalMailServer.P_strSendIncomingTo = "mail.example.test";
-            cfg.PPop3Accounts.PstrBounceMsgSender = "postmaster@example.test";
-            cfg.POptions.PSchedule.P_enumSequence = oclOptions.CSchedule.SessionSequence.OutQIndependent;
-            cfg.POptions.PSchedule.M_SendOutSetDefaults();
-            var acct = new oclPop3Account { PPop3Server = "pop.example.test", PPop3UserName = "anna", PPop3Password = "pw" };
-            cfg.PPop3Accounts.PList.Add(acct);
-            cfg.PRecipients.PList.Add(new oclRecipient(cfg.PConfig) { PSmtpAddress = "anna@example.test", PPop3Account = acct, PRoutingInfo = "*" });
+            oclPmgConfig cfg = mDir.MToolExample();
             string strErr;
             Assert.True(cfg.MSave(out strErr), strErr);
         }
 
-        public void Dispose()
-        {
-            try { Directory.Delete(mstrFolder, true); } catch (IOException) { }
-        }
+        public void Dispose() { mDir.Dispose(); }
 
-        private oclPmgConfig Read()
-        {
-            bool fOk; string strSrc; List<string> aErr;
-            var cfg = new oclPmgConfig(Ini, null, true, out fOk, out strSrc, out aErr, false);
-            Assert.True(fOk, aErr == null ? null : string.Join("\n", aErr));
-            return cfg;
-        }
+        private oclPmgConfig Read() { return mDir.MToolConfig(); }
 
         /// <summary>
         /// Runs start on its own UI thread; each timer tick runs the next step once the form of type T is open.
@@ -102,7 +81,7 @@ namespace Lannetra.Tests
         {
             MethodInfo main = typeof(frmConfigMain).Assembly.EntryPoint;
             Type paneShown = null;
-            RunDriven<frmConfigMain>(() => main.Invoke(null, new object[] { new[] { "/i", Ini } }),
+            RunDriven<frmConfigMain>(() => main.Invoke(null, new object[] { new[] { "/i", mDir.PIni } }),
                 frm => { paneShown = Pane(frm).GetType(); SaveIfChangedAndClose(frm); });
             Assert.Equal(typeof(uctlDashboard), paneShown);
         }
@@ -140,7 +119,7 @@ namespace Lannetra.Tests
             Assert.Equal("0", shown["uctlRules"]);
             Assert.Equal("False", shown["uctlOutgoing"]);
             Assert.Equal("postmaster@example.test", shown["uctlServiceOptions"]);
-            Assert.Contains(Ini, shown["uctlAbout"]);
+            Assert.Contains(mDir.PIni, shown["uctlAbout"]);
             Assert.StartsWith(PmgResources.Properties.Resources.GEN_Licensee, shown["uctlDashboard"]);
         }
 

@@ -2,7 +2,6 @@ using System;
 using System.Collections.Concurrent;
 using System.Linq;
 using System.Net;
-using System.Net.Sockets;
 using System.Reflection;
 using System.Text.RegularExpressions;
 using System.Threading;
@@ -28,10 +27,7 @@ namespace Lannetra.Tests
 
         public RemoteControlTests()
         {
-            TcpListener probe = new TcpListener(IPAddress.Loopback, 0);
-            probe.Start();
-            int intPort = ((IPEndPoint)probe.LocalEndpoint).Port;
-            probe.Stop();
+            int intPort = ServiceTests.FreePort();
             mServer.ReceiveMessageEvent += (h, m) => mToServer.Add((oclServiceMessage)m);
             mServer.Init(new IPEndPoint(IPAddress.Loopback, intPort));
             mServer.StartUp();

@@ -22,10 +22,7 @@ namespace Lannetra.Tests
 
         public RemoteLinkTests()
         {
-            TcpListener probe = new TcpListener(IPAddress.Loopback, 0);
-            probe.Start();
-            mEndPoint = (IPEndPoint)probe.LocalEndpoint;
-            probe.Stop();
+            mEndPoint = new IPEndPoint(IPAddress.Loopback, ServiceTests.FreePort());
             mServer.ConnectionEvent += h => mServerConnects.Release();
             mServer.CloseConnectionEvent += h => mServerCloses.Release();
             mServer.ReceiveMessageEvent += (h, m) => mToServer.Add((oclServiceMessage)m);

@@ -30,10 +30,7 @@ namespace Lannetra.Tests
             mServer = new oclSmtpServer(new oclSmtpClientConnectionParams(mOutgoing) { P_fSaveToDisk = true });
             mServer.EMessageReceived += (oclSmtpServer s, int i, oclQedSmtpMsg oMsg, out bool fQueued) => { lock (mlistReceived) mlistReceived.Add(oMsg); fQueued = true; };
 
-            var probe = new TcpListener(IPAddress.Loopback, 0);
-            probe.Start();
-            int intPort = ((IPEndPoint)probe.LocalEndpoint).Port;
-            probe.Stop();
+            int intPort = ServiceTests.FreePort();
             mServer.MServerStart(IPAddress.Loopback, intPort);
             mClient.Connect(IPAddress.Loopback, intPort);
             mClient.ReceiveTimeout = 10000;
