@@ -1,6 +1,7 @@
 // Stand-in for the Rebex library (members used by RenroLin only): glue shared by Pop3 and Smtp
 // (protocol logging, progress, TLS certificate checks).
 using System;
+using System.Collections.Generic;
 using System.Net.Security;
 using System.Security.Authentication;
 using System.Text;
@@ -13,7 +14,8 @@ namespace Rebex
 {
     /// <summary>
     /// MailKit protocol logger that hands raw data to the client's ILogWriter (area "Info") and
-    /// raises one command/response event per protocol line (message data is not reported as lines).
+    /// raises one command/response event per protocol line (message data is not reported as lines);
+    /// the client's secrets are masked before either.
     /// </summary>
     internal sealed class CProtocolTap : IProtocolLogger
     {
@@ -56,6 +58,7 @@ namespace Rebex
 
         public void LogClient(byte[] buffer, int offset, int count)
         {
+            buffer = Masked(buffer, offset, count);
             Writer(w => w.Write(LogLevel.Verbose, mtypeOwner, 0, "Info", "Sent", buffer, offset, count));
             foreach (string strLine in Lines(msbClient, buffer, offset, count))
             {
@@ -90,6 +93,19 @@ namespace Rebex
 
         public void Dispose()
         {
+        }
+
+        /// <summary>The client's data with each secret MailKit's detector marks (login, password) replaced by '*'.</summary>
+        private byte[] Masked(byte[] buffer, int offset, int count)
+        {
+            IList<AuthenticationSecret> listSecrets = AuthenticationSecretDetector?.DetectSecrets(buffer, offset, count);
+            if (listSecrets == null || listSecrets.Count == 0)
+                return buffer;
+            byte[] arrMasked = (byte[])buffer.Clone();
+            foreach (AuthenticationSecret oSecret in listSecrets)
+                for (int i = oSecret.StartIndex; i < oSecret.StartIndex + oSecret.Length; i++)
+                    arrMasked[i] = (byte)'*';
+            return arrMasked;
         }
 
         private static bool IsMultiLinePop3(string strCommand)

@@ -439,7 +439,7 @@ namespace Lannetra.Tests
             EditFile(Find<Control>(names, "uctlDragEditList"), "anna@example.test Anna Smith\r\ncarl@example.test Carl");
             Click(names, "cmdCheck");
             Assert.Contains("carl@example.test", Answer(DialogResult.OK));      // not a recipient
-            EditFile(Find<Control>(names, "uctlDragEditList"), "anna@example.test Anna Smith\r\nbert@example.test Bert Jones");
+            EditFile(Find<Control>(names, "uctlDragEditList"), "anna@example.test Anna Smith\nbert@example.test Bert Jones");     // typed: LF line ends
             Click(names, "cmdCheck");
             Assert.Equal(string.Format(RS.REWRITEREALNAMES_AllOK, RS.REWRITEREALNAMES_ListName), Answer(DialogResult.OK));
             Click(names, "cmdOK");

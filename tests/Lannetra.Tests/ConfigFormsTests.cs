@@ -62,7 +62,8 @@ namespace Lannetra.Tests
                     steps.Enqueue(() =>
                     {
                         ((Button)main.Controls.Find(strButton, true).Single()).PerformClick();
-                        shown.Add(((SplitContainer)main.Controls.Find("splitMain", true).Single()).Panel2.Controls[0].GetType().Name);
+                        Control pane = ((SplitContainer)main.Controls.Find("splitMain", true).Single()).Panel2.Controls[0];
+                        shown.Add(pane.GetType().Name + (pane.Controls.Find("lbNotAllowed", true).Any(c => c.Visible) ? " (not allowed)" : ""));
                     });
                 }
                 Form frm = null;

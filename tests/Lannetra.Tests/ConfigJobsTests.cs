@@ -228,6 +228,7 @@ namespace Lannetra.Tests
                     Click(frm, "cmdServiceOptions");
                     Control pane = Pane(frm);
                     Check(pane, "radioConnectEvery");
+                    Assert.Equal("00:10", Find<DateTimePicker>(pane, "timepickEvery").Text);
                     Find<DateTimePicker>(pane, "timepickEvery").Value = Find<DateTimePicker>(pane, "timepickEvery").MinDate.AddMinutes(20);
                     Text(pane, "txtSenderBounceMsgs", "no address");
                     Check(pane, "chkLogConn");

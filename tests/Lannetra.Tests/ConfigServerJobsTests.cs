@@ -178,6 +178,9 @@ namespace Lannetra.Tests
             Assert.Contains(string.Format(Res.TRYCONN_POP3_MsgCount, 2), aLogs[4]);
             Assert.Contains("-ERR [AUTH] Invalid login", aLogs[5]);
             Assert.StartsWith("False|", aLogs[5]);
+            // The password in no form: plain, or base64 in SMTP's and POP3's SASL PLAIN and LOGIN.
+            foreach (string strSecret in new[] { "pw1", Convert.ToBase64String(System.Text.Encoding.ASCII.GetBytes("\0u1\0pw1")), Convert.ToBase64String(System.Text.Encoding.ASCII.GetBytes("pw1")) })
+                Assert.All(aLogs, l => Assert.DoesNotContain(strSecret, l));
         }
 
         /// <summary>A step: waits until the form of type T meets fReady.</summary>
@@ -242,6 +245,14 @@ namespace Lannetra.Tests
             Assert.DoesNotContain(Res.TRYCONN_TestMessage_Sent, aLogs[2]);
         }
 
+        /// <summary>The result box's text, once it is seen to be readable: across most of its dialog, inside it.</summary>
+        static string Result(Form frm)
+        {
+            TextBox txt = Find<TextBox>(frm, "txtResult");
+            Assert.True(txt.Visible && txt.Width > frm.ClientSize.Width / 2 && frm.ClientRectangle.Contains(txt.Bounds), txt.Bounds.ToString());     // Mono makes a negative width 1
+            return txt.Text;
+        }
+
         [Fact]
         public void TryContentCheckAndRoutingShowWhatTheServiceWouldDo()
         {
@@ -252,7 +263,7 @@ namespace Lannetra.Tests
             var aResults = new List<string>();
             Func<bool>[] Try<T>(string strField, string strText) where T : Form
             {
-                return new[] { Set<T>(strField, strText), Click<T>("cmdTry"), On<T>(f => aResults.Add(Find<TextBox>(f, "txtResult").Text)) };
+                return new[] { Set<T>(strField, strText), Click<T>("cmdTry"), On<T>(f => aResults.Add(Result(f))) };
             }
             Main(new[] { Click<frmConfigMain>("cmdRules"), Click<frmConfigMain>("cmdTryContentCheck") }
                 .Concat(Try<frmTryContentCheck>("txtSubject", "Win the lotto")).Concat(Try<frmTryContentCheck>("txtSubject", "Our news")).Concat(Try<frmTryContentCheck>("txtSubject", "Lunch"))

@@ -240,12 +240,12 @@ namespace Lannetra.Config.Controls
                 try { Process.Start(mstrPathToFileToEdit); } catch (System.ComponentModel.Win32Exception) { EditInTool(); }     // no program opens the file here (Mono without a desktop)
         }
 
-        /// <summary>Edits the file in the tool's own text editor and writes back what it shows.</summary>
+        /// <summary>Edits the file in the tool's own text editor and writes back what it shows, with the CRLF line ends its readers split on.</summary>
         private void EditInTool()
         {
             var frm = new Utility.frmTextEdit(null, Path.GetFileName(mstrPathToFileToEdit), null, File.ReadAllText(mstrPathToFileToEdit, Encoding.Default), 0);
             if (frm.ShowDialog(FindForm()) == DialogResult.Yes)
-                File.WriteAllText(mstrPathToFileToEdit, frm.PText, Encoding.Default);
+                File.WriteAllText(mstrPathToFileToEdit, frm.PText.Replace("\r\n", "\n").Replace("\n", "\r\n"), Encoding.Default);
         }
 
         private void uctlDragButton_EnabledChanged(object sender, EventArgs e)

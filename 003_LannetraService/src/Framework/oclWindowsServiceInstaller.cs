@@ -9,8 +9,8 @@ namespace Lannetra.Service.Framework
 	/// <summary>
 	/// Installs or removes the service (and its event log source) from the running executable,
 	/// described by the oclWindowsServiceAttribute of T (the ServiceInstaller also
-	/// registers the event log source of the service name). Needs a service control manager: where
-	/// there is none (Mono), the installer's exception reaches the caller.
+	/// registers the event log source of the service name). Needs a service control manager: under
+	/// Mono the installer does nothing, reports nothing and throws nothing.
 	/// </summary>
 	public static class oclWindowsServiceInstaller
 	{
