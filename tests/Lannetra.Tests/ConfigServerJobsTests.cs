@@ -181,6 +181,8 @@ namespace Lannetra.Tests
             // The password in no form: plain, or base64 in SMTP's and POP3's SASL PLAIN and LOGIN.
             foreach (string strSecret in new[] { "pw1", Convert.ToBase64String(System.Text.Encoding.ASCII.GetBytes("\0u1\0pw1")), Convert.ToBase64String(System.Text.Encoding.ASCII.GetBytes("pw1")) })
                 Assert.All(aLogs, l => Assert.DoesNotContain(strSecret, l));
+            // Each trace block adds one line: no CR before the line end that AddToLog adds.
+            Assert.All(aLogs, l => Assert.DoesNotContain("\r\r\n", l));
         }
 
         /// <summary>A step: waits until the form of type T meets fReady.</summary>
