@@ -219,7 +219,7 @@ namespace Lannetra.Config.Utility
             Thread.CurrentThread.CurrentUICulture = this.mcurrCult;
 
             // hide password
-            strData = strData.TrimEnd('\r', '\n');
+            strData = oclUtilC.RemoveTrailingCrLf(strData);
             // Any trace line starting with "pass", in any case, is replaced whole, so the POP3
             // password never reaches the log box.
             if (strData.StartsWith("pass", StringComparison.InvariantCultureIgnoreCase))
