@@ -101,14 +101,16 @@ namespace Lannetra.Config.Controls
                 if (!string.IsNullOrEmpty(result))
                 {
                     string associatedCommand = AssocQueryString(AssocStr.COMMAND, ".txt");
-                    // Only the text past the executable's length is kept as arguments. For
+                    // Only the text past the executable, or past its closing quote when the
+                    // command quotes it, is kept as arguments. For
                     // example, command "C:\Windows\notepad.exe %1" with executable
                     // "C:\Windows\notepad.exe" leaves "%1", which becomes "{0}".
                     if (associatedCommand.Length <= result.Length)
                         strArgs = "{0}";
                     else
                     {
-                        strArgs = associatedCommand.Substring(result.Length).Trim();
+                        int argsStart = associatedCommand.StartsWith("\"") ? associatedCommand.IndexOf('"', 1) + 1 : result.Length;
+                        strArgs = associatedCommand.Substring(argsStart).Trim();
                         // Turns the shell's file placeholder into a string.Format slot, filled
                         // with the file path when the editor starts.
                         strArgs = strArgs.Replace("%1", "{0}");
