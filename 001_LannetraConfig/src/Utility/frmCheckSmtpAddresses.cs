@@ -120,7 +120,7 @@ namespace Lannetra.Config.Utility
             for (int i = 0; i < args.P_LvwItemCount; i++)
             {
                 // P_CancelNow is set when an ADSI query fails, which stops the remaining queries.
-                if (args.P_CancelNow)
+                if (args.P_CancelNow || mbGround.CancellationPending)
                     break;
 
                 CheckSmtpAddrInLView(args, i);
@@ -128,7 +128,7 @@ namespace Lannetra.Config.Utility
                 mbGround.ReportProgress(0);
             }
 
-            if (args.P_CancelNow)
+            if (args.P_CancelNow || mbGround.CancellationPending)
             {
                 e.Cancel = true;
                 return;
@@ -207,6 +207,8 @@ namespace Lannetra.Config.Utility
                 // Invoke waits for completion, so the query and the updates to args run on the UI
                 // thread before the worker loop goes on. P_CountNotFound and P_CancelNow are
                 // therefore only written on the UI thread.
+                if (mbGround.CancellationPending || IsDisposed)
+                    return;
                 this.Invoke(new CheckSmtpAddrInLViewCallBack(CheckSmtpAddrInLView), args, i);
                 return;
             }
