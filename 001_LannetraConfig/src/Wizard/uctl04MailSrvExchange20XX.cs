@@ -59,11 +59,11 @@ namespace Lannetra.Config.Wizard
 			string strParams = "?" + string.Format("Lang={0}", PmgResources.Properties.Resources.GEN_LangFolderURL);
 			if (oWizConfig.POutgoing.P_TakeCareOf)
 			{
-				// A remote mail server gets this machine's address and a port of 0. Only a local
-				// server gets the real listen port.
+				// A remote mail server gets this machine's address, a local server gets 127.0.0.1.
+				// Both get the real listen port.
 				strParams += string.Format("&Outgoing=1&OgIpAddr={0}&OgPort={1}",
 					Uri.EscapeUriString(oWizConfig.PInternalMailServer.P_IsLocal ? "127.0.0.1" : WizardHost.ThisMachineIpAddr(string.Empty)),
-					oWizConfig.PInternalMailServer.P_IsLocal ? oWizConfig.POutgoing.P_intListenOnPort : 0);
+					oWizConfig.POutgoing.P_intListenOnPort);
 			}
 			else
 			{
