@@ -339,6 +339,7 @@ namespace Lannetra.Config
                 if (! SwitchTask(CurrentTask.None)) { e.Cancel = true; return; } // commit the last control
 
                 cmdSave_Click(null, null);
+                if (cmdSave.Enabled) { e.Cancel = true; } // save failed, keep the window open
             }
         }
 
