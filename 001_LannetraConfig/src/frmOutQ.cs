@@ -63,6 +63,7 @@ namespace Lannetra.Config
 			if (this.GetOutQWithRetries(out moQedSmtpMsgs, oMsgsToDeleteFreeze, false) == false)
 			{
 				this.Close();
+				return;
 			}
 
 			var oBindingList = new BindingList<oclQedSmtpMsg>(moQedSmtpMsgs.P_List);
@@ -494,7 +495,33 @@ namespace Lannetra.Config
 				// The BindingList wraps this same list, so sorting it in place and calling Refresh
 				// redraws the grid in the new order.
 				var list = moQedSmtpMsgs.P_List;
+				// Hidden state and colors belong to the message, so they are carried over to
+				// the row that holds each message after the sort.
+				var oHidden = new Dictionary<oclQedSmtpMsg, bool>();
+				var oColors = new Dictionary<oclQedSmtpMsg, System.Drawing.Color>();
+				foreach (DataGridViewRow oRow in datagridOutQ.Rows)
+				{
+					var oMsg = (oclQedSmtpMsg)oRow.DataBoundItem;
+					if (oMsg != null)
+					{
+						oHidden[oMsg] = !oRow.Visible;
+						oColors[oMsg] = oRow.DefaultCellStyle.ForeColor;
+					}
+				}
 				list.Sort(oSorter);
+
+				CurrencyManager cm = (CurrencyManager)BindingContext[datagridOutQ.DataSource];
+				cm.SuspendBinding();
+				foreach (DataGridViewRow oRow in datagridOutQ.Rows)
+				{
+					var oMsg = (oclQedSmtpMsg)oRow.DataBoundItem;
+					if (oMsg != null && oHidden.ContainsKey(oMsg))
+					{
+						if (oHidden[oMsg]) { HideRow(cm, oRow); } else { oRow.Visible = true; }
+						oRow.DefaultCellStyle.ForeColor = oColors[oMsg];
+					}
+				}
+				cm.ResumeBinding();
 
 				datagridOutQ.Refresh();
 
