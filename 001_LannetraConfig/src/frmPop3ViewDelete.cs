@@ -566,7 +566,9 @@ namespace Lannetra.Config {
             if (mfKeepAlive == true) {
                 ShowStatus(PmgResources.Properties.Resources.POP3VD_KeepingAlive);
                 moPop3Client.PPop3TimeoutSecs = timerKeepAlive.Interval / 1000;
-                if (!moPop3Client.M_GetMsgHeaders(1, ref strErrMsg)) {
+                if (moPop3Client.M_GetMsgHeaders(1, ref strErrMsg)) {
+                    mfPop3Busy = true;
+                } else {
                     moPop3Client_EGetMsgHeadersDone(false, strErrMsg, false);
                 }
             } else {
@@ -759,10 +761,15 @@ namespace Lannetra.Config {
         /// failure the form stays open with the controls re-enabled.
         /// </summary>
         private void mbGround_RunWorkerCompleted(object sender, RunWorkerCompletedEventArgs e) {
-            CBgroundArgs args = (CBgroundArgs)e.Result;
             SetNextAction(NextAction.HourglassFalse);
             dgridMessages.UseWaitCursor = false;
             mfPop3Busy = false;
+            if (e.Error != null) {
+                UnExpected("Background task failed", e.Error.Message);
+                KeepAliveEnableControls(true, false);
+                return;
+            }
+            CBgroundArgs args = (CBgroundArgs)e.Result;
             if (args.PSuccess) {
                 switch (args.task) {
                     case BGroundTask.GetMsgHeaders:
@@ -837,6 +844,10 @@ namespace Lannetra.Config {
         private void cmdViewMsgHeaders_Click(object sender, EventArgs e) {
             CMessage thisMsg = GetSelectedMessage();
             if (thisMsg != null) {
+                if (mfPop3Busy) {
+                    ShowStatus(Resources.POP3VD_Busy);
+                    return;
+                }
                 mThisMsg = thisMsg;
                 if (string.IsNullOrEmpty(thisMsg.PMsgHeaders)) {
                     RestartKeepAliveTimer();
