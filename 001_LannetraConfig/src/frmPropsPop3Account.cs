@@ -604,7 +604,7 @@ namespace Lannetra.Config
             }
 
             // afterwards!
-            moPop3Account.PstrAddress = txtAddressValidation.Text;
+            moPop3Account.PstrAddress = GenUtilC.oclUtilC.RemovePattern(GenUtilC.oclUtilC.ReplaceNonPrinting(txtAddressValidation.Text.Replace(',', ';'), string.Empty), ';', true, true, true);
 
             moPop3Account.PfUnknownInDomainSendBounceMsg = chkUnknownInDomainBounce.Checked;
             moPop3Account.PfUnknownInDomainSendBounceMsgOnly = !chkUnknownInDomainSendBounceAndDeliver.Checked; // codereview_routing
