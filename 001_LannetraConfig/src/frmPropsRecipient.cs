@@ -149,7 +149,7 @@ namespace Lannetra.Config
         {
             var strLoginTag = fsmtpLoginTag ? "LOGIN@SMTP" : string.Empty;
             if (listSmtpAddr == null) { return strLoginTag; }
-            return String.Join(SEP, listSmtpAddr.ToArray()) + strLoginTag ;
+            return String.Join(SEP, listSmtpAddr.ToArray()) + (fsmtpLoginTag && listSmtpAddr.Count > 0 ? SEP : string.Empty) + strLoginTag ;
         }
 
         /// <summary>
