@@ -656,8 +656,9 @@ namespace Lannetra.Config
             }
             else
             {
-                // When typed values are used, only the array is written here; the from-file
-                // property is not touched in this branch.
+                // When typed values are used, the array is written here and the from-file
+                // property is cleared.
+                moRule.PstrMailFromFromFile = String.Empty;
                 moRule.ParrMailFrom = GetArrayFromString(this.txtSendersAddr.Text);
             }
 
@@ -668,6 +669,7 @@ namespace Lannetra.Config
             }
             else
             {
+                moRule.PstrKWforSubjectFromFile = String.Empty;
                 moRule.ParrKWforSubject = GetArrayFromString(this.txtKwSubject.Text);
             }
 
@@ -678,6 +680,7 @@ namespace Lannetra.Config
             }
             else
             {
+                moRule.PstrKWforHtmlFromFile = String.Empty;
                 moRule.ParrKWforHtml = GetArrayFromString(this.txtKwHtml.Text);
             }
 
@@ -688,6 +691,7 @@ namespace Lannetra.Config
             }
             else
             {
+                moRule.PstrMaskAttFromFile = String.Empty;
                 moRule.ParrMaskAttach = GetArrayFromString(this.txtAttachments.Text);
             }
 
