@@ -231,6 +231,7 @@ namespace Lannetra.Config {
       // which the main form answers by committing, while validation is still running.
       mfNoSettingsChangedCalls = true;  // validation traps mess with the focus: avoid focus thieving
       if (!ValidateParms(out fStayInForm)) {
+        mfNoSettingsChangedCalls = false;
         return false;
       }
       mfNoSettingsChangedCalls = false;
