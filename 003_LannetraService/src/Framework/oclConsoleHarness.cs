@@ -43,14 +43,15 @@ namespace Lannetra.Service.Framework
             if (oService.CanPauseAndContinue)
                 listChoices.Add(CHOICE_Pause);
 
-            // A null line from Console.ReadLine is ignored and the prompt is shown again.
+            // A null line from Console.ReadLine means input has ended, so the loop stops as for Q.
             while (exit)
             {
                 // Print the control commands
                 WriteToConsole(ConsoleColor.Yellow, string.Format("{0} : ", string.Join(", ", listChoices.ToArray())));
 
                 // Read it again
-                exit = HandleConsoleInput(service, Console.ReadLine(), oService.CanPauseAndContinue, ref listChoices);
+                string line = Console.ReadLine();
+                exit = line != null && HandleConsoleInput(service, line, oService.CanPauseAndContinue, ref listChoices);
             }
 
             // Quitting calls both OnStop and OnShutdown, in that order.
