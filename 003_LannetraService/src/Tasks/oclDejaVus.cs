@@ -44,10 +44,11 @@ namespace Lannetra.Service.Tasks {
 		public bool MGet(string strSmtpAddress, string strMsgID, int intMsgSize) {
 			if (!string.IsNullOrEmpty(strMsgID)) {
 				string strKey = MakeKey(strSmtpAddress, strMsgID);
-				if (mDejaVus.ContainsKey(strKey)) {
+				oclDejaVu objDejaVu;
+				if (mDejaVus.TryGetValue(strKey, out objDejaVu)) {
 					// The sizes must differ by less than 600 bytes; for example, 10000 stored and
 					// 10599 received still count as a duplicate.
-					return Math.Abs(mDejaVus[strKey].PMsgSize - intMsgSize) < 600;
+					return Math.Abs(objDejaVu.PMsgSize - intMsgSize) < 600;
 				} else {
 					return false;
 				}
@@ -75,7 +76,8 @@ namespace Lannetra.Service.Tasks {
 		public void MRollback(int intPop3TaskNumber) {
 			// Removing entries while enumerating is allowed on a ConcurrentDictionary.
 			foreach (string strKey in mDejaVus.Keys) {
-				if (mDejaVus[strKey].PInTransaction && mDejaVus[strKey].PPop3TaskNumber == intPop3TaskNumber) {
+				oclDejaVu objDejaVu;
+				if (mDejaVus.TryGetValue(strKey, out objDejaVu) && objDejaVu.PInTransaction && objDejaVu.PPop3TaskNumber == intPop3TaskNumber) {
 					oclDejaVu outValue;
 					mDejaVus.TryRemove(strKey, out outValue);
 				}
