@@ -2867,10 +2867,11 @@ namespace Lannetra.Service.Tasks
                                                 false, MessageStyle.Critical);
                         if (IsServerProtocolViolation(strErrMsg, this.moPop3Rbx.PPop3State))
                         {
-                            // No GotoNextItemQ here. This relies on the disconnect event that
-                            // follows the violation to resume the flow.
+                            // The connection is refreshed before the next message, and this UID
+                            // is skipped on the reconnect.
                             this.ovRefreshPop3ConnectionThenProcessNextMessage = true;
                             this.BadMsgIDsAdd(this.mstrCurrentMsgUID);
+                            GotoNextItemQ();
                         }
                         else
                             GotoNextItemQ();
