@@ -259,6 +259,10 @@ namespace Lannetra.Service.Tasks
 			}
 			catch (Exception z)
 			{
+				mfInsideTimerWriteMsgIDs = false;
+				if (mfRestartTimerWriteMsgIDs)
+					this.timerWriteMsgIDs.Start();
+
 				if (this.moPmgConfig.POptions.PfDebug)
 					this.taskPop3Download_WriteLog(
 						this, MsgType.MsgPmgMsgs, 1,
