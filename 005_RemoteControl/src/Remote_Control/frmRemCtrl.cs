@@ -824,6 +824,13 @@ namespace Remote_Control
     /// <param name="msgsToDisplay"></param>
     private void Log(FastColoredTextBox fctb, List<CDisplayMessage> msgsToDisplay)
     {
+      // Messages arrive on the socket thread; the text box and its selection are only touched on
+      // the UI thread.
+      if (fctb.InvokeRequired)
+      {
+        fctb.Invoke(new MethodInvoker(() => Log(fctb, msgsToDisplay)));
+        return;
+      }
       // BeginUpdate and EndUpdate must stay paired, which is why they are closed in finally even
       // after an error.
       try
@@ -881,6 +888,13 @@ namespace Remote_Control
     /// <param name="style"></param>
     private void Log(FastColoredTextBox fctb, String text, bool fAppendToPrevious, Style style)
     {
+      // Messages arrive on the socket thread; the text box and its selection are only touched on
+      // the UI thread.
+      if (fctb.InvokeRequired)
+      {
+        fctb.Invoke(new MethodInvoker(() => Log(fctb, text, fAppendToPrevious, style)));
+        return;
+      }
       try
       {
         fctb.BeginUpdate();
