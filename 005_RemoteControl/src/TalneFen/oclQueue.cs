@@ -10,13 +10,13 @@ namespace TalneFen {
         private readonly Queue<T> m_Queue;
 
         public oclQueue() {
-            m_Queue = new Queue<T>();
+            m_Queue = this;
         }
-        public oclQueue(int capacity) {
-            m_Queue = new Queue<T>(capacity);
+        public oclQueue(int capacity) : base(capacity) {
+            m_Queue = this;
         }
-        public oclQueue(IEnumerable<T> collection) {
-            m_Queue = new Queue<T>(collection);
+        public oclQueue(IEnumerable<T> collection) : base(collection) {
+            m_Queue = this;
         }
 
 
