@@ -472,7 +472,7 @@ namespace TalneFen
                     // Allowed ones above that are aleady "encoded" in the file like &amp; &quot; etc.
                     // The rest of the stuff should not be in an XML file.
 
-                    string fileString = sr.ReadToEnd().Replace("unknown-8bit", Encoding.Default.BodyName).Replace("\x01", "").Replace("\x02", "").Replace("\x03", "").Replace("\x04", "").Replace("\x05", "").Replace("\x06", "").Replace("\x07", "").Replace("\x08", "").Replace("\x08", "").Replace("\x0b", "").Replace("\r", "").Replace("\x0e", "").Replace("\x0f", "").Replace("\x10", "").Replace("\x11", "").Replace("\x12", "").Replace("\x13", "").Replace("\x14", "").Replace("\x15", "").Replace("\x16", "").Replace("\x17", "").Replace("\x18", "").Replace("\x19", "").Replace("\x1a", "").Replace("\x1b", "").Replace("\x1c", "").Replace("\x1d", "").Replace("\x1e", "").Replace("\x1f", "");
+                    string fileString = sr.ReadToEnd().Replace("unknown-8bit", Encoding.Default.BodyName).Replace("\x01", "").Replace("\x02", "").Replace("\x03", "").Replace("\x04", "").Replace("\x05", "").Replace("\x06", "").Replace("\x07", "").Replace("\x08", "").Replace("\x0c", "").Replace("\x0b", "").Replace("\r", "").Replace("\x0e", "").Replace("\x0f", "").Replace("\x10", "").Replace("\x11", "").Replace("\x12", "").Replace("\x13", "").Replace("\x14", "").Replace("\x15", "").Replace("\x16", "").Replace("\x17", "").Replace("\x18", "").Replace("\x19", "").Replace("\x1a", "").Replace("\x1b", "").Replace("\x1c", "").Replace("\x1d", "").Replace("\x1e", "").Replace("\x1f", "");
 
 
                     var xdoc = new XmlDocument();
