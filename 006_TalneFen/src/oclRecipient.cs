@@ -155,9 +155,8 @@ namespace TalneFen
 				PRoutingInfo = oclConfig.NoQuotes(arrayPropStrings[2]);
 				PSendUnroutable = oclConfig.StringToBool(arrayPropStrings[3]);
 				PSendLogMessage = oclConfig.StringToBool(arrayPropStrings[4]);
-				// The sixth field is ignored on reading, so a stored "don't retrieve" flag is
-				// always reset to false even though it is written back out.
-				PDontRetrieve = false;
+				// The sixth field holds the stored "don't retrieve" flag.
+				PDontRetrieve = oclConfig.StringToBool(arrayPropStrings[5]);
 				PDontDelete = oclConfig.StringToBool(arrayPropStrings[6]);
 			}
 			// Runs even when the line is rejected, so a short line still resets the size to 0;
