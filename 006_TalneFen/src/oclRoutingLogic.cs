@@ -396,11 +396,11 @@ namespace TalneFen
                         // When the store already knows this address, message ID and size, the
                         // address goes into lstDejaVuAvoided and is not routed. It is not added to
                         // arrRouteTo or recorded again.
-                        if (fDuplicateMsgDetection && MDejaVuGet(oRecip.PSmtpAddress, strOrigMsgID, intMsgSize)
-                            && !lstDejaVuAvoided.Exists(delegate(string st){ return (string.Equals(st, oRecip.PSmtpAddress, StringComparison.InvariantCultureIgnoreCase)); }))
+                        if (fDuplicateMsgDetection && MDejaVuGet(oRecip.PSmtpAddress, strOrigMsgID, intMsgSize))
                         {
                             fDejaVuAvoided = true;
-                            lstDejaVuAvoided.Add(oRecip.PSmtpAddress);
+                            if (!lstDejaVuAvoided.Exists(delegate(string st){ return (string.Equals(st, oRecip.PSmtpAddress, StringComparison.InvariantCultureIgnoreCase)); }))
+                                lstDejaVuAvoided.Add(oRecip.PSmtpAddress);
                             return;
                         }
                         else

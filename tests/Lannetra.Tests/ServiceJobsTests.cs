@@ -84,7 +84,10 @@ namespace Lannetra.Tests
         public void DownloadSessionDeliversEachMessageOnceToItsRecipient()
         {
             mPop3.MAdd(Msg("anna@firm.test", "first", "hello anna"));
-            mPop3.MAdd(Msg("Bob <bob@firm.test>", "second", "hello bob"));
+            // The same message twice in the mailbox: bob, reached by his routing info and by his address, gets it once.
+            string strTwice = Msg("Bob <bob@firm.test>", "second", "hello bob");
+            mPop3.MAdd(strTwice);
+            mPop3.MAdd(strTwice);
             // bob also gets the session log by mail.
             StartHost(strOptions: "Incoming message log=11111\r\nConnection log=1\r\nLogMsg to disk=1\r\n", strBobFlags: "0,1,0,0");
             RunSession();
