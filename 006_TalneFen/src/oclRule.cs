@@ -1351,12 +1351,14 @@ namespace TalneFen
                                     {
 
                                         string strFName = oPop3WithMsg.get_PIncAttachmentData4Msg(j, k, RenroLin.oclVBPop3AccountRebex.MailAttachmenField.malOriginalName);
+                                        bool fHit = false;
                                         if (!string.IsNullOrEmpty(strFName))
                                         {
-                                            fReturn = this.CheckAttachmentsCheckFilename(strFName, out strReasonX);
+                                            fHit = this.CheckAttachmentsCheckFilename(strFName, out strReasonX);
+                                            this.AttachmentCanExit(fHit, ref fReturn);
                                         }
 
-                                        if (fReturn)
+                                        if (fHit)
                                         {
                                             arrTempAtt2.Add(strReasonX);
                                             arrTempRes2.Add(strFName);
@@ -1379,8 +1381,8 @@ namespace TalneFen
 
 
                             // Folding happens after the embedded attachments and again after the
-                            // embedded resources. Each fold receives the hit of the last name
-                            // evaluated in that loop.
+                            // embedded resources. Each fold receives the hits of all names
+                            // evaluated in that loop, combined.
                             if (this.AttachmentCanExit(fReturn, ref fReturnPassThroughRule))
                             {
                                 break;
@@ -1398,11 +1400,13 @@ namespace TalneFen
                                     {
 
                                         string strFName = oPop3WithMsg.get_PIncResourceData4Msg(j, k, RenroLin.oclVBPop3AccountRebex.MailAttachmenField.malOriginalName);
+                                        bool fHit = false;
                                         if (!string.IsNullOrEmpty(strFName))
                                         {
-                                            fReturn = this.CheckAttachmentsCheckFilename(strFName, out strReasonX);
+                                            fHit = this.CheckAttachmentsCheckFilename(strFName, out strReasonX);
+                                            this.AttachmentCanExit(fHit, ref fReturn);
                                         }
-                                        if (fReturn)
+                                        if (fHit)
                                         {
                                             arrTempAtt2.Add(strReasonX);
                                             arrTempRes2.Add(strFName);
