@@ -798,10 +798,10 @@ namespace TalneFen
                     {
                         if (oRule.PWorksOnMsgHeadersOnly == false)
                         {
-                            // Once a rule needs more than the headers, this break ends the scan.
-                            // Rules after it are not checked at all in this pass, so list order
-                            // decides which rules can run on headers only.
-                            break;  // we have only the headers and the rule doesn't work on them
+                            // A rule that needs more than the headers is skipped in this pass;
+                            // the full-message pass runs it. Later header-only rules are still
+                            // checked here.
+                            continue;  // we have only the headers and the rule doesn't work on them
                         }
                     }
                     else

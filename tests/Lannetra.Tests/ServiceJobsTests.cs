@@ -266,8 +266,10 @@ namespace Lannetra.Tests
         public void ContentRuleInterceptsAndNotifies()
         {
             // Subject keyword "lotto": intercept, notice (with the headers) to anna, the message stays out.
+            // A rule ahead of it that needs the whole message does not keep it from being checked on the headers.
             File.WriteAllText(Path.Combine(mstrDir, "PmgRules.xml"),
-                "<Incoming_Msg_Rules_Root><Rule Name=\"Lotto\" Enabled=\"Y\" Function=\"0\" ErrFlag=\"N\"><KW_MsgSubject>lotto</KW_MsgSubject>" +
+                "<Incoming_Msg_Rules_Root><Rule Name=\"Body\" Enabled=\"Y\" Function=\"0\" ErrFlag=\"N\"><KW_HTML>casino</KW_HTML>" +
+                "<Forward_1>anna@firm.test,1</Forward_1><Forward_Recips>N,0</Forward_Recips></Rule><Rule Name=\"Lotto\" Enabled=\"Y\" Function=\"0\" ErrFlag=\"N\"><KW_MsgSubject>lotto</KW_MsgSubject>" +
                 "<Forward_1>anna@firm.test,1</Forward_1><Forward_Recips>N,0</Forward_Recips></Rule></Incoming_Msg_Rules_Root>");
             mPop3.MAdd(Msg("bob@firm.test", "win the lotto", "send money"));
             mPop3.MAdd(Msg("bob@firm.test", "lunch", "at noon"));
