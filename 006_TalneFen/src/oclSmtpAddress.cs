@@ -168,7 +168,7 @@ namespace TalneFen //---------------------------------------------------------
 				}
                 if (value != 0 && P_lngOutgoingMaxMsgSize != -1)
                 {
-                    if (P_lngOutgoingMaxMsgSize == -1)
+                    if (P_lngOutgoingMaxMsgSize == 0)
                     {
                         P_lngOutgoingMaxMsgSize = value;
                         return;
