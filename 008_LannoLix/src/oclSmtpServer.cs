@@ -151,11 +151,12 @@ namespace LannoLix
             // The index and accept flag are computed before this connection is added to the list,
             // so it is not counted in either. With two clients active, mCanAccept() is false and
             // the index is MAXCLIENTS + 1 (3).
-            oclSmtpClientConnection oSmtpClient = new oclSmtpClientConnection(tcpClient, mGetClientIndex(),
-                mCanAccept(), mSmtpClientParms);
+            oclSmtpClientConnection oSmtpClient;
 
             lock (this)
             {
+                oSmtpClient = new oclSmtpClientConnection(tcpClient, mGetClientIndex(),
+                    mCanAccept(), mSmtpClientParms);
                 mtcpClients.Add(oSmtpClient);
             }
 
@@ -171,17 +172,20 @@ namespace LannoLix
                 // Close all client
                 if (fDisconnectClients)
                 {
-                    // The list is not locked here, so a client thread that finishes during this
-                    // loop can change the collection while it is being enumerated.
-                    foreach (oclSmtpClientConnection oSmtpClient in mtcpClients)
+                    // The list is locked here, so a client thread that finishes during this
+                    // loop cannot change the collection while it is being enumerated.
+                    lock (this)
                     {
-                        if (oSmtpClient.P_tcpClient != null)
+                        foreach (oclSmtpClientConnection oSmtpClient in mtcpClients)
                         {
-                            try
+                            if (oSmtpClient.P_tcpClient != null)
                             {
-                                oSmtpClient.P_tcpClient.Close();
+                                try
+                                {
+                                    oSmtpClient.P_tcpClient.Close();
+                                }
+                                catch (Exception) { }
                             }
-                            catch (Exception) { }
                         }
                     }
                 }
@@ -204,10 +208,21 @@ namespace LannoLix
                 return;
 
             // Each client gets the text with a trailing CRLF, as SMTP lines require.
-            foreach (oclSmtpClientConnection oSmtpClient in mtcpClients)
+            List<oclSmtpClientConnection> lstClients;
+            lock (this)
+            {
+                lstClients = new List<oclSmtpClientConnection>(mtcpClients);
+            }
+            foreach (oclSmtpClientConnection oSmtpClient in lstClients)
             {
                 if(oSmtpClient != null )
-                    SendData(oSmtpClient.P_tcpClient, strData + "\r\n");
+                {
+                    try
+                    {
+                        SendData(oSmtpClient.P_tcpClient, strData + "\r\n");
+                    }
+                    catch (Exception) { }
+                }
             }
         }
 
@@ -236,7 +251,10 @@ namespace LannoLix
             oSmtpClient.MServe();
 
             //client done, remove it
-            mtcpClients.Remove(oSmtpClient);
+            lock (this)
+            {
+                mtcpClients.Remove(oSmtpClient);
+            }
         }
 
         /// <summary>
