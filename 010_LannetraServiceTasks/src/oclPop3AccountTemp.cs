@@ -69,7 +69,8 @@ namespace Lannetra.Service.Tasks
     public bool MMsgIDinOldSection(string strMsgID, out DateTime? datFirstSeen, out bool fWasTooBig)
     {
       strMsgID = oclIncMsgID.CleanMsgID(strMsgID);
-      // Reads the dictionary without taking msyncIncMsgIDsAccess.
+      // Reads the dictionary while holding msyncIncMsgIDsAccess.
+      lock (msyncIncMsgIDsAccess)
       if (PIncMsgIDs != null && this.PIncMsgIDs.ContainsKey(strMsgID))
       {
         oclIncMsgID oIncMsg = this.PIncMsgIDs[strMsgID];
