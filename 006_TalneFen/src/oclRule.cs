@@ -1266,7 +1266,7 @@ namespace TalneFen
 
             // start by value...
             bool fReturnPassThroughRule = false;
-            bool fVeryUglyFlag = false;
+            bool fAnyAttachmentEvaluated = false;
 
             
             
@@ -1365,7 +1365,7 @@ namespace TalneFen
                                         }
 
                                         // At least one attachment was evaluated
-                                        fVeryUglyFlag = true;
+                                        fAnyAttachmentEvaluated = true;
 
                                     }// < if the file name is important
                                 }// >  for loop wich takes care of all attachmnent on the mail
@@ -1414,7 +1414,7 @@ namespace TalneFen
 
                                         
                                         // At least one attachment was evaluated
-                                        fVeryUglyFlag = true;
+                                        fAnyAttachmentEvaluated = true;
 
 
                                     }// < if the file name is important
@@ -1449,7 +1449,7 @@ namespace TalneFen
                                 }
 
                                 // At least one attachment was evaluated
-                                fVeryUglyFlag = true;
+                                fAnyAttachmentEvaluated = true;
 
                             }// < if the file name is significnat
                         }// < if message or attached file
@@ -1519,7 +1519,7 @@ namespace TalneFen
                             }
 
                             // At least one attachment was evaluated
-                            fVeryUglyFlag = true;
+                            fAnyAttachmentEvaluated = true;
 
                         }// < if the file name is important
                         
@@ -1550,7 +1550,7 @@ namespace TalneFen
             {
                 // Without this, a PassThrough rule on a message with no significant attachments
                 // would keep its starting value of true and pass.
-                fReturnPassThroughRule &= fVeryUglyFlag;
+                fReturnPassThroughRule &= fAnyAttachmentEvaluated;
             }
 
 
@@ -1804,7 +1804,7 @@ namespace TalneFen
             System.Collections.Generic.List<string> arrAttachments = new List<string>();
             // Once an embedded message fails while listing its attachments, this flag stays set.
             // From then on the embedded resources of every later message part are skipped.
-            bool fVeryUglyFlag = false;
+            bool fEmbeddedListingFailed = false;
 
             try
             {
@@ -1830,7 +1830,7 @@ namespace TalneFen
                             }
                             catch (System.Exception exc)
                             {
-                                fVeryUglyFlag = true;
+                                fEmbeddedListingFailed = true;
                                 arrAttachments.Add(string.Format("*** Err_Analyze_Msg_AttCount4Msg *** ({0}", exc.Message));
                                 // This break ends only the inner loop. The embedded resources are
                                 // then skipped through the flag.
@@ -1840,7 +1840,7 @@ namespace TalneFen
                         }
 
 
-                        if (!fVeryUglyFlag)
+                        if (!fEmbeddedListingFailed)
                         {
 
                             try
