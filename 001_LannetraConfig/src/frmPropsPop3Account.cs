@@ -357,7 +357,6 @@ namespace Lannetra.Config
             txtPop3Server.SelectionStart = 0;
             uctlSslOption.Enabled = moLannetraConfig.PLicensePmg.P_AllowSSL;
 
-            // codereview_routing
             chkLeftCompanySendBounce.Enabled = moLannetraConfig.PLicensePmg.P_AllowRules;
             // "&=" keeps the checkbox disabled when the parent bounce box is off, and disables it
             // when rules are not licensed.
@@ -486,7 +485,6 @@ namespace Lannetra.Config
                 }
             }
 
-            // codereview_routing
             if (!LeftCompanyCheckFileRef())
             {
                 return false;
@@ -607,10 +605,10 @@ namespace Lannetra.Config
             moPop3Account.PstrAddress = GenUtilC.oclUtilC.RemovePattern(GenUtilC.oclUtilC.ReplaceNonPrinting(txtAddressValidation.Text.Replace(',', ';'), string.Empty), ';', true, true, true);
 
             moPop3Account.PfUnknownInDomainSendBounceMsg = chkUnknownInDomainBounce.Checked;
-            moPop3Account.PfUnknownInDomainSendBounceMsgOnly = !chkUnknownInDomainSendBounceAndDeliver.Checked; // codereview_routing
+            moPop3Account.PfUnknownInDomainSendBounceMsgOnly = !chkUnknownInDomainSendBounceAndDeliver.Checked;
 
             moPop3Account.PfLeftCompanyBounce = chkLeftCompanySendBounce.Checked;
-            moPop3Account.PfLeftCompanyBounceOnly = !chkLeftCompanySendBounceAndDeliver.Checked; // codereview_routing
+            moPop3Account.PfLeftCompanyBounceOnly = !chkLeftCompanySendBounceAndDeliver.Checked;
 
             if (chkLeftCompanySendBounce.Checked)
             {
@@ -851,7 +849,6 @@ namespace Lannetra.Config
             }
         }
 
-        // codereview_routing
         private void chkLeftCompanySendBounce_CheckedChanged(object sender, EventArgs e)
         {
             chkLeftCompanySendBounceAndDeliver.Enabled = chkLeftCompanySendBounce.Checked;
