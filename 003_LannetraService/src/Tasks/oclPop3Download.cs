@@ -2972,8 +2972,8 @@ namespace Lannetra.Service.Tasks
                         this.AnalyzeMsgHeader_Warn4TooManyToCc(this.moPop3Rbx.get_PIncCcCount(this.mfHdrDownload), @"Cc");
                         strInterimStateInfoHelp = @"CalcExchDest";
 
-                        bool    tempboolparam_DoSvNotif;
-                        int     tempintparam_intDestCount;
+                        bool    fTooManyDest;
+                        int     intMaxDest;
                         
                         // The routing logic fills the destinations, bounce lists, duplicate
                         // detection and whether the message stays on the server.
@@ -2985,14 +2985,14 @@ namespace Lannetra.Service.Tasks
                                             out this.mstrNewToHdrForLog, out this.mstrRStratTo, out this.marrUnknownInDomain,
                                             out this.marrLeftCompany, out intDestCount, out this.mfDontDelete,
                                             out this.marrRouteTo, strMessageID, out strDontDeliverTo,
-                                            out tempboolparam_DoSvNotif, out tempintparam_intDestCount, out this.mfCntNonRouted,
+                                            out fTooManyDest, out intMaxDest, out this.mfCntNonRouted,
                                             new oclRoutingLogic.DejaVuGet(this.moPop3Downloads.PDejaVu.MGet),
                                             new oclRoutingLogic.DejaVuAdd(this.moPop3Downloads.PDejaVu.MAdd));
 
-                        if (tempboolparam_DoSvNotif)
+                        if (fTooManyDest)
                         {
                             WriteLog(MsgType.Normal, Resources.GEN_Error +
-                                                        string.Format(Resources.POP3_Route_TooManyDest, tempintparam_intDestCount),
+                                                        string.Format(Resources.POP3_Route_TooManyDest, intMaxDest),
                                                     false, MessageStyle.Important);
                         }
                     }
