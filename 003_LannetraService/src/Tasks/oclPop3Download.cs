@@ -3027,9 +3027,9 @@ namespace Lannetra.Service.Tasks
                     }
                 }
                 strInterimStateInfoHelp = "70";
-                if (string.Equals(this.mstrRStratTo, RoutingStrategyTags.Unroutable.ToString(), StringComparison.CurrentCulture))
+                if (string.Equals(this.mstrRStratTo, RoutingStrategyTags.Unroutable, StringComparison.CurrentCulture))
                     this.mstrPrefixUnroutableEtc = this.moPmgConfig.PPop3Accounts.PPrefixUnknownInDomain;
-                else if (string.Equals(this.mstrRStratTo, RoutingStrategyTags.PassThroughUnknown.ToString(), StringComparison.CurrentCulture))
+                else if (string.Equals(this.mstrRStratTo, RoutingStrategyTags.PassThroughUnknown, StringComparison.CurrentCulture))
                     this.mstrPrefixUnroutableEtc = this.moPmgConfig.PPop3Accounts.PPrefixUnknownInDomain;
                 else
                     this.mstrPrefixUnroutableEtc = this.moPmgConfig.PPop3Accounts.PPrefixUnroutable;
