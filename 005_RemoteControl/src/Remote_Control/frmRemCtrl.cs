@@ -735,18 +735,7 @@ namespace Remote_Control
         {
           iLinesToRemove.Add(i);
         }
-        if (fctb.InvokeRequired)
-        {
-          fctb.Invoke(new MethodInvoker(
-                      () =>
-                      {
-                        fctb.RemoveLines(iLinesToRemove);
-                      }));
-        }
-        else
-        {
-          fctb.RemoveLines(iLinesToRemove);
-        }
+        fctb.RemoveLines(iLinesToRemove);
         // The user's selection moves up by the same count. If it lay in the removed part, it
         // collapses to the start of the last line.
         if ((userSelection.Start.iLine - iLinesToRemove.Count) >= 0)
@@ -785,36 +774,12 @@ namespace Remote_Control
           // The caret goes to the end of that last text line, so InsertText continues it.
           fctb.Selection.Start = new Place(fctb[fctb.LinesCount - 2].Count, fctb.LinesCount - 2);
           fctb.Selection.End = fctb.Selection.Start;
-          if (fctb.InvokeRequired)
-          {
-            fctb.Invoke(new MethodInvoker(
-              () =>
-              {
-                fctb.InsertText(text, style);
-              }));
-            return;
-          }
-          else
-          {
-            fctb.InsertText(text, style);
-            return;
-          }
+          fctb.InsertText(text, style);
         }
       }
       else
       {
-        if (fctb.InvokeRequired)
-        {
-          fctb.Invoke(new MethodInvoker(
-            () =>
-            {
-              fctb.AppendText(text + "\r\n", style);      // Append a new line
-            }));
-        }
-        else
-        {
-          fctb.AppendText(text + "\r\n", style);
-        }
+        fctb.AppendText(text + "\r\n", style);      // Append a new line
       }
     }
     /// <summary>
@@ -857,15 +822,7 @@ namespace Remote_Control
         }
         else    // Scroll down bottomleft
         {
-          if (fctb.InvokeRequired)
-          {
-            fctb.Invoke(new MethodInvoker(
-                        fctb.GoEnd));
-          }
-          else
-          {
-            fctb.GoEnd();
-          }
+          fctb.GoEnd();
         }
         return;
       }
@@ -913,15 +870,7 @@ namespace Remote_Control
         }
         else    // Scroll down bottomleft
         {
-          if (fctb.InvokeRequired)
-          {
-            fctb.Invoke(new MethodInvoker(
-                        fctb.GoEnd));
-          }
-          else
-          {
-            fctb.GoEnd();
-          }
+          fctb.GoEnd();
         }
         return;
       }
