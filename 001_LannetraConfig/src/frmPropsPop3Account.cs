@@ -573,11 +573,6 @@ namespace Lannetra.Config
             {
                 moPop3Account.PintDaysBeforeDeleteMsg = 0;
             }
-            // Commas become semicolons so both separators are accepted. Non-printing characters
-            // are then dropped, and RemovePattern tidies the semicolons.
-            moPop3Account.PstrAddress = txtAddressValidation.Text.Replace(',', ';');
-            moPop3Account.PstrAddress = GenUtilC.oclUtilC.ReplaceNonPrinting(moPop3Account.PstrAddress, string.Empty);
-            moPop3Account.PstrAddress = GenUtilC.oclUtilC.RemovePattern(moPop3Account.PstrAddress, ';', true, true, true);
             moPop3Account.PfAppendLocalSmtpToAddrValid = chkAppendSmtpAddrFromRecips.Checked;
 
             moPop3Account.PfUseHumanPartForRouting = false;
@@ -602,7 +597,11 @@ namespace Lannetra.Config
             }
 
             // afterwards!
-            moPop3Account.PstrAddress = GenUtilC.oclUtilC.RemovePattern(GenUtilC.oclUtilC.ReplaceNonPrinting(txtAddressValidation.Text.Replace(',', ';'), string.Empty), ';', true, true, true);
+            // Commas become semicolons so both separators are accepted. Non-printing characters
+            // are then dropped, and RemovePattern tidies the semicolons.
+            moPop3Account.PstrAddress = txtAddressValidation.Text.Replace(',', ';');
+            moPop3Account.PstrAddress = GenUtilC.oclUtilC.ReplaceNonPrinting(moPop3Account.PstrAddress, string.Empty);
+            moPop3Account.PstrAddress = GenUtilC.oclUtilC.RemovePattern(moPop3Account.PstrAddress, ';', true, true, true);
 
             moPop3Account.PfUnknownInDomainSendBounceMsg = chkUnknownInDomainBounce.Checked;
             moPop3Account.PfUnknownInDomainSendBounceMsgOnly = !chkUnknownInDomainSendBounceAndDeliver.Checked;
