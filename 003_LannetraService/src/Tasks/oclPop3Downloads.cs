@@ -248,21 +248,9 @@ namespace Lannetra.Service.Tasks
 						PmgResources.Properties.Resources.GEN_Debug + string.Format("Write MessageIDs XML file (total count: {0})", iCount),
 						fAppendToPrev: false,
 						messStyle: AsyncClientServerLib.Message.oclServiceMessage.MessageStyle.Debug);
-
-				// Cleared before the rerun check, so a request arriving from here on starts the
-				// timer itself.
-				mfInsideTimerWriteMsgIDs = false;
-
-				// A rerun counts the 5 s delay from now.
-				if (mfRestartTimerWriteMsgIDs)
-					this.timerWriteMsgIDs.Start();
 			}
 			catch (Exception z)
 			{
-				mfInsideTimerWriteMsgIDs = false;
-				if (mfRestartTimerWriteMsgIDs)
-					this.timerWriteMsgIDs.Start();
-
 				if (this.moPmgConfig.POptions.PfDebug)
 					this.taskPop3Download_WriteLog(
 						this, MsgType.MsgPmgMsgs, 1,
@@ -275,6 +263,14 @@ namespace Lannetra.Service.Tasks
 			}
 			finally
 			{
+				// Cleared before the rerun check, so a request arriving from here on starts the
+				// timer itself.
+				mfInsideTimerWriteMsgIDs = false;
+
+				// A rerun counts the 5 s delay from now.
+				if (mfRestartTimerWriteMsgIDs)
+					this.timerWriteMsgIDs.Start();
+
 				// Relaunch is beyond the try.. catch.
 				if (!mfRestartTimerWriteMsgIDs)
 					// Make sure the 'finished' boolean flag is set for final write of the MessageIDs XML file.
