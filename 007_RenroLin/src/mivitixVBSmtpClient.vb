@@ -570,7 +570,7 @@ Public Class oclVBSmtpClient
     ''' <remarks></remarks>
     Private Shared Function SmtpServerSupportsDSN(ByVal oSmtpCli As Smtp) As Boolean
         If oSmtpCli Is Nothing Then Return False
-        Return (oSmtpCli.EnabledExtensions And Rebex.Net.SmtpExtensions.DeliveryStatusNotification) = Rebex.Net.SmtpExtensions.DeliveryStatusNotification
+        Return (oSmtpCli.SupportedExtensions And Rebex.Net.SmtpExtensions.DeliveryStatusNotification) = Rebex.Net.SmtpExtensions.DeliveryStatusNotification
     End Function
 
 #End Region
@@ -658,6 +658,7 @@ Public Class oclVBSmtpClient
 
         mfConnectInProgress = True
         mfAuthenticationInProgress = False
+        mSmtpAuthMethodUsed = CType(LannetraSmtpAuthentication.None, Rebex.Net.SmtpAuthentication)
         mstrEsmtpResponse = String.Empty
         mstrSmtpSSLConnectionInfo = String.Empty
         Dim enumSsl As SslMode = SslMode.None
@@ -812,7 +813,7 @@ Public Class oclVBSmtpClient
     ''' </remarks>
     Public Sub M_CloseImmediate()
         'split with the 2 interface types. In future smtp service and interface would be one.
-        If moSendToDomains IsNot Nothing Then
+        If mfInSendDirectMode AndAlso moSendToDomains IsNot Nothing Then
             moSendToDomains.M_SendToDomainsStop()
             Exit Sub
         End If
@@ -1242,7 +1243,10 @@ Public Class oclVBSmtpClient
                     Dim fDone As Boolean = SendToDomain(oParms.PoMsgSendParms, oDomain, strErrMsg)
                     bGround.ReportProgress(0, New CProgress() With {.PenumOp = CProgress.Operation.DomainDone, .PstrMsg = oDomain.PstrDomainName, .PstrMsg2 = oDomain.PstrSmtpServer, .PlngData = IIf(oDomain.PfServerSupportsDSN, 1, 0), .PfData = fDone})
                     If Not String.IsNullOrEmpty(oDomain.PstrSSLConnectionInfo) Then RaiseEvent ESendDirDebugMsg(String.Format("SSL cipher: {0}", oDomain.PstrSSLConnectionInfo), False)
-                    If bGround.CancellationPending Then Exit For
+                    If bGround.CancellationPending Then
+                        e.Cancel = True
+                        Exit For
+                    End If
                 Next
                 e.Result = oParms
             Catch Ex As Exception

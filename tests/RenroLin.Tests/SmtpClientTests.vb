@@ -22,6 +22,7 @@ Public Class SmtpClientTests
         Dim shDsn As Short = 0
         Assert.True(oCli.M_Send(strFile, "<sender@example.org>", New String() {"<a@example.org>", "<b@example.org>"}, 30, shDsn, strErr), strErr)
         Assert.True(WaitDone(), mstrMsg)
+        Assert.False(oCli.PESMTP_DSN) 'the test server announces no DSN
         Assert.True(oCli.M_Disconnect(strErr), strErr)
         WaitDone()
         File.Delete(strFile)
