@@ -902,7 +902,7 @@ Public Class oclVBPop3AccountRebex
         If e.NewState = Rebex.Net.Pop3State.Disconnected AndAlso (Not e.OldState = Rebex.Net.Pop3State.Disconnected) _
         AndAlso (Not e.OldState = Rebex.Net.Pop3State.Connecting) _
         AndAlso ((Not Me.mfPop3DisconnectInProgress) And (Not Me.mfPop3ConnectionInProgress)) Then
-            RaiseEvent EPop3Disconnected(Pop3State.Ready)
+            RaiseEvent EPop3Disconnected(CType(e.OldState, Pop3State))
         End If
     End Sub
 
@@ -938,6 +938,7 @@ Public Class oclVBPop3AccountRebex
                 mailMsg.Load(oStream)
             Catch exLoad As Exception
                 Me.MailMsgLoadErrEvent(mailMsg, exLoad.Message)
+                oStream.Position = 0
                 mailMsg.Load(oStream)
             End Try
             Return True
@@ -1237,6 +1238,15 @@ Public Class oclVBPop3AccountRebex
         mstrUser = strUser
         mstrPwd = strPwd
 
+        If moPop3.State = Rebex.Net.Pop3State.Disposed Then
+            Dim intTimeout As Integer = moPop3.Timeout
+            moPop3 = New Pop3
+            moPop3.Timeout = intTimeout
+            moPop3.Settings.IgnoreInvalidEndings = True
+            moPop3.Settings.IgnoreUnparsableHeaders = True
+            moPop3.Settings.IgnoreUnparsableSignatures = True
+        End If
+
         mstrResponse = String.Empty
         Me.moMsgList = Nothing
         Me.mintMessageCount = 0
@@ -1436,7 +1446,7 @@ Public Class oclVBPop3AccountRebex
                 Catch exNoUIDL As Exception
                     Me.mfPop3ConnectionInProgress = False
                     Dim Disconnected As Boolean = False, Timeout As Boolean = False
-                    Dim strErrMsg As String = Me.Pop3ExceptionErrMsg(ex, "GetMsgList.NoUIDL", Timeout, Disconnected)
+                    Dim strErrMsg As String = Me.Pop3ExceptionErrMsg(exNoUIDL, "GetMsgList.NoUIDL", Timeout, Disconnected)
                     If Not String.IsNullOrEmpty(Me.moPop3ServerParms.PstrSslCertCheckResult) Then
                         strErrMsg = strErrMsg & " / Certif. validation: " & Me.moPop3ServerParms.PstrSslCertCheckResult
                     End If
@@ -1737,8 +1747,9 @@ Public Class oclVBPop3AccountRebex
                         Catch ex2 As Exception
                             RaiseEvent EUnexpectedError(Pop3State.Downloading, "Save message to file error: " & ex2.Message)
                             Throw ex2
+                        Finally
+                            fs.Close()
                         End Try
-                        fs.Close()
                     Catch ex2 As Exception
                         RaiseEvent EUnexpectedError(Pop3State.Downloading, "Save message to file error/2: " & ex2.Message)
                         Throw ex2
@@ -2425,6 +2436,7 @@ Public Class oclVBPop3AccountRebex
                 mcollMsgs.Item(idx).PMailMsg.Load(oMem)
             Catch ex As Exception
                 MailMsgLoadErrEvent(mcollMsgs.Item(idx).PMailMsg, ex.Message)
+                oMem.Position = 0
                 mcollMsgs.Item(idx).PMailMsg.Load(oMem)
             End Try
             oMem.Close()
