@@ -255,12 +255,32 @@ namespace Lannetra.Tests
             return txt.Text;
         }
 
+        /// <summary>A step: once Mono's open-file dialog shows, picks the file in it.</summary>
+        static Func<bool> PickFile(string strFile)
+        {
+            return () =>
+            {
+                Form frm = Application.OpenForms.Cast<Form>().LastOrDefault(f => f.Visible && f.GetType().Name == "DialogForm");
+                if (frm == null) return false;
+                Func<string, object> field = strName => typeof(FileDialog).GetField(strName, System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.Instance)
+                    .GetValue(frm.GetType().GetField("owner", System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.Instance).GetValue(frm));
+                ((ComboBox)field("fileNameComboBox")).Text = strFile;
+                Later(frm, ((Button)field("openSaveButton")).PerformClick);
+                return true;
+            };
+        }
+
         [Fact]
         public void TryContentCheckAndRoutingShowWhatTheServiceWouldDo()
         {
             mCfg.PLicensePmg.P_AllowRules = true;
             mCfg.PRules.PList.Add(new oclRule(mCfg.PConfig) { PstrDisplayname = "Lotto", PfEnabled = true, PFunction = oclRule.RuleFunction.Intercept, ParrKWforSubject = new[] { "lotto" }, PDest1 = mCfg.PRecipients.PList[0] });
             mCfg.PRules.PList.Add(new oclRule(mCfg.PConfig) { PstrDisplayname = "News", PfEnabled = true, PFunction = oclRule.RuleFunction.PassThrough, ParrKWforSubject = new[] { "news" } });
+            // Only a message read from a file carries this header: the fields have none.
+            mCfg.PRules.PList.Add(new oclRule(mCfg.PConfig) { PstrDisplayname = "Flag", PfEnabled = true, PFunction = oclRule.RuleFunction.Intercept, PstrHeaderName = "X-Flag",
+                PHeaderType = oclRule.HeaderType.vbstring, PHeaderSearch = oclRule.HeaderSearch.Exact, PstrHeaderValue1 = "yes", PDest1 = mCfg.PRecipients.PList[0] });
+            string strMsgFile = Path.Combine(mstrFolder, "flagged.eml");
+            File.WriteAllText(strMsgFile, "From: x@outside.test\r\nTo: anna@firm.test\r\nSubject: Lunch\r\nX-Flag: yes\r\n\r\nHi\r\n");
             mAcct.PfUnknownInDomainSendBounceMsg = mAcct.PfUnknownInDomainSendBounceMsgOnly = true;
             var aResults = new List<string>();
             Func<bool>[] Try<T>(string strField, string strText) where T : Form
@@ -269,7 +289,9 @@ namespace Lannetra.Tests
             }
             Main(new[] { Click<frmConfigMain>("cmdRules"), Click<frmConfigMain>("cmdTryContentCheck") }
                 .Concat(Try<frmTryContentCheck>("txtSubject", "Win the lotto")).Concat(Try<frmTryContentCheck>("txtSubject", "Our news")).Concat(Try<frmTryContentCheck>("txtSubject", "Lunch"))
-                .Concat(new[] { On<frmTryContentCheck>(Close),
+                .Concat(new[] { Click<frmTryContentCheck>("cmdReadMsgFromFile"), PickFile(strMsgFile),
+                    Until<frmTryContentCheck>(f => !Application.OpenForms.Cast<Form>().Any(d => d.Visible && d.GetType().Name == "DialogForm")),
+                    On<frmTryContentCheck>(f => aResults.Add(Find<CheckBox>(f, "chkMsgFromFile").Checked + "|" + Result(f))), On<frmTryContentCheck>(Close),
                     On<frmConfigMain>(f => Later(f, () => new frmPropsPop3Account(mCfg, mAcct).ShowDialog(f))),
                     On<frmPropsPop3Account>(f => Find<TabControl>(f, "tabControlProps").SelectedTab = Find<TabPage>(f, "tabPageMsgRouting")), Click<frmPropsPop3Account>("cmdTryMessageRouting") })
                 .Concat(Try<frmTryMessageRouting>("txtMessageHeaders", "From: x@outside.test\nTo: anna@firm.test\nCc: Bob <bob@firm.test>\nSubject: hello"))
@@ -279,9 +301,11 @@ namespace Lannetra.Tests
             Assert.StartsWith(Res.TRYCCHECK_Intercepted, aResults[0]);
             Assert.StartsWith(Res.TRYCCHECK_PassThrough, aResults[1]);
             Assert.StartsWith(Res.TRYCCHECK_NotIntercepted, aResults[2]);
+            // The message read from the file is checked as read, and stays the one checked.
+            Assert.StartsWith("True|" + Res.TRYCCHECK_Intercepted, aResults[3]);
             // Typed headers have the line ends of Mono's text box (LF).
-            Assert.Equal(string.Format(Res.TRYMSGROUT_RoutedTo, "anna@firm.test, bob@firm.test", "II") + "\r\n", aResults[3]);
-            Assert.Equal(string.Format(Res.TRYMSGROUT_NotifBackToSenderUnknown, "x@outside.test", "stranger@firm.test") + "\r\n", aResults[4]);
+            Assert.Equal(string.Format(Res.TRYMSGROUT_RoutedTo, "anna@firm.test, bob@firm.test", "II") + "\r\n", aResults[4]);
+            Assert.Equal(string.Format(Res.TRYMSGROUT_NotifBackToSenderUnknown, "x@outside.test", "stranger@firm.test") + "\r\n", aResults[5]);
         }
 
         /// <summary>The tool on the service's configuration folder (beside the test assembly).</summary>

@@ -161,13 +161,13 @@ namespace Lannetra.Config.Utility
 						// would be cleared again.
 						moPop3Client.M_IncReadMsg( false, dlg.FileName );
 						EnableControls( false );
-						chkMsgFromFile.Checked = true;
-						chkMsgFromFile.Enabled = true;
 						txtSenderAddress.Text = moPop3Client.get_PIncFrom( false, 0, RenroLin.oclVBPop3AccountRebex.MailAddressField.Address );
 						txtSubject.Text = moPop3Client.get_PIncSubject( false );
 						txtHtml.Text = moPop3Client.PIncHtmlText;
 						List<string> sl = TalneFen.oclRule.GetListOfAttachments( moPop3Client );
 						txtAttachments.Text = String.Join( "; ", sl.ToArray() );
+						chkMsgFromFile.Checked = true;
+						chkMsgFromFile.Enabled = true;
 
 						// Runs the check at once on the loaded message; with the box checked,
 						// cmdTry_Click skips rebuilding it from the fields.
