@@ -233,6 +233,8 @@ namespace Lannetra.Service
             {
                 oclInternalMailServer objIntMailSrv = moPmgConfig.PInternalMailServer;
                 string strErr = string.Empty;
+                // Made before the send starts, so ESendMsgsDone always finds this send's event.
+                mSendCompleted = new ManualResetEvent(false);
                 if (moPop3SendLog.M_SendMsgColl(objIntMailSrv.P_strSendIncomingTo, objIntMailSrv.P_intSendIncomingToPort, objIntMailSrv.P_enumUseSSL, objIntMailSrv.P_strSmtpLogin, objIntMailSrv.P_strSmtpPwd, objIntMailSrv.P_enumSmtpAuth, /* Timeout in seconds */ 60, ref strErr))
                 {
                     if (!fInternal)
@@ -240,10 +242,6 @@ namespace Lannetra.Service
                         mServiceHost.MAddToLog(this, oclServiceMessage.MsgType.GeneralMsg, 0, strSendDestMsg);
                     }
                     mServiceHost.MWriteStatus($"Sending session log...");
-                    // mSendCompleted is created only after the send call returns. If ESendMsgsDone
-                    // fires before this line, Set runs on the previous event, or on null the first
-                    // time.
-                    mSendCompleted = new ManualResetEvent(false);
                     // Waits one second longer than the 60-second SMTP timeout. If it times out,
                     // the lines are rolled back so the next session log carries them again.
                     var waitmore = !mSendCompleted.WaitOne(61 * 1000);
