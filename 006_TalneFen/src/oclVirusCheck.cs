@@ -200,11 +200,11 @@ namespace TalneFen {
 			fFileDeleted = false;
 			fAccessDenied = false;
 			fCleanedByAntiVirus = false;
-			// The source length is taken before the copy so that any difference in the copy's
-			// length can be put down to the scanner rewriting it.
-			long lLengthBeforeVcheck = new SysFileInfo(strTempFile).Length;
-
 			try {
+				// The source length is taken before the copy so that any difference in the copy's
+				// length can be put down to the scanner rewriting it.
+				long lLengthBeforeVcheck = new SysFileInfo(strTempFile).Length;
+
 				// V2.04 May 2007 catch the case that LocalLog folder is corrupt/inaccessible
 				SysFile.Copy(strTempFile, strVCheckedFile);
 				

@@ -126,5 +126,16 @@ namespace Lannetra.Tests
                 Assert.Equal("127.0.0.1:2626 2526 BySize", string.Format("{0}:{1} {2} {3}", cfg2.POutgoing.P_strSendTo, cfg2.POutgoing.P_intSendToPort, cfg2.POutgoing.P_intListenOnPort, cfg2.POutgoing.P_enumSendOrder));
             }
         }
+
+        [Fact]
+        public void VirusCheckReportsAMissingTempFileAsAccessDenied()
+        {
+            using (oclConfigFolder dir = Folder())
+            {
+                string strComment; bool fDeleted, fDenied, fCleaned;
+                Assert.False(oclVirusCheck.M_DoVcheckStatic(dir.MPath("gone.tmp"), dir.MPath("pmg-vcheck-gone.vir"), out strComment, out fDeleted, out fDenied, out fCleaned));
+                Assert.True(fDenied, strComment);
+            }
+        }
     }
 }
