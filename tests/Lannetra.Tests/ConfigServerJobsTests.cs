@@ -255,12 +255,15 @@ namespace Lannetra.Tests
             return txt.Text;
         }
 
+        /// <summary>Mono's open-file dialog window while it shows, else null.</summary>
+        static Form FileDialogShown() { return Application.OpenForms.Cast<Form>().LastOrDefault(f => f.Visible && f.GetType().Name == "DialogForm"); }
+
         /// <summary>A step: once Mono's open-file dialog shows, picks the file in it.</summary>
         static Func<bool> PickFile(string strFile)
         {
             return () =>
             {
-                Form frm = Application.OpenForms.Cast<Form>().LastOrDefault(f => f.Visible && f.GetType().Name == "DialogForm");
+                Form frm = FileDialogShown();
                 if (frm == null) return false;
                 Func<string, object> field = strName => typeof(FileDialog).GetField(strName, System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.Instance)
                     .GetValue(frm.GetType().GetField("owner", System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.Instance).GetValue(frm));
@@ -290,7 +293,7 @@ namespace Lannetra.Tests
             Main(new[] { Click<frmConfigMain>("cmdRules"), Click<frmConfigMain>("cmdTryContentCheck") }
                 .Concat(Try<frmTryContentCheck>("txtSubject", "Win the lotto")).Concat(Try<frmTryContentCheck>("txtSubject", "Our news")).Concat(Try<frmTryContentCheck>("txtSubject", "Lunch"))
                 .Concat(new[] { Click<frmTryContentCheck>("cmdReadMsgFromFile"), PickFile(strMsgFile),
-                    Until<frmTryContentCheck>(f => !Application.OpenForms.Cast<Form>().Any(d => d.Visible && d.GetType().Name == "DialogForm")),
+                    Until<frmTryContentCheck>(f => FileDialogShown() == null),
                     On<frmTryContentCheck>(f => aResults.Add(Find<CheckBox>(f, "chkMsgFromFile").Checked + "|" + Result(f))), On<frmTryContentCheck>(Close),
                     On<frmConfigMain>(f => Later(f, () => new frmPropsPop3Account(mCfg, mAcct).ShowDialog(f))),
                     On<frmPropsPop3Account>(f => Find<TabControl>(f, "tabControlProps").SelectedTab = Find<TabPage>(f, "tabPageMsgRouting")), Click<frmPropsPop3Account>("cmdTryMessageRouting") })
